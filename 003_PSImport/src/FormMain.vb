@@ -63,7 +63,7 @@ Public Class FormMain
     ''' user closes the box.
     ''' </summary>
     Public Shared Sub ErrorMessage(ByVal sSource As String, ByVal sMsg As String)
-        LogWrite(LogEventType.lg_ERROR, sSource & ": " & sMsg)
+        LogWrite(LogEventType.Error, sSource & ": " & sMsg)
         MsgBox(sSource & ": " & sMsg, MsgBoxStyle.Exclamation, "RALVAVAN import wizard")
     End Sub
 
@@ -86,7 +86,7 @@ Public Class FormMain
         Try
             DbConn.Open()
         Catch e As Exception
-            LogWrite(LogEventType.lg_ERROR, "EnumDatabases: " & e.Message)
+            LogWrite(LogEventType.Error, "EnumDatabases: " & e.Message)
             Return 0
         End Try
         DbCmd = New SqlCommand("exec sp_databases", DbConn)
@@ -157,7 +157,7 @@ Public Class FormMain
             Next
             DbaseList.Clear()
         Catch e As Exception
-            LogWrite(LogEventType.lg_ERROR, "EnumDatabases: " & e.Message)
+            LogWrite(LogEventType.Error, "EnumDatabases: " & e.Message)
             Return 0
         End Try
         Return RalvavanDbaseList.Count
@@ -185,7 +185,7 @@ Public Class FormMain
                 iSpid = Convert.ToInt16(GetSpid.ExecuteScalar)
                 DbCommand.ExecuteNonQuery()
             Catch e As Exception
-                LogWrite(LogEventType.lg_ERROR, "KillSessions: @@SPID: " & e.Message)
+                LogWrite(LogEventType.Error, "KillSessions: @@SPID: " & e.Message)
                 Return RetCode.RET_WRONG_SPID
             End Try
             Dim DbReader As SqlDataReader
@@ -224,7 +224,7 @@ Public Class FormMain
             DbReader.Close()
             DbCmd.Dispose()
         Catch e As Exception
-            LogWrite(LogEventType.lg_ERROR, "KillSessions: sp_who: " & e.Message)
+            LogWrite(LogEventType.Error, "KillSessions: sp_who: " & e.Message)
             Return RetCode.RET_WRONG_SP_WHO
         End Try
 
@@ -258,13 +258,13 @@ Public Class FormMain
                     ' An exception from the first KILL ends the whole method with
                     ' RET_WRONG_SP_WHO, and the remaining sessions in the list are not
                     ' touched.
-                    LogWrite(LogEventType.lg_ERROR, "KillSessions: " & e.Message)
+                    LogWrite(LogEventType.Error, "KillSessions: " & e.Message)
                     Return RetCode.RET_WRONG_SP_WHO
                 End Try
                 If Not ErrorKill Then
-                    LogWrite(LogEventType.lg_ERROR, "KillSessions: Can't kill session " & sess.spid.ToString & " for database " & db.Database)
+                    LogWrite(LogEventType.Error, "KillSessions: Can't kill session " & sess.spid.ToString & " for database " & db.Database)
                 Else
-                    LogWrite(LogEventType.lg_WARNING, "KillSessions: Session " & sess.spid.ToString & " for database " & db.Database & " was killed")
+                    LogWrite(LogEventType.Warning, "KillSessions: Session " & sess.spid.ToString & " for database " & db.Database & " was killed")
                 End If
             Next
         End If
@@ -321,12 +321,12 @@ Public Class FormMain
             Dim DbCommand = New SqlCommand(DB.DetachScript, DbConn)
             Try
                 DbCommand.ExecuteNonQuery()
-                LogWrite(LogEventType.lg_INFO, " Database " & DB.Database & " detached")
+                LogWrite(LogEventType.Information, " Database " & DB.Database & " detached")
                 ' IsDetached drives the attach at Label1. It is set only after the detach
                 ' succeeded, so a failed detach never leads to an attach.
                 DB.IsDetached = True
             Catch e As Exception
-                LogWrite(LogEventType.lg_ERROR, "DbBackup: Couldn't detach database " & DB.Database)
+                LogWrite(LogEventType.Error, "DbBackup: Couldn't detach database " & DB.Database)
                 ErrorMessage("DbBackup", e.Message)
                 ' With IsDetached still False the jump skips the attach, and IsBackuped stays
                 ' False.
@@ -352,16 +352,16 @@ Public Class FormMain
             Dim Db_file As DBFile
             For Each Db_file In DB.Files
                 Dim sDestination = sDayFolder & System.IO.Path.GetFileName(Db_file.FileName)
-                LogWrite(LogEventType.lg_INFO, "  Backup folder " & sDayFolder)
+                LogWrite(LogEventType.Information, "  Backup folder " & sDayFolder)
                 Try
                     ' IO.File.Copy without the overwrite flag throws when the target exists,
                     ' so a copy from earlier the same day is deleted first.
                     If IO.File.Exists(sDestination) Then
-                        LogWrite(LogEventType.lg_INFO, "  File " & System.IO.Path.GetFileName(sDestination) & " already exists and will overwrite")
+                        LogWrite(LogEventType.Information, "  File " & System.IO.Path.GetFileName(sDestination) & " already exists and will overwrite")
                         IO.File.Delete(sDestination)
                     End If
                     IO.File.Copy(Db_file.FileName, sDestination)
-                    LogWrite(LogEventType.lg_INFO, "  File " & System.IO.Path.GetFileName(sDestination) & " successfully copied")
+                    LogWrite(LogEventType.Information, "  File " & System.IO.Path.GetFileName(sDestination) & " successfully copied")
                     Db_file.IsBackuped = True
                 Catch e As Exception
                     ErrorMessage("DbBackup", e.Message)
@@ -373,15 +373,15 @@ Public Class FormMain
             Next Db_file
             ' Reached only when every file was copied.
             DB.IsBackuped = True
-            LogWrite(LogEventType.lg_INFO, "Database " & DB.Database & " successfully backed up")
+            LogWrite(LogEventType.Information, "Database " & DB.Database & " successfully backed up")
 Label1:
             If DB.IsDetached Then
                 Dim bCuco As New SqlCommand(DB.AttachScript, DbConn)
                 bCuco.ExecuteNonQuery()
-                LogWrite(LogEventType.lg_INFO, "Database " & DB.Database & " attached")
+                LogWrite(LogEventType.Information, "Database " & DB.Database & " attached")
             End If
         Catch e As Exception
-            LogWrite(LogEventType.lg_ERROR, "DbBackup: Global: " & e.Message)
+            LogWrite(LogEventType.Error, "DbBackup: Global: " & e.Message)
             Return RetCode.RET_GLOBAL_EXCEPTION
         Finally
             ' Finally runs on every Return inside the Try as well, so the cursor is always
@@ -435,7 +435,7 @@ Label1:
 
         Me.TextBox4.Text = sBackupFolder
         Me.TextBox2.Text = sImportFolder
-        LogWrite(LogEventType.lg_INFO, "  SQL server: " & sSQLServer)
+        LogWrite(LogEventType.Information, "  SQL server: " & sSQLServer)
         DbaseList = New ArrayList
         DbUserList = New ArrayList
         RalvavanDbaseList = New ArrayList
@@ -666,7 +666,7 @@ Label1:
             ' DbBackup returns RET_SUCCESS even after a failed detach or copy, so completion
             ' is read from IsBackuped.
             If DbLogin.IsBackuped Then
-                LogWrite(LogEventType.lg_INFO, "Backup succesfully completed")
+                LogWrite(LogEventType.Information, "Backup succesfully completed")
             Else
                 ErrorMessage("wpEnum_CloseFromNext", "Couldn't backup RALVAVAN user database " & vbCrLf & DbLogin.Database)
                 Me.ListView1.Focus()
@@ -727,7 +727,7 @@ Label1:
                 Dim filename As String = System.IO.Path.GetFileNameWithoutExtension(File)
                 Ext = System.IO.Path.GetExtension(File).Trim.ToLower
                 If Ext <> sLdfExt And Ext <> sMdfExt Then
-                    LogWrite(LogEventType.lg_INFO, "  Wrong DB file extension: '" & File & "'")
+                    LogWrite(LogEventType.Information, "  Wrong DB file extension: '" & File & "'")
                     Continue For
                 End If
                 ' Only the part before the first underscore carries the id. PCSec42_log.ldf
@@ -791,7 +791,7 @@ Label1:
             If Not SameUserId Then
                 Dim sAns As DialogResult = MsgBox("Do you import database with another UserId = " & SelUser.UserId.ToString() & "?", MsgBoxStyle.YesNo, "RALVAVAN import wizard")
                 If sAns <> DialogResult.Yes Then
-                    LogWrite(LogEventType.lg_INFO, "RALVAVAN database UserId(" & iUserId.ToString() & ") not equal UserId(" & SelUser.UserId.ToString() & ") - user cancel import")
+                    LogWrite(LogEventType.Information, "RALVAVAN database UserId(" & iUserId.ToString() & ") not equal UserId(" & SelUser.UserId.ToString() & ") - user cancel import")
                     Me.TextBox2.Focus()
                     e.Page = Me.wpBrowse
                     Return
@@ -827,12 +827,12 @@ Label1:
             Dim DbCommand = New SqlCommand(SelDbase.DetachScript, DbConn)
             Try
                 DbCommand.ExecuteNonQuery()
-                LogWrite(LogEventType.lg_INFO, "  Database " & SelDbase.Database & " detached")
+                LogWrite(LogEventType.Information, "  Database " & SelDbase.Database & " detached")
                 SelDbase.IsDetached = True
             Catch ex As Exception
                 DbConn.Close()
                 ErrorMessage("wpBrowse_CloseFromNext", "Can't detach database " & SelDbase.Database)
-                LogWrite(LogEventType.lg_ERROR, "wpBrowse_CloseFromNext: " & ex.Message)
+                LogWrite(LogEventType.Error, "wpBrowse_CloseFromNext: " & ex.Message)
                 Me.TextBox2.Focus()
                 e.Page = Me.wpBrowse
                 Return
@@ -863,11 +863,11 @@ Label1:
                     If IO.File.Exists(sfile) Then
                         Try
                             IO.File.Delete(sfile)
-                            LogWrite(LogEventType.lg_INFO, "  File '" & sfile & "' deleted")
+                            LogWrite(LogEventType.Information, "  File '" & sfile & "' deleted")
                         Catch ex As Exception
                             bError = True
                             ErrorMessage("wpBrowse_CloseFromNext", "Can't delete database file " & sfile)
-                            LogWrite(LogEventType.lg_ERROR, "wpBrowse_CloseFromNext: " & ex.Message)
+                            LogWrite(LogEventType.Error, "wpBrowse_CloseFromNext: " & ex.Message)
                             ' By this point the database is detached and earlier files may
                             ' already be replaced. This jump leads to a return with the
                             ' database still detached.
@@ -876,11 +876,11 @@ Label1:
                     End If
                     Try
                         IO.File.Copy(sFilename, sfile)
-                        LogWrite(LogEventType.lg_INFO, "  Backup file '" & sFilename & "' restored as '" & sfile & "'")
+                        LogWrite(LogEventType.Information, "  Backup file '" & sFilename & "' restored as '" & sfile & "'")
                     Catch ex As Exception
                         bError = True
                         ErrorMessage("wpBrowse_CloseFromNext", "Can't copy database file " & sfile)
-                        LogWrite(LogEventType.lg_ERROR, "wpBrowse_CloseFromNext: " & ex.Message)
+                        LogWrite(LogEventType.Error, "wpBrowse_CloseFromNext: " & ex.Message)
                         GoTo Label1
                     End Try
                     DbHdr = DbHdr + String.Format("@filename{0}='{1}',", iCnt, sfile)
@@ -912,16 +912,16 @@ Label1:
                 e.Page = Me.wpBrowse
                 Return
             End Try
-            LogWrite(LogEventType.lg_INFO, "  Database " & SelDbase.Database & " attached")
+            LogWrite(LogEventType.Information, "  Database " & SelDbase.Database & " attached")
             Me.TextBox3.Text = "Successfully imported database " & SelDbase.Database
             ' When the id was changed, the finish page and the log both record the old and new
             ' id.
             If Not SameUserId Then
                 Me.TextBox3.Text &= vbCrLf
                 Me.TextBox3.Text &= String.Format("Imported database id {0} changed to {1}", iUserId, SelUser.UserId)
-                LogWrite(LogEventType.lg_INFO, String.Format("  Imported database id {0} changed to {1}", iUserId, SelUser.UserId))
+                LogWrite(LogEventType.Information, String.Format("  Imported database id {0} changed to {1}", iUserId, SelUser.UserId))
             End If
-            LogWrite(LogEventType.lg_INFO, "Successfully imported database " & SelDbase.Database)
+            LogWrite(LogEventType.Information, "Successfully imported database " & SelDbase.Database)
         Catch ex As Exception
             ErrorMessage("wpBrowse_CloseFromNext", ex.Message)
             Me.TextBox2.Focus()

@@ -23,7 +23,7 @@ Module Main
             FormMain.sBackupRoot = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
             Utilities.SetBackupPath(FormMain.sBackupRoot)
         End If
-        If Not Utilities.BuildSpecialFolder(FormMain.sBackupRoot, Utilities.FolderType.Logs) Then
+        If Not Utilities.BuildSpecialFolder(FormMain.sBackupRoot, Utilities.FolderType.Log) Then
             FormMain.ErrorMessage("Main", "Couldn't create log folder")
             Exit Sub
         End If

@@ -95,7 +95,7 @@ Public Class FormMain
             End If
 
         Catch ex As Exception
-            Utilities.LogWrite(Utilities.LogEventType.ERR, ex.Message)
+            Utilities.LogWrite(Utilities.LogEventType.Error, ex.Message)
         Finally
             Me.Cursor = Cursors.Default
             ' Runs after an error too, so the hidden form still closes.
