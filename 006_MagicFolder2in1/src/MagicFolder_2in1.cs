@@ -61,7 +61,7 @@ namespace MagicFolder_2in1
         private MagicFolder_VistaDB mgFolder_VistaDB;
 
 		/// <summary>
-		/// For sqlTypes.notSet both back ends stay null, so afterwards the void methods do nothing,
+		/// For sqlTypes.none both back ends stay null, so afterwards the void methods do nothing,
 		/// the Boolean methods return false and the searches return null.
 		/// </summary>
 		public MagicFolder_2in1(sqlTypes sqltype_, string accountName_)
@@ -77,7 +77,7 @@ namespace MagicFolder_2in1
                 System.Windows.Forms.MessageBox.Show("Cannot retrieve connection string for database engine: " + Names.sqlTypesToString(sqltype) + ", account: " + accountName);
             }
 
-            if (sqltype == sqlTypes.sqlServerExpress || sqltype == sqlTypes.sqlServer)
+            if (sqltype == sqlTypes.sql2005 || sqltype == sqlTypes.sql2000)
             {
                 mgFolder = new MagicFolder(strConnection);
             }
@@ -344,19 +344,19 @@ namespace MagicFolder_2in1
         }
 
 		/// <summary>
-		/// Returns "" when the engine is notSet or no database name is found for the account.
+		/// Returns "" when the engine is none or no database name is found for the account.
 		/// Otherwise the name comes from the account's UserID.
 		/// </summary>
 		public string getConnectionString()
 		{
-			if (sqltype==sqlTypes.notSet)
+			if (sqltype==sqlTypes.none)
 			{
 				return "";
 			}
 
 			string strDatabaseName = "";
 
-            if (sqltype == sqlTypes.sqlServerExpress || sqltype == sqlTypes.sqlServer)
+            if (sqltype == sqlTypes.sql2005 || sqltype == sqlTypes.sql2000)
             {
                 strDatabaseName = getDatabaseName_SQL(sqltype, accountName);
             }
@@ -365,7 +365,7 @@ namespace MagicFolder_2in1
                 strDatabaseName = getDatabaseName_VistaDB(sqltype, accountName);
             }
 
-			if (strDatabaseName != "" && sqltype != sqlTypes.notSet)
+			if (strDatabaseName != "" && sqltype != sqlTypes.none)
             {
 				return ConnectionString.getSring(sqltype, strDatabaseName);
 			}
@@ -390,13 +390,13 @@ namespace MagicFolder_2in1
 			{
                 sqlTypes sqltype = Names.stringToSqlTypes(engineType);
                 
-                if (sqltype == sqlTypes.notSet)
+                if (sqltype == sqlTypes.none)
                 {
                     System.Windows.Forms.MessageBox.Show("Database engine type '" + engineType + "' does not exist.");
                     return null;
                 }
 
-                if (sqltype == sqlTypes.sqlServerExpress || sqltype == sqlTypes.sqlServer)
+                if (sqltype == sqlTypes.sql2005 || sqltype == sqlTypes.sql2000)
                 {
                     return MagicFolder.getAccountList(sqltype);
                 }

@@ -10,7 +10,7 @@ namespace MagicFolderCreator
 {
     public class UploadToRalvavan
     {
-        public enum ERROR {Account_NotExist=1, Interrupt_ByUser=2};
+        public enum ERROR {Account_NotExist=1, Interrupt_ByUser=2, ACCOUNT_DOES_NOT_EXIT=Account_NotExist, CANNOT_CONNECT_SERVER=3};
 
         public delegate void MagicFolderUploadingEventDelegate(int folderCounts_,int fileCounts_, string folderPath);
         public delegate void MagicFolderUploadingErrorEventDelegate(ERROR error);
@@ -69,7 +69,7 @@ namespace MagicFolderCreator
             // completion event.
             if (serverType != null && accountName != null && serverType != "" && accountName != ""){
                 sqlTypes engine = Names.stringToSqlTypes(serverType);
-                if (engine == sqlTypes.UNDEFINED) {
+                if (engine == sqlTypes.none) {
                     MessageBox.Show("Database engine type '" + serverType + "' does not exist. Please select a different database engine.");
                     return;
                 }
@@ -113,8 +113,8 @@ namespace MagicFolderCreator
                                 foreach (XmlNode file in fileList)
                                 {
                                     // File entries are taken as relative to the folder path and
-                                    // joined with a backslash.
-                                    path = folderPath + "\\" + file.InnerText;
+                                    // joined with the directory separator.
+                                    path = folderPath + Path.DirectorySeparatorChar + file.InnerText;
                                     mgfolder.AddUri(path);
                                     fileCounts++;
                                     magicFolderUploadingEvent(folderCounts, fileCounts, folderPath);

@@ -749,10 +749,10 @@ namespace MagicFolderCreator
                             }
 
                             // continue is reached only when the scalar comes back null. The
-                            // transaction opened for this URI is then not committed or rolled back
-                            // here.
+                            // transaction opened for this URI is then rolled back first.
                             if (lID == null)
                             {
+                                tr.Rollback();
                                 continue;
                             }
 
@@ -776,6 +776,7 @@ namespace MagicFolderCreator
 
                             if (lID == null)
                             {
+                                tr.Rollback();
                                 continue;
                             }
 
@@ -1013,6 +1014,7 @@ namespace MagicFolderCreator
 
                             if (lID == null)
                             {
+                                tr.Rollback();
                                 continue;
                             }
 
@@ -1036,6 +1038,7 @@ namespace MagicFolderCreator
 
                             if (lID == null)
                             {
+                                tr.Rollback();
                                 continue;
                             }
 
@@ -1468,17 +1471,17 @@ namespace MagicFolderCreator
                             {
                                 string newPath = mfUri.Path;
                                 string updatePath = mfUri.OldPath;
-                                // Both paths get a trailing backslash, so "C:\Docs" cannot
+                                // Both paths get a trailing directory separator, so "C:\Docs" cannot
                                 // prefix-match "C:\Docs2". The split below can also cut exactly
                                 // after the separator.
-                                if (updatePath.EndsWith("\\") == false)
+                                if (updatePath.EndsWith(Path.DirectorySeparatorChar.ToString()) == false)
                                 {
-                                    updatePath += "\\";
+                                    updatePath += Path.DirectorySeparatorChar.ToString();
                                 }
 
-                                if (newPath.EndsWith("\\") == false)
+                                if (newPath.EndsWith(Path.DirectorySeparatorChar.ToString()) == false)
                                 {
-                                    newPath += "\\";
+                                    newPath += Path.DirectorySeparatorChar.ToString();
                                 }
 
                                 ArrayList localIDList = new ArrayList();
@@ -1553,7 +1556,7 @@ namespace MagicFolderCreator
                                         if (exactMatch == true)
                                         {
                                             // find the point where the update url exists in the path
-                                            if (Path.GetDirectoryName(path).ToLower() + "\\" == updatePath.ToLower())
+                                            if (Path.GetDirectoryName(path).ToLower() + Path.DirectorySeparatorChar.ToString() == updatePath.ToLower())
                                             {
                                                 newUrl = newPath + Path.GetFileName(path);
                                             }
@@ -1771,10 +1774,60 @@ namespace MagicFolderCreator
         }
 
         /// <summary>
-        /// Always returns null.
+        /// Returns every stored file whose path starts with the folder path s, newest LastAccess
+        /// first. Returns null for an empty or unrooted path, a missing connection string or an
+        /// error.
         /// </summary>
         public ArrayList SearchFilesWithinAFolder(string s)
         {
+            bool ret = true;
+            ArrayList pathArray = new ArrayList();
+            if ((s == null) || (s == "") || (Path.IsPathRooted(s) == false))
+            {
+                return null;
+            }
+
+            if (MagicFolder.connectionString == "" || MagicFolder.connectionString == null)
+            {
+                return null;
+            }
+
+            using (SqlConnection cnn = new SqlConnection(MagicFolder.connectionString))
+            {
+                try
+                {
+                    cnn.Open();
+                    SqlCommand cmd = cnn.CreateCommand();
+                    cmd.CommandText = "SELECT Path, Description, LastAccess FROM FileTable WHERE Path LIKE @pPath ORDER BY lastaccess DESC";
+                    cmd.Parameters.Add("@pPath", SqlDbType.NVarChar, 1000).Value = s + "%";
+                    using (SqlDataReader dr = cmd.ExecuteReader())
+                    {
+                        MagicFileType mft = new MagicFileType();
+                        while (dr.Read())
+                        {
+                            mft.Path = dr["Path"].ToString();
+                            mft.Time = dr["LastAccess"].ToString();
+                            mft.Description = dr["Description"].ToString();
+                            mft.Type = "file";
+                            pathArray.Add(mft);
+                        }
+                    }
+
+                    cmd.Dispose();
+                }
+
+                catch (Exception DBExc)
+                {
+                    ret = false;
+                    MessageBox.Show(DBExc.Message + "Failed to load files to Magic Folder.");
+                }
+            }
+
+            if (ret == true)
+            {
+                return pathArray;
+            }
+
             return null;
         }
 
@@ -1897,7 +1950,7 @@ namespace MagicFolderCreator
                                 mft.Path = dr["Path"].ToString();
                                 mft.Time = dr["LastAccess"].ToString();
                                 mft.Description = dr["Description"].ToString();
-                                mft.Type = "folder";
+                                mft.Type = "file";
                                 pathArray.Add(mft);
                             }
                         }
@@ -2542,7 +2595,7 @@ namespace MagicFolderCreator
 
                         if (cmd != null)
                         {
-                            cnn.Dispose();
+                            cmd.Dispose();
                         }
                     }
                 }

@@ -1,7 +1,12 @@
 using System.IO;
 using System;
 
+// 008 (assembly MagicFolderCreator) compiles this file too, with SQLCLIENT defined.
+#if SQLCLIENT
+namespace MagicFolderCreator
+#else
 namespace MagicFolderCreator_VistaDB
+#endif
 {
 	/// <summary>
 	/// Class that wrap a log objet

@@ -1,7 +1,12 @@
 using System;
 using System.IO;
 
+// 008 (assembly MagicFolderCreator) compiles this file too, with SQLCLIENT defined.
+#if SQLCLIENT
+namespace MagicFolderCreator
+#else
 namespace MagicFolderCreator_VistaDB
+#endif
 {
 	/// <summary>
 	/// Represent a magic folder URI

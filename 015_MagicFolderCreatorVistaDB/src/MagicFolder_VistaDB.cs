@@ -968,14 +968,14 @@ namespace MagicFolderCreator_VistaDB
 							{
 								//add the slashes if not at the end
 								string oldpath = aUri.OldPath ;
-								if (!oldpath.EndsWith("\\")) 
+								if (!oldpath.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString())) 
 								{
-									oldpath = oldpath + "\\" ;
+									oldpath = oldpath + System.IO.Path.DirectorySeparatorChar.ToString() ;
 								}
 								string newpath = aUri.Path ;
-								if (!newpath.EndsWith("\\")) 
+								if (!newpath.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString())) 
 								{
-									newpath = newpath + "\\" ;
+									newpath = newpath + System.IO.Path.DirectorySeparatorChar.ToString() ;
 								}
 
 								//get the files in this folder
@@ -983,7 +983,7 @@ namespace MagicFolderCreator_VistaDB
 
 
 								string x = sbGetFilesInFolder.ToString() ;
-								// The LIKE uses the old path without the added backslash, so
+								// The LIKE uses the old path without the added separator, so
 								// sibling folders sharing the prefix are fetched too. The checks
 								// below skip those files.
 								sqlCmd.Parameters["@pOldPath"].Value = aUri.OldPath + "%" ;
@@ -1050,7 +1050,7 @@ namespace MagicFolderCreator_VistaDB
 											string str_name = System.IO.Path.GetDirectoryName(path) ;
 											//use the full path
 											
-											if (str_name.ToLower() + "\\" == oldpath.ToLower()) 
+											if (str_name.ToLower() + System.IO.Path.DirectorySeparatorChar.ToString() == oldpath.ToLower()) 
 											{
 												path1 = newpath + System.IO.Path.GetFileName(path) ; 
 												if (DBConnection.dbLog != null) 
@@ -1980,7 +1980,7 @@ namespace MagicFolderCreator_VistaDB
 					if (connection != null) 
 					{
 						if (connection.State != ConnectionState.Closed) { connection.Close(); }
-						if (cmd != null) { connection.Dispose() ; }
+						if (cmd != null) { cmd.Dispose() ; }
 					}
 				}
 			}
