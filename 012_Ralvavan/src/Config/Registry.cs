@@ -155,7 +155,7 @@ namespace Ralvavan.Config
                     break;
                 case Ralvavan.SQL.sqlTypes.sql2005:
                     Registry2.SetValue(@"Software\Ralvavan\PCSecretary\sql2005", "ServerLocation", value);
-                    return;
+                    break;
                 case Ralvavan.SQL.sqlTypes.vistaDB:
                     Registry2.SetValue(@"Software\Ralvavan\PCSecretary\vistadb", "ServerLocation", value);
                     break;

@@ -12,5 +12,15 @@ namespace Ralvavan.Config.Properties {
                 return defaultInstance;
             }
         }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.SpecialSettingAttribute(global::System.Configuration.SpecialSetting.WebServiceUrl)]
+        [global::System.Configuration.DefaultSettingValueAttribute("http://localhost:10123/Service.asmx")]
+        public string Ralvavan_WebServices_Service {
+            get {
+                return ((string)(this["Ralvavan_WebServices_Service"]));
+            }
+        }
     }
 }
