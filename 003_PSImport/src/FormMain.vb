@@ -631,6 +631,12 @@ Label1:
                 Exit For
             End If
         Next i
+        If RalvavanUserChoice = -1 Then
+            ErrorMessage("wpEnum_CloseFromNext", "Select a user account")
+            Me.ListView1.Focus()
+            e.Page = Me.wpEnum
+            Return
+        End If
         If bBackupRequires Then
             sBackupFolder = Me.TextBox4.Text.Trim
             ' An empty backup folder is accepted here, and DbBackup replaces it with the
@@ -901,9 +907,9 @@ Label1:
             End If
             'Attaching database
             Try
-                ' The attach runs the database's own AttachScript against the files now in the
+                ' The attach runs DbHdr, built above from the files just copied into the
                 ' database folder.
-                Dim bCuco As New SqlCommand(SelDbase.AttachScript, DbConn)
+                Dim bCuco As New SqlCommand(DbHdr, DbConn)
                 bCuco.ExecuteNonQuery()
             Catch ex As Exception
                 DbConn.Close()

@@ -18,7 +18,7 @@ Namespace My
         End Property
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
-         Global.System.Runtime.CompilerServices.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),  _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("http://localhost:10123/Service.asmx")>  _
         Public ReadOnly Property PSImport_enumDb_Service() As String
@@ -29,7 +29,7 @@ Namespace My
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Runtime.CompilerServices.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
          Global.System.Configuration.DefaultSettingValueAttribute("Data Source=(local);Initial Catalog=PCSecretary;Integrated Security=True")>  _
         Public ReadOnly Property PCSecretaryConnectionString() As String
             Get
