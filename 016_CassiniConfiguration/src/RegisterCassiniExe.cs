@@ -105,6 +105,7 @@ namespace CassiniConfiguration
                 System.Threading.Thread.Sleep(15000);
 
                 CassiniRegister.register_all();
+                registry_opened = true;
             }
             
         }

@@ -28,9 +28,8 @@ namespace CassiniConfiguration
 
 
         /// <summary>
-        /// metabase is static, so every new instance reloads the shared copy. findApplication and
-        /// the DotNet_Framework_version setter need one instance created first, or metabase is
-        /// null.
+        /// metabase is static, so every new instance reloads the shared copy. findApplication
+        /// reloads it the same way, since nothing creates an instance.
         /// </summary>
         public CassiniRegister()
         {
@@ -128,6 +127,7 @@ namespace CassiniConfiguration
                 // This overwrites the shared _app, which ApplicationName, App_isRunning and
                 // DotNet_Framework_version then act on. It returns null if the GUID is not in the
                 // metabase.
+                metabase = Metabase.Load();
                 _app = metabase.FindApplication(_guid_sql2000);
                 if (_app != null)
                     return _app;
@@ -406,13 +406,13 @@ true));
         /// </summary>
         public static void register_all()
         {
-            // Five passes per site. If Web.config is absent, every pass does nothing.
+            // Five passes per site. If web.config is absent, every pass does nothing.
             for (int i = 0; i < 5; i++)
             {
                 try
                 { 
                     //register webservices
-                    if (File.Exists(ralvavan_webServices + @"\Web.config"))
+                    if (File.Exists(ralvavan_webServices + @"\web.config"))
                     {
                       
                         flashmessage.Show("Check RALVAVAN Web Services...", 3000, 90.0f);
@@ -632,7 +632,7 @@ true));
             try
             {
                 //check registration of ralvavan webservices
-                if (File.Exists(ralvavan_webServices + @"\Web.config"))
+                if (File.Exists(ralvavan_webServices + @"\web.config"))
                 {
                     if (ultiDevCassini_WebServices.GetApplicationUrl(_guid_webServices) == null)
                     {
@@ -853,7 +853,7 @@ true));
 
 
         /// <summary>
-        /// This is assigned only by the constructor.
+        /// This is assigned by the constructor and by findApplication.
         /// </summary>
         static Metabase metabase;
         static ApplicationEntry _app = null;
