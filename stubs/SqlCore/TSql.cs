@@ -268,9 +268,9 @@ namespace SqlCore
                     break;
                 case "DROP":
                     if (t.Count > 2 && t[1].Is("INDEX")) { var nm = t.Count > 4 && t[3].P(".") ? t[4] : t[2]; Exec("DROP INDEX \"" + nm.Text + "\"", null); return; }
-                    if (t.Count > 1 && (t[1].Is("TABLE") || t[1].Is("VIEW") || t[1].Is("TRIGGER"))) { NonQuery(t); return; }
+                    if (t.Count > 1 && (t[1].Is("TABLE") || t[1].Is("VIEW") || t[1].Is("TRIGGER"))) { Exec(Emit(t), t); return; }
                     break;
-                case "ALTER": NonQuery(t); return;
+                case "ALTER": Exec(Emit(t), t); return;
             }
             if (OtherStatement == null) throw new TSqlException("Statement not supported: " + Emit(t));
             var more = OtherStatement(string.Join(" ", t.Select(Plain)));
