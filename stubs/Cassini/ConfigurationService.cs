@@ -2,8 +2,8 @@
 // localhost:7756, namespace http://UltiDev.com/CassiniConfiguration/): GetApplicationUrl(Guid) gives
 // http://localhost:<port>/ of a registered application (nothing when it is not registered) and
 // GetApplicationPort(Guid) its port (0 when not registered), both read from the metabase file on
-// every call. A POST to /restart stands in for a restart of the service: the listener closes, is
-// down for a few seconds, and opens again.
+// every call. A POST to /restart stands in for a restart of the service: for a few seconds after it
+// every call is answered 503 Service Unavailable.
 // Start: mono Cassini.exe              serves on localhost:7756
 //        mono Cassini.exe restart      restarts the running service (RestartCassiniService.bat runs this;
 //                                      when none answers, this process becomes the service)
@@ -12,7 +12,6 @@ using System.IO;
 using System.Net;
 using System.Security;
 using System.Text;
-using System.Threading;
 using System.Xml;
 
 namespace UltiDev.Cassini.Configuration
@@ -21,7 +20,8 @@ namespace UltiDev.Cassini.Configuration
     {
         const string Ns = "http://UltiDev.com/CassiniConfiguration/";
         const string Prefix = "http://localhost:7756/";
-        const int RestartMilliseconds = 4000;
+        const int RestartMilliseconds = 6000;
+        static DateTime restartedAt = DateTime.MinValue;
 
         public static int Main(string[] args)
         {
@@ -39,31 +39,32 @@ namespace UltiDev.Cassini.Configuration
                 catch (WebException) { Console.WriteLine("Cassini: no service answered, starting it"); }
             }
             Console.WriteLine("Cassini: CassiniConfigurationService.asmx on " + Prefix + ", metabase " + Metabase.FileName);
+            HttpListener listener = new HttpListener();
+            listener.Prefixes.Add(Prefix);
+            listener.Prefixes.Add("http://127.0.0.1:7756/");
+            listener.Start();
             while (true)
             {
-                HttpListener listener = new HttpListener();
-                listener.Prefixes.Add(Prefix);
-                listener.Prefixes.Add("http://127.0.0.1:7756/");
-                listener.Start();
-                bool restart = false;
-                while (!restart)
-                {
-                    HttpListenerContext ctx = listener.GetContext();
-                    try { restart = Answer(ctx); }
-                    catch (Exception e) { Console.Error.WriteLine("Cassini: " + e.Message); }
-                    finally { ctx.Response.Close(); }
-                }
-                listener.Close();
-                Console.WriteLine("Cassini: restarting");
-                Thread.Sleep(RestartMilliseconds);
+                HttpListenerContext ctx = listener.GetContext();
+                try { Answer(ctx); }
+                catch (Exception e) { Console.Error.WriteLine("Cassini: " + e.Message); }
+                finally { ctx.Response.Close(); }
             }
         }
 
-        /// <summary>Answers one request; true when it asked for a restart.</summary>
-        static bool Answer(HttpListenerContext ctx)
+        static void Answer(HttpListenerContext ctx)
         {
             if (ctx.Request.HttpMethod == "POST" && ctx.Request.Url.AbsolutePath == "/restart")
-                return true;
+            {
+                Console.WriteLine("Cassini: restarting");
+                restartedAt = DateTime.Now;
+                return;
+            }
+            if ((DateTime.Now - restartedAt).TotalMilliseconds < RestartMilliseconds)
+            {
+                ctx.Response.StatusCode = 503;
+                return;
+            }
             string operation = null, result = null, fault = null;
             try
             {
@@ -100,7 +101,6 @@ namespace UltiDev.Cassini.Configuration
             ctx.Response.ContentType = "text/xml; charset=utf-8";
             ctx.Response.ContentLength64 = bytes.Length;
             ctx.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            return false;
         }
     }
 }

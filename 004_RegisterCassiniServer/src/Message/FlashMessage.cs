@@ -12,7 +12,6 @@ namespace RALVAVAN.Message
     {
         public ProgressBar progressBar1;
         private Label label1;
-        private Timer timer1;
 
         public FlashMessage()
         {
@@ -31,25 +30,21 @@ namespace RALVAVAN.Message
             progressBar1.Dock = DockStyle.Bottom;
             progressBar1.Height = 14;
             progressBar1.Visible = false;
-            // The callers may run no message loop, so a bar that comes up is painted at once.
-            progressBar1.VisibleChanged += delegate { Refresh(); };
+            // The callers may run no message loop, so each new value is painted at once.
+            progressBar1.Invalidated += delegate { Application.DoEvents(); };
             Controls.Add(label1);
             Controls.Add(progressBar1);
-            timer1 = new Timer();
-            timer1.Tick += delegate { timer1.Stop(); Hide(); };
         }
 
         /// <summary>
-        /// Shows text for duration milliseconds (counted while messages are dispatched) at opacity
-        /// percent. The window is painted before this returns, since the caller may run no message loop.
+        /// Shows text at opacity percent until the next text or until hidden; duration is the time
+        /// the caller gives it to be read. The window is painted before this returns, since the caller
+        /// may run no message loop.
         /// </summary>
         public void Show(string text, int duration, float opacity)
         {
             label1.Text = text;
             Opacity = opacity / 100;
-            timer1.Stop();
-            timer1.Interval = duration;
-            timer1.Start();
             Show();
             Refresh();
             Application.DoEvents();
