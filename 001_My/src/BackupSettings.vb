@@ -26,6 +26,9 @@ Public Class BackupSettings
     ''' </summary>
     Public sBackupTime As String = "00:00:00"
     Public sDayTokens() As String = {"Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday"}
+    ''' <summary>
+    ''' The result of the current run; not kept in the file.
+    ''' </summary>
     Public bBackupSuccess As Boolean = False
     Public dBackupDate As Date = Date.MinValue
 
@@ -55,7 +58,6 @@ Public Class BackupSettings
                     Case "ProgramPath" : sProgramPath = sValue
                     Case "BackupDays" : sBackupDays = sValue
                     Case "BackupTime" : sBackupTime = sValue
-                    Case "BackupSuccess" : bBackupSuccess = (sValue = "True")
                     Case "BackupDate" : dBackupDate = Date.ParseExact(sValue, sDateFormat, CultureInfo.InvariantCulture)
                 End Select
             Next
@@ -85,7 +87,6 @@ Public Class BackupSettings
                 WriteValue(w, "ProgramPath", sProgramPath)
                 WriteValue(w, "BackupDays", sBackupDays)
                 WriteValue(w, "BackupTime", sBackupTime)
-                WriteValue(w, "BackupSuccess", bBackupSuccess.ToString)
                 WriteValue(w, "BackupDate", dBackupDate.ToString(sDateFormat, CultureInfo.InvariantCulture))
                 w.WriteEndElement()
                 w.WriteEndElement()

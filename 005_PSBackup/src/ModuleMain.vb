@@ -403,8 +403,8 @@ CONTINUE_HERE:
             ' Swaps the main file name inside the connection string for the user's file, so UserID
             ' 42 gives "pcsec42.vdb3". Open then Close only checks the file can be opened. A
             ' failure is logged and that user is skipped.
-            conn.ConnectionString = m_Settings.sVistaServer.Replace(Path.GetFileName(sFile), prefix & suserrec.UserId.ToString & ".vdb3")
             Try
+            conn.ConnectionString = m_Settings.sVistaServer.Replace(Path.GetFileName(sFile), prefix & suserrec.UserId.ToString & ".vdb3")
                 conn.Open()
                 conn.Close()
                 db = New DBase
@@ -480,6 +480,7 @@ CONTINUE_HERE:
                     File.Copy(sFileSrc, fname)
                     Call LogWrite2(Utilities.LogEventType.Information, "  BackupVista: File " & Path.GetFileName(fname) & " successfully copied")
                     dc.IsBackuped = True
+                    db.IsBackuped = True
                 Catch ex As Exception
                     Call LogWrite2(Utilities.LogEventType.Error, "  BackupVista: Copy: " & ex.Message)
                     Continue For
@@ -592,8 +593,7 @@ CONTINUE_HERE:
         End If
 
         settings = New BackupSettings
-        ' Starts True. Each engine's result can only keep it True or set it True (see the IIf
-        ' below).
+        ' Starts True. An engine that fails or leaves a database without a copy sets it False.
         settings.bBackupSuccess = True
 
         AddHandler settings.LErrorEvent, AddressOf LErrorEvent
@@ -697,6 +697,14 @@ CONTINUE_HERE:
 
         If lstSQL.Count > 0 Then
             If bInstall Then
+                ' The engines found through the service become the configured servers.
+                For Each iengine In lstSQL
+                    Select Case iengine.GetDescription.ToLower
+                        Case "sql2000" : settings.sSQLServer = iengine.GetConnection
+                        Case "sql2005" : settings.sSQL2005Server = iengine.GetConnection
+                        Case "vistadb" : settings.sVistaServer = iengine.GetConnection
+                    End Select
+                Next
                 settings.dBackupDate = Now
                 ' On install the last backup date is stored as seven days before now.
                 settings.dBackupDate = settings.dBackupDate.AddDays(-7)
@@ -722,19 +730,21 @@ CONTINUE_HERE:
                             ret = Backup(szEng, settings)
                     End Select
                     If ret = RetCode.RET_SUCCESS Or ret = RetCode.RET_NO_DB_FOUND Then
-                        Dim ndb As Integer, db As DBase
+                        Dim ndb As Integer = 0, db As DBase
                         If ralvavandb.Count = 0 Then
-                            settings.bBackupSuccess = True
+                            ' No database on this engine leaves the result of the engines before.
                         Else
                             For Each db In ralvavandb
                                 If db.IsBackuped = True Then
                                     ndb = ndb + 1
                                 End If
                             Next
-                            ' Stays True if already True. Otherwise it becomes True only when
-                            ' every database in the list has IsBackuped set.
-                            settings.bBackupSuccess = IIf(settings.bBackupSuccess, True, IIf(ndb = ralvavandb.Count, True, False))
+                            ' Stays True only when it is True and every database in the list has
+                            ' IsBackuped set.
+                            settings.bBackupSuccess = IIf(settings.bBackupSuccess, IIf(ndb = ralvavandb.Count, True, False), False)
                         End If
+                    Else
+                        settings.bBackupSuccess = False
                     End If
                 Next
             End If
