@@ -404,7 +404,7 @@ CONTINUE_HERE:
             ' 42 gives "pcsec42.vdb3". Open then Close only checks the file can be opened. A
             ' failure is logged and that user is skipped.
             Try
-            conn.ConnectionString = m_Settings.sVistaServer.Replace(Path.GetFileName(sFile), prefix & suserrec.UserId.ToString & ".vdb3")
+                conn.ConnectionString = m_Settings.sVistaServer.Replace(Path.GetFileName(sFile), prefix & suserrec.UserId.ToString & ".vdb3")
                 conn.Open()
                 conn.Close()
                 db = New DBase
