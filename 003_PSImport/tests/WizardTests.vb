@@ -26,20 +26,14 @@ Public Class WizardTests
         Directory.CreateDirectory(tmp)
         logFile = Path.Combine(tmp, "psimport.log")
         Utilities.LogPath(logFile)
-        ' The engines as Main takes them from the service.
-        FormMain.lstSQL = New List(Of IDbEngine)
+        ' The sql2005 engine as Main takes it from the service.
+        Dim engine As DataRow
         Using ds As DataSet = New enumDb.Service().ElveTia()
-            For Each dr As DataRow In ds.Tables(0).Rows
-                If dr("Engine").ToString() <> "sql2005" Then Continue For
-                Dim q As New MSSQLEngine
-                q.SetDescription(dr("Engine").ToString())
-                q.SetDbPicture(dr("Prefix").ToString())
-                q.SetConnection(dr("Connection").ToString())
-                FormMain.lstSQL.Add(q)
-                conn = New SqlConnectionStringBuilder(dr("Connection").ToString()) With {.InitialCatalog = "master", .Pooling = False}.ConnectionString
-            Next
+            engine = ds.Tables(0).Select("Engine = 'sql2005'")(0)
         End Using
-        ' The PCSecretary database as the README makes it, when the server has none yet.
+        conn = New SqlConnectionStringBuilder(engine("Connection").ToString()) With {.InitialCatalog = "master", .Pooling = False}.ConnectionString
+        ' The PCSecretary database as the README makes it, when the server has none yet (before the
+        ' engine connects to it: the client's pool holds on to a failed login).
         If Not Exec("master", "exec sp_databases").Rows.Cast(Of DataRow)().Any(Function(r) r(0).ToString().ToLower() = "pcsecretary") Then
             Exec("master", "CREATE DATABASE PCSecretary")
             Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
@@ -50,6 +44,11 @@ Public Class WizardTests
                 If batch.Trim() <> "" Then Exec("PCSecretary", batch)
             Next
         End If
+        Dim q As New MSSQLEngine
+        q.SetDescription(engine("Engine").ToString())
+        q.SetDbPicture(engine("Prefix").ToString())
+        q.SetConnection(engine("Connection").ToString())
+        FormMain.lstSQL = New List(Of IDbEngine) From {q}
         Assert.True(FormMain.lstSQL(0).SetPassword(Utilities.MD5Hash2(Password), "the hint"))
         Exec("PCSecretary", "INSERT INTO UserTable (UserID, Email, FirstName, LastName) VALUES (@id, @mail, 'Ann', 'Import')", idA, "a" & idA & "@test.example")
         NewAccountDatabase(idA)
