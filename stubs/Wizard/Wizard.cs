@@ -76,7 +76,7 @@ namespace Gui.Wizard
 
         public PageCollection Pages { get; private set; }
 
-        public WizardPage Page { get { return current >= 0 ? Pages[current] : null; } }
+        private WizardPage Page { get { return current >= 0 ? Pages[current] : null; } }
 
         protected override void OnControlAdded(ControlEventArgs e)
         {
@@ -100,7 +100,7 @@ namespace Gui.Wizard
             btnCancel.Enabled = !page.IsFinishPage;
         }
 
-        public void Next()
+        private void Next()
         {
             WizardPage page = Page;
             if (page == null) return;
@@ -114,7 +114,7 @@ namespace Gui.Wizard
             if (e.Page != null && e.Page != page) ActivatePage(Pages.IndexOf(e.Page));
         }
 
-        public void Back()
+        private void Back()
         {
             if (current > 0) ActivatePage(current - 1);
         }
