@@ -112,7 +112,7 @@ Public Class FormMain
                 IO.File.Delete(dest)
             Catch ex As Exception
                 RLogWrite(Utilities.LogEventType.Error, "FileCopy: " & dest & " " & ex.Message)
-                Return False
+                Throw
             End Try
         End If
 
@@ -126,7 +126,7 @@ Public Class FormMain
         bCancel = progressDialog.IsAborting
         If bCancel Then
             LogWrite(LogEventType.Information, "User cancel backup: " & Path.GetFileName(source))
-            Return False
+            Return True
         End If
 
         Try
@@ -149,7 +149,7 @@ Public Class FormMain
                 bCancel = progressDialog.IsAborting
                 If bCancel Then
                     LogWrite(LogEventType.Information, "User cancel backup: " & Path.GetFileName(source))
-                    Return False
+                    Return True
                 End If
 
                 Application.DoEvents()
@@ -169,8 +169,9 @@ Public Class FormMain
                 End If
             End While
         Catch ex As Exception
-            ' Copy errors are logged here and not rethrown.
+            ' Copy errors are logged here and thrown on, so DoBackup skips the database.
             RLogWrite(Utilities.LogEventType.Error, "FileCopy: " & ex.Message)
+            Throw
         Finally
             ' Both streams are closed on every exit, including the cancel returns inside the loop.
             If sfs IsNot Nothing Then
@@ -465,7 +466,7 @@ Public Class FormMain
             ' about to be detached.
             Dim comMaster As SqlCommand = New SqlCommand("use master", conn)
             Try
-                nSpidMe = Convert.ToInt16(comspWho.ExecuteScalar())
+                nSpidMe = Convert.ToInt16(comSpidMe.ExecuteScalar())
                 comMaster.ExecuteNonQuery()
             Catch eSpidMe As Exception
                 RLogWrite(LogEventType.Error, "KillSessions: @@SPID: " & eSpidMe.Message)
@@ -594,6 +595,7 @@ Public Class FormMain
                         RLogWrite(LogEventType.Error, "Backup: Connect: " & e.Message)
                         ' Return inside Try still runs Finally, so EndOfWork is called; the
                         ' remaining databases are not processed.
+                        rCode = RetCode.RET_CANT_CONNECT
                         Return
                     End Try
 
@@ -601,6 +603,7 @@ Public Class FormMain
                     If rKill <> RetCode.RET_SUCCESS Then
                         ' Any KillSessions failure stops the whole run before this database is
                         ' detached.
+                        rCode = rKill
                         Return
                     End If
 
@@ -656,7 +659,7 @@ Public Class FormMain
                         bCancel = FileCopy(fileItem.FileName, sfile, iWork) 'dest - backup root
                         If bCancel Then
                             RLogWrite(LogEventType.Information, "User cancel backup")
-                            GoTo SkipFile
+                            GoTo SkipCode
                         End If
                         RLogWrite(LogEventType.Information, "  Backup: File " & Path.GetFileName(sfile) & " successfully copied")
                         fileItem.IsBackuped = True
