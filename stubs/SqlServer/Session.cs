@@ -27,6 +27,9 @@ namespace SqlServer
         static readonly Regex CreateRx = new Regex(@"^\s*create\s+database\s+" + Name + @"\s*;?\s*$", Opt);
         static readonly Regex ArgRx = new Regex(@"(?:@(?<key>\w+)\s*=\s*)?N?'(?<value>(?:[^']|'')*)'", Opt);
 
+        /// <summary>SQLSERVER_TRACE=1 writes every batch to the standard error (errors are always written).</summary>
+        static readonly bool Trace = Environment.GetEnvironmentVariable("SQLSERVER_TRACE") == "1";
+
         readonly Server server;
         readonly TcpClient client;
         TdsStream tds;
@@ -123,6 +126,7 @@ namespace SqlServer
             string[] entry = server.Find(name);
             if (entry == null)
             {
+                Console.Error.WriteLine(Spid + "! login to missing database " + name);
                 w.Message(true, 4060, 11, "Cannot open database \"" + name + "\" requested by the login. The login failed.");
                 w.Message(true, 18456, 14, "Login failed for user '" + Login + "'.");
                 w.Done(TdsWriter.DoneToken, TdsWriter.DoneError, 0, 0);
@@ -304,6 +308,8 @@ namespace SqlServer
         /// </summary>
         void Execute(string sql, IDictionary<string, object> parameters, Reply reply)
         {
+            if (Trace) Console.Error.WriteLine(Spid + "> " + sql + (parameters == null ? "" : " -- " + string.Join(", ", parameters.Select(p => p.Key + "=" + p.Value))));
+            string text = sql;
             try
             {
                 Match m;
@@ -322,6 +328,7 @@ namespace SqlServer
             }
             catch (Exception e)
             {
+                Console.Error.WriteLine(Spid + "! " + e.Message + (Trace ? "" : " <- " + text));
                 reply.End(e);
             }
         }
