@@ -16,7 +16,6 @@ using RALVAVAN.ColumnSorter.FileWatch;
 using Ralvavan.SQL;
 using IconHandler;
 using MagicFolder_2in1;
-using Configuration.RALVAVAN_Watcher;
 using System.Runtime.Remoting.Channels;
 using System.Runtime.Remoting.Channels.Tcp;
 using System.Runtime.Remoting;
@@ -207,7 +206,7 @@ namespace ObmeTor
             Clock_MagicFolderUpload.Elapsed += new System.Timers.ElapsedEventHandler(Clock_MagicFolderUpload_Elapsed);
             Clock_MagicFolderUpload.Interval = 2000;
             System.Diagnostics.Process process = System.Diagnostics.Process.GetCurrentProcess();
-            process.PriorityClass = ProcessPriorityClass.RealTime;
+            try { process.PriorityClass = ProcessPriorityClass.RealTime; } catch { } // refused on Linux without root
 
         }
 

@@ -90,6 +90,7 @@ namespace ObmeTor
 
             historyClock.Elapsed += new ElapsedEventHandler(historyClock_Elapsed);
             historyClock.Interval = 30 * 60 * 1000;//30 minutes
+            historyClock.Start();
 
             ObmeTor.AddFileNodesEvent += new AddFileNodes(ObmeTor_addFileNodes);
         }
@@ -231,10 +232,8 @@ namespace ObmeTor
         }
         public void AddToHistoryList(EnrollFiles ef)
         {
-            // Passes the file name in place of the old path, so an entry added through this
-            // overload records the bare name as its old path. It also goes through the file type
-            // filter again.
-            AddToHistoryList(ef.path, Path.GetFileName(ef.path), ef.time, ef.eventType);
+            // It goes through the file type filter again.
+            AddToHistoryList(ef.path, ef.oldPath, ef.time, ef.eventType);
         }
         private bool isWatchFileType(string path)
         {

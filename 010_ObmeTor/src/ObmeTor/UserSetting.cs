@@ -228,7 +228,7 @@ namespace ObmeTor
                 }
             }
             // Sized for every directory, but only checked ones that also have a type entry get a
-            // watcher. The other slots stay null, and callers skip them.
+            // watcher; the empty slots are dropped after the loop, since callers index every slot.
             fileWatcher = new ObmeTor[WatchDirectories_.Count];
             try
             {
@@ -255,6 +255,7 @@ namespace ObmeTor
                         i++;
                     }
                 }
+                fileWatcher = Array.FindAll(fileWatcher, delegate(ObmeTor w) { return w != null; });
             }
             catch
             {
