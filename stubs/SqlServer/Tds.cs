@@ -322,13 +322,16 @@ namespace SqlServer
             for (int i = 0; i < n; i++)
             {
                 Type t = table.Columns[i].DataType;
+                if (t == typeof(object))
+                    t = table.Rows.Cast<DataRow>().Select(row => row[i]).Where(v => v != DBNull.Value).Select(v => v.GetType()).FirstOrDefault() ?? typeof(string);
                 w.Write(0);
                 w.Write((ushort)1);
                 if (t == typeof(byte) || t == typeof(short) || t == typeof(int) || t == typeof(long))
                 {
                     types[i] = 0x26;
                     w.Write(types[i]);
-                    w.Write((byte)(t == typeof(byte) ? 1 : t == typeof(short) ? 2 : t == typeof(int) ? 4 : 8));
+                    scales[i] = (byte)(t == typeof(byte) ? 1 : t == typeof(short) ? 2 : t == typeof(int) ? 4 : 8);
+                    w.Write(scales[i]);
                 }
                 else if (t == typeof(bool)) { types[i] = 0x68; w.Write(types[i]); w.Write((byte)1); }
                 else if (t == typeof(double) || t == typeof(float)) { types[i] = 0x6D; w.Write(types[i]); w.Write((byte)8); }
@@ -356,7 +359,8 @@ namespace SqlServer
                     w.Write((ushort)(plp[i] ? 0xFFFF : 8000));
                     if (!binary) w.Write(Collation);
                 }
-                BVarChar(table.Columns[i].ColumnName);
+                string name = table.Columns[i].ColumnName;
+                BVarChar(name.Length > 128 ? name.Substring(0, 128) : name);
             }
             foreach (DataRow row in table.Rows)
             {
@@ -374,6 +378,7 @@ namespace SqlServer
             return bits[3] < 0 ? -m : m;
         }
 
+        /// <summary>One column value of a ROW; scale is the decimal scale, or the width of an integer column.</summary>
         void Value(byte type, byte scale, bool plp, object v)
         {
             bool isNull = v == null || v == DBNull.Value;
@@ -396,10 +401,11 @@ namespace SqlServer
             switch (type)
             {
                 case 0x26:
-                    if (v is byte) { w.Write((byte)1); w.Write((byte)v); }
-                    else if (v is short) { w.Write((byte)2); w.Write((short)v); }
-                    else if (v is int) { w.Write((byte)4); w.Write((int)v); }
-                    else { w.Write((byte)8); w.Write(Convert.ToInt64(v)); }
+                    w.Write(scale);
+                    if (scale == 1) w.Write(Convert.ToByte(v));
+                    else if (scale == 2) w.Write(Convert.ToInt16(v));
+                    else if (scale == 4) w.Write(Convert.ToInt32(v));
+                    else w.Write(Convert.ToInt64(v));
                     break;
                 case 0x68: w.Write((byte)1); w.Write((byte)(Convert.ToBoolean(v) ? 1 : 0)); break;
                 case 0x6D: w.Write((byte)8); w.Write(Convert.ToDouble(v)); break;
