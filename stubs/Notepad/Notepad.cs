@@ -29,6 +29,7 @@ namespace Notepad
             box.Font = new Font(FontFamily.GenericMonospace, 9);
             box.Text = text.Replace("\r\n", "\n").Replace("\n", Environment.NewLine);
             form.Controls.Add(box);
+            form.Shown += delegate { box.Select(0, 0); };
             Application.Run(form);
         }
     }
