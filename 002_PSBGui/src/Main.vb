@@ -34,6 +34,8 @@ Module Main
         m_Settings = New BackupSettings
         m_Settings.sSettingsName = Utilities.ldir & m_Settings.sSettingsName
         m_Settings.ReadSettings(True, False)
+        ' With no stored SQL backup root, the one in the settings is shown.
+        If FormMain.sBackupSQL = "" Then FormMain.sBackupSQL = m_Settings.sSQLBackupRootFolder
 
         FormMain.lstWebSQL = New List(Of SQLProperty)
         FormMain.lstSQL = New List(Of IDbEngine)

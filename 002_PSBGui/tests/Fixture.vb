@@ -22,6 +22,8 @@ Module Fixture
         Utilities.LogPath(FormMain.sLogName)
         FormMain.lstWebSQL = New List(Of SQLProperty)
         FormMain.lstSQL = New List(Of IDbEngine)
+        ' A backup ends the sessions on its databases, pooled ones included.
+        SqlConnection.ClearAllPools()
         Return tmp
     End Function
 
