@@ -98,9 +98,11 @@ Module Fixture
         Implements IDisposable
         Public ReadOnly Texts As New List(Of String)
         Public Logins As Integer = 0
+        ''' <summary>The progress window is closed once its text shows this.</summary>
+        Public CancelProgressOn As String = ""
         Private ReadOnly answered As New List(Of Form)
         Private ReadOnly sPassword As String
-        Private WithEvents oTimer As New Timer With {.Interval = 100}
+        Private WithEvents oTimer As New Timer With {.Interval = 20}
 
         Public Sub New(Optional ByVal password As String = "")
             sPassword = password
@@ -112,6 +114,10 @@ Module Fixture
                 If f.GetType().Name = "MessageBoxForm" Then
                     Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                     Texts.Add(CStr(fi.GetValue(f)))
+                    f.Close()
+                ElseIf TypeOf f Is FormProgress AndAlso CancelProgressOn <> "" AndAlso CType(f, FormProgress).Label.Text.Contains(CancelProgressOn) Then
+                    ' The user's cancel: closing the progress window.
+                    CancelProgressOn = ""
                     f.Close()
                 ElseIf TypeOf f Is FormLogin AndAlso f.Modal AndAlso f.Visible Then
                     ' A login still open after its answer was refused is cancelled.

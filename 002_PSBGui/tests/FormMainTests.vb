@@ -76,6 +76,41 @@ Public Class FormMainTests
     End Sub
 
     <Fact>
+    Public Sub BackupItem_ACancelStopsTheCopyAndTheDatabaseIsAttachedAgainUncounted()
+        Dim tmp As String = NewRun()
+        SetAdminPassword("s3cret", "usual")
+        Dim db As String = NewAccountDatabase()
+        ' A large log file keeps the copy going long enough to cancel it.
+        Using fs As New FileStream(LogFileOf(db), FileMode.Open)
+            fs.SetLength(256 * 1024 * 1024)
+        End Using
+        Main.m_Settings.sSQLServer = ConnString("master")
+        Main.m_Settings.sBackupFolder = Path.Combine(tmp, "sql2000") & Path.DirectorySeparatorChar
+        Main.m_Settings.SaveSettings()
+        AddEngine("sql2000", ConnString("PCSecretary"), True)
+
+        Using f As New FormMain, answers As New Answerer("s3cret")
+            answers.CancelProgressOn = db & "_log.ldf: "
+            f.Show()
+            ClickItem(f, f.MozItem2)
+            ' The worker finishes the database after the progress window has closed, while the
+            ' window's loop runs.
+            For i As Integer = 1 To 100
+                If DatabaseNames().Contains(db) Then Exit For
+                Application.DoEvents()
+                Threading.Thread.Sleep(100)
+            Next
+        End Using
+        Dim bAttached As Boolean = DatabaseNames().Contains(db)
+        DropAccountDatabase(db)
+
+        Dim sLog As String = File.ReadAllText(FormMain.sLogName)
+        Assert.True(bAttached)
+        Assert.DoesNotContain("File " & db & "_log.ldf successfully copied", sLog)
+        Assert.DoesNotContain("Database " & db & " successfully backed up", sLog)
+    End Sub
+
+    <Fact>
     Public Sub Backup_AFailedCopyIsNotCountedAndTheDatabaseIsAttachedAgain()
         Dim tmp As String = NewRun()
         Dim db As String = NewAccountDatabase()
@@ -98,6 +133,18 @@ Public Class FormMainTests
         Assert.Contains("Database " & db & " attached", sReport)
         Assert.True(bAttached)
     End Sub
+
+    Private Function LogFileOf(ByVal db As String) As String
+        Using conn As New Data.SqlClient.SqlConnection(ConnString(db))
+            conn.Open()
+            Using cmd As New Data.SqlClient.SqlCommand("exec sp_helpfile", conn), r As Data.SqlClient.SqlDataReader = cmd.ExecuteReader()
+                While r.Read()
+                    If r.GetString(2).Trim.EndsWith("_log.ldf") Then Return r.GetString(2).Trim
+                End While
+            End Using
+        End Using
+        Return ""
+    End Function
 
     ''' <summary>
     ''' A click on a side-bar item: the side bar selects it and raises ItemClick.
