@@ -74,7 +74,7 @@ namespace SystemTrayIcon
 			{
 				if (!CassiniConfiguration.CassiniRegister.checkCassiniRegistration())
 				{
-					System.Diagnostics.Process.Start(System.Windows.Forms.Application.StartupPath + @"\RegisterCasini.exe");
+					System.Diagnostics.Process.Start(System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "RegisterCasini.exe"));
 					System.Windows.Forms.MessageBox.Show("Found local RALVAVAN servers not yet registered. Try to register. Wait until you see the 'RALVAVAN Message' says 'complete'...");
 				}
 			}
@@ -341,6 +341,7 @@ namespace SystemTrayIcon
 			this.activateLicenseToolStripMenuItem.Name = "activateLicenseToolStripMenuItem";
 			this.activateLicenseToolStripMenuItem.Size = new System.Drawing.Size(187, 22);
 			this.activateLicenseToolStripMenuItem.Text = "License to: [Evaluation]";
+			this.activateLicenseToolStripMenuItem.Click += new System.EventHandler(this.activateLicenseToolStripMenuItem_Click);
 			// 
 			// toolStripMenuItem1
 			// 
@@ -693,7 +694,7 @@ namespace SystemTrayIcon
 					notifyIcon1.Dispose();
 					try
 					{
-						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("ObroNix").Length-1;i++)
+						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("ObroNix").Length;i++)
 						{
 							System.Diagnostics.Process aProc = System.Diagnostics.Process.GetProcessesByName("ObroNix")[i];
 							aProc.Kill();
@@ -701,7 +702,7 @@ namespace SystemTrayIcon
 						//
 						// Kill RALVAVAN File Sync
 						//
-						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("Ralvavan File Sync").Length-1;i++)
+						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("Ralvavan File Sync").Length;i++)
 						{
 							System.Diagnostics.Process aProc = System.Diagnostics.Process.GetProcessesByName("Ralvavan File Sync")[i];
 							aProc.Kill();
@@ -710,7 +711,7 @@ namespace SystemTrayIcon
 						//
 						// Kill RALVAVAN Local Account Manager
 						//
-						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("LocalRalvavanAccounts").Length-1;i++)
+						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("LocalRalvavanAccounts").Length;i++)
 						{
 							System.Diagnostics.Process aProc = System.Diagnostics.Process.GetProcessesByName("LocalRalvavanAccounts")[i];
 							aProc.Kill();
@@ -733,7 +734,7 @@ namespace SystemTrayIcon
 			if (args.Length > 0)
 				if (args[0].ToLower() == "quit")
 					{
-						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("ObroNix").Length-1;i++)
+						for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("ObroNix").Length;i++)
 						{
 							System.Diagnostics.Process aProc = System.Diagnostics.Process.GetProcessesByName("ObroNix")[i];
 							aProc.Kill();
@@ -896,16 +897,15 @@ namespace SystemTrayIcon
 				
 			// Live Server
 			currentServerURL = browserParameter;
-			Ralvavan.Config.Registry2.serverLocation = browserParameter;
 
 
 			// start 0705300141 - supprt locsl ralvavan servers types , eg mssql2005 nad paradox
 
 			Ralvavan.WebServices.RalvavanTypes webList = new Ralvavan.WebServices.RalvavanTypes();
 
-			// Stays ERROR unless a listed site matches. The match uses the URL with its trailing
+			// Stays none unless a listed site matches. The match uses the URL with its trailing
 			// slash but without "admin/".
-			Ralvavan.Config.Registry2.currentServerType = Ralvavan.SQL.sqlTypes.ERROR;  //#default
+			Ralvavan.Config.Registry2.currentServerType = Ralvavan.SQL.sqlTypes.none;  //#default
 
 			foreach (Ralvavan.WebServices.RalvavanTypes.webList list in webList.info)
 			{
@@ -916,6 +916,8 @@ namespace SystemTrayIcon
 					break;
 				}
 			}
+			// The location goes under the key of the engine just set.
+			Ralvavan.Config.Registry2.serverLocation = browserParameter;
 
 			// end 0705300141
 
@@ -935,7 +937,7 @@ namespace SystemTrayIcon
 			{
 				notifyIcon1.Visible = false;
 				notifyIcon1.Dispose();
-				for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("ObroNix").Length-1;i++)
+				for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("ObroNix").Length;i++)
 				{
 					System.Diagnostics.Process aProc = System.Diagnostics.Process.GetProcessesByName("ObroNix")[i];
 					aProc.Kill();
@@ -943,7 +945,7 @@ namespace SystemTrayIcon
 				//
 				// Kill RALVAVAN File Sync
 				//
-				for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("Ralvavan File Sync").Length-1;i++)
+				for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("Ralvavan File Sync").Length;i++)
 				{
 					System.Diagnostics.Process aProc = System.Diagnostics.Process.GetProcessesByName("Ralvavan File Sync")[i];
 					aProc.Kill();
@@ -952,7 +954,7 @@ namespace SystemTrayIcon
 				//
 				// Kill RALVAVAN Local Account Manager
 				//
-				for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("LocalRalvavanAccounts").Length-1;i++)
+				for (int i=0; i< System.Diagnostics.Process.GetProcessesByName("LocalRalvavanAccounts").Length;i++)
 				{
 					System.Diagnostics.Process aProc = System.Diagnostics.Process.GetProcessesByName("LocalRalvavanAccounts")[i];
 					aProc.Kill();
@@ -1029,7 +1031,9 @@ namespace SystemTrayIcon
 			if (textBox_serverName == null) {System.Windows.Forms.MessageBox.Show("Please enter server name."); return;}
 			if (textBox_serverName != null && textBox_serverName.Text.Length < 1) {System.Windows.Forms.MessageBox.Show("Please enter server name."); return;}
 				
-			// A URL already in the list keeps one entry and gets the new nickname.
+			// A URL already in the list keeps one entry and gets the new nickname. URLs are kept
+			// lower-cased, as connect, remove and rename look them up.
+			textBox_serverURL.Text = textBox_serverURL.Text.ToLower();
 			if (!UserSetting.servers.ContainsKey(textBox_serverURL.Text))
 				UserSetting.servers.Add(textBox_serverURL.Text, textBox_serverName.Text);
 			else
@@ -1051,8 +1055,7 @@ namespace SystemTrayIcon
 		{
 			if (listView1.SelectedItems.Count == 1)
 			{
-				// The Tag is lower-cased before lookup, so only keys stored in lower case are
-				// found and removed.
+				// Keys are stored lower-cased, so the lower-cased Tag finds them.
 				textBox_selectedURL.Text = listView1.SelectedItems[0].Tag.ToString().ToLower();
 				if (UserSetting.servers.ContainsKey(textBox_selectedURL.Text))
 				{
@@ -1229,7 +1232,7 @@ namespace SystemTrayIcon
 						// find local server in the list
 						if (webList.info[i].site.ToLower().StartsWith("http:"))
 						{
-							UserSetting.servers.Add(webList.info[i].site, 
+							UserSetting.servers.Add(webList.info[i].site.ToLower(), 
 													"Local: On this computer-" + webList.info[i].engine);
 						}
 					}
