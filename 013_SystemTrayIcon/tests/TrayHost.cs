@@ -41,6 +41,12 @@ namespace SystemTrayIcon.Tests
 			UserSetting.servers = new Hashtable();
 			UserSetting.CurrentServerName = "[not selected]";
 			UserSetting.CurrentServerURL = "";
+			// The Cassini service answers nothing for a few seconds after a restart (another test's).
+			WaitFor(delegate
+			{
+				try { CassiniRegister.ultiDevCassini_WebServices.GetApplicationPort(CassiniRegister._guid_sql2000); return true; }
+				catch { return false; }
+			});
 			Metabase m = Metabase.Load();
 			foreach (Guid g in new[] { CassiniRegister._guid_webServices, CassiniRegister._guid_sql2000, CassiniRegister._guid_sql2005, CassiniRegister._guid_vistaDB })
 				if (m.FindApplication(g) == null)
