@@ -46,7 +46,7 @@ namespace ObroNix
 			label_status.Dock = DockStyle.Bottom;
 			label_status.Text = "Not connected";
 			webBrowser1.Dock = DockStyle.Fill;
-			webBrowser1.Navigated += delegate(object s, WebBrowserNavigatedEventArgs e) { textBox_address.Text = e.Url.ToString(); };
+			webBrowser1.Navigated += delegate(object s, WebBrowserNavigatedEventArgs e) { if (e.Url != null && e.Url.ToString().StartsWith("http")) textBox_address.Text = e.Url.ToString(); };
 			Controls.Add(webBrowser1);
 			Controls.Add(listBox_thumbnails);
 			Controls.Add(textBox_address);
