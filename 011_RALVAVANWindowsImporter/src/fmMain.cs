@@ -410,7 +410,7 @@ namespace RALVAVAN.WindowsImporter
             Mutex m = new Mutex(true, mutexName, out firstTime);
             try
             {
-                if (m.WaitOne(1000, false))
+                if (m.WaitOne(1000, false) && NamedMutexLock.Take(mutexName))
                 {
                     Application.Run(oControl);
                 }
@@ -532,7 +532,7 @@ namespace RALVAVAN.WindowsImporter
             }
             catch
             {
-                System.Diagnostics.Process.Start("explore.exe", xmlFilename);
+                System.Diagnostics.Process.Start("explorer.exe", xmlFilename);
             }
         }
 
@@ -589,6 +589,7 @@ namespace RALVAVAN.WindowsImporter
             if (!Directory.Exists(path))
             {
                 MessageBox.Show("Unable to access your favorite folder at \""+path+"\".");
+                return;
             }
             lblProcessedInformation.Text = "";
             txtXml.Clear();
@@ -701,7 +702,7 @@ namespace RALVAVAN.WindowsImporter
             }
             // e.g. "Complete the folders scan inside "C:\Docs". Continue to upload to RALVAVAN
             // database, account: abc?" The account part appears only when an account is set.
-            string msg = "the folders scan inside \"" + folderBrowserDlg.SelectedPath + "\". Continue to upload to RALVAVAN database" + ((tAccountName != "") ? ", account: " + tAccountName : "") + "?";
+            string msg = "the folders scan inside \"" + userSelectedFolder + "\". Continue to upload to RALVAVAN database" + ((tAccountName != "") ? ", account: " + tAccountName : "") + "?";
             if (isInterrupted)
             {
                 msg = "Interrupted!!! Not complete " + msg;
