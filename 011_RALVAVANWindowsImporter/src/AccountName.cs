@@ -177,12 +177,15 @@ namespace RALVAVAN.WindowsImporter
             UserEnter_accountName = comboBox_account.SelectedItem.ToString().Substring(0, positionOfOpenPranthesis).TrimEnd();
             this.Visible = false;
             cancel = false;
+            // Under Mono a modal dialog ended only by hiding it leaves the other windows without input.
+            this.DialogResult = DialogResult.OK;
         }
 
 		private void button2_Click(object sender, System.EventArgs e)
 		{
 			this.Visible = false;
 			cancel = true;
+			this.DialogResult = DialogResult.Cancel;
 		}
 
 		protected override void Dispose( bool disposing )
