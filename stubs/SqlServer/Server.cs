@@ -33,6 +33,7 @@ namespace SqlServer
         public int Start(int port)
         {
             listener = new TcpListener(IPAddress.Loopback, port);
+            listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
             listener.Start();
             new Thread(Accept) { IsBackground = true }.Start();
             return ((IPEndPoint)listener.LocalEndpoint).Port;

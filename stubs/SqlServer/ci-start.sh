@@ -3,6 +3,7 @@
 # PCSecretary database made from schema/PCSecretary.sql as the README makes it.
 export SQLSERVER_PORT=14330
 export SQLSERVER_DATA="$CI_DATA/sql"
-mono stubs/SqlServer/bin/Debug/SqlServer.exe exec "$SQLSERVER_DATA" PCSecretary schema/PCSecretary.sql > "$CI_DATA/sqlserver.log" 2>&1
+mono stubs/SqlServer/bin/Debug/SqlServer.exe exec "$SQLSERVER_DATA" PCSecretary schema/PCSecretary.sql >> "$CI_DATA/sqlserver.log" 2>&1
 mono stubs/SqlServer/bin/Debug/SqlServer.exe "$SQLSERVER_PORT" "$SQLSERVER_DATA" >> "$CI_DATA/sqlserver.log" 2>&1 &
-echo $! >> "$CI_DATA/pids"
+export SQLSERVER_PID=$!
+echo $SQLSERVER_PID >> "$CI_DATA/pids"
