@@ -750,7 +750,7 @@ namespace SystemTrayIcon
 
 			try
 			{
-				if(processLock.WaitOne(1000, false))
+				if(processLock.WaitOne(1000, false) && RALVAVAN.WindowsImporter.NamedMutexLock.Take(mutexName))
 				{
 					System.Windows.Forms.Application.EnableVisualStyles();
 					System.Windows.Forms.Application.Run(new Form_Main());
