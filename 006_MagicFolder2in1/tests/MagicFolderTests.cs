@@ -13,6 +13,7 @@ using MagicFolderCreator;
 using Ralvavan.SQL;
 using VistaDB;
 using VistaDB.Provider;
+using TestData;
 using Xunit;
 using MagicFolder2in1 = MagicFolder_2in1.MagicFolder_2in1;
 
@@ -35,8 +36,8 @@ namespace MagicFolder.Tests
             if (type == sqlTypes.vistaDB)
             {
                 string file = new VistaDBConnection(baseCs).DataSource;
-                if (!File.Exists(file)) SqlCore.TSqlBatch.RunScript(file, Schema("PCSecretary.sql"));
-                SqlCore.TSqlBatch.RunScript(new VistaDBConnection(ConnectionString.getSring(type, db)).DataSource, Schema("Account.sql"));
+                if (!File.Exists(file)) SqlCore.TSqlBatch.RunScript(file, SchemaScripts.Read("PCSecretary.sql"));
+                SqlCore.TSqlBatch.RunScript(new VistaDBConnection(ConnectionString.getSring(type, db)).DataSource, SchemaScripts.Read("Account.sql"));
                 using (var cn = new VistaDBConnection(baseCs))
                 {
                     cn.Open();
@@ -55,10 +56,10 @@ namespace MagicFolder.Tests
                     bool created = true;
                     try { new SqlCommand("CREATE DATABASE [" + pcsecretary + "]", cn).ExecuteNonQuery(); }
                     catch (SqlException) { created = false; }
-                    if (created) RunSql(baseCs, Schema("PCSecretary.sql"));
+                    if (created) SchemaScripts.RunSql(baseCs, SchemaScripts.Read("PCSecretary.sql"));
                     new SqlCommand("CREATE DATABASE [" + db + "]", cn).ExecuteNonQuery();
                 }
-                RunSql(ConnectionString.getSring(type, db), Schema("Account.sql"));
+                SchemaScripts.RunSql(ConnectionString.getSring(type, db), SchemaScripts.Read("Account.sql"));
                 using (var cn = new SqlConnection(baseCs))
                 {
                     cn.Open();
@@ -70,23 +71,6 @@ namespace MagicFolder.Tests
             }
             users.Add(new[] { engine, email });
             return email + "  (ID" + id + ": Ann Lee)";
-        }
-
-        static string Schema(string name)
-        {
-            string d = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(d, "schema", name))) d = Path.GetDirectoryName(d.TrimEnd('/'));
-            return File.ReadAllText(Path.Combine(d, "schema", name));
-        }
-
-        static void RunSql(string cs, string script)
-        {
-            using (var cn = new SqlConnection(cs))
-            {
-                cn.Open();
-                foreach (string batch in script.Split(new[] { "\nGO" }, StringSplitOptions.None))
-                    if (batch.Trim().Length > 0) new SqlCommand(batch, cn).ExecuteNonQuery();
-            }
         }
 
         /// <summary>The first value a query gives in the account's database.</summary>

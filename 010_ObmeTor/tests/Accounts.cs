@@ -2,6 +2,7 @@
 // unique e-mail and its database pcsec<UserID> from schema/Account.sql; and a watch on message boxes,
 // which answers each one (Yes, else OK) so that no test waits on a modal box.
 using System;
+using TestData;
 using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.IO;
@@ -53,12 +54,12 @@ namespace ObmeTor.Tests
                 try
                 {
                     new SqlCommand("CREATE DATABASE [" + new SqlConnectionStringBuilder(baseCs).InitialCatalog + "]", cn).ExecuteNonQuery();
-                    RunSql(baseCs, Schema("PCSecretary.sql"));
+                    SchemaScripts.RunSql(baseCs, SchemaScripts.Read("PCSecretary.sql"));
                 }
                 catch (SqlException) { }
                 new SqlCommand("CREATE DATABASE [" + db + "]", cn).ExecuteNonQuery();
             }
-            RunSql(ConnectionString.getSring(type, db), Schema("Account.sql"));
+            SchemaScripts.RunSql(ConnectionString.getSring(type, db), SchemaScripts.Read("Account.sql"));
             using (var cn = new SqlConnection(baseCs))
             {
                 cn.Open();
@@ -115,21 +116,5 @@ namespace ObmeTor.Tests
             return done();
         }
 
-        static string Schema(string name)
-        {
-            string d = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(d, "schema", name))) d = Path.GetDirectoryName(d.TrimEnd('/'));
-            return File.ReadAllText(Path.Combine(d, "schema", name));
-        }
-
-        static void RunSql(string cs, string script)
-        {
-            using (var cn = new SqlConnection(cs))
-            {
-                cn.Open();
-                foreach (string batch in script.Split(new[] { "\nGO" }, StringSplitOptions.None))
-                    if (batch.Trim().Length > 0) new SqlCommand(batch, cn).ExecuteNonQuery();
-            }
-        }
     }
 }

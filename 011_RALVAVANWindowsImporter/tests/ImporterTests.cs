@@ -18,6 +18,7 @@ using MagicFolderCreator;
 using Ralvavan.SQL;
 using VistaDB;
 using VistaDB.Provider;
+using TestData;
 using Xunit;
 using MagicFolder2in1 = MagicFolder_2in1.MagicFolder_2in1;
 
@@ -93,13 +94,6 @@ namespace RALVAVAN.WindowsImporter.Tests
             Assert.True(done(), "timed out");
         }
 
-        static string Schema(string name)
-        {
-            string d = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(d, "schema", name))) d = Path.GetDirectoryName(d.TrimEnd('/'));
-            return File.ReadAllText(Path.Combine(d, "schema", name));
-        }
-
         /// <summary>A UserTable row with a new e-mail in the VistaDB PCSecretary file and its account file pcsec&lt;UserID&gt;.</summary>
         void MakeAccount()
         {
@@ -107,9 +101,9 @@ namespace RALVAVAN.WindowsImporter.Tests
             long id = new Random().Next(100000, 99999999);
             string baseCs = ConnectionString.getSring(sqlTypes.vistaDB);
             string main = new VistaDBConnection(baseCs).DataSource;
-            if (!File.Exists(main)) SqlCore.TSqlBatch.RunScript(main, Schema("PCSecretary.sql"));
+            if (!File.Exists(main)) SqlCore.TSqlBatch.RunScript(main, SchemaScripts.Read("PCSecretary.sql"));
             accountFile = new VistaDBConnection(ConnectionString.getSring(sqlTypes.vistaDB, Names.getDatabasePrefix(sqlTypes.vistaDB) + id)).DataSource;
-            SqlCore.TSqlBatch.RunScript(accountFile, Schema("Account.sql"));
+            SqlCore.TSqlBatch.RunScript(accountFile, SchemaScripts.Read("Account.sql"));
             Sql("INSERT INTO UserTable(UserID, Email, FirstName, LastName) VALUES (@pID, @pEmail, 'Ann', 'Lee')", id);
             account = email + "  (ID" + id + ": Ann Lee)";
         }
