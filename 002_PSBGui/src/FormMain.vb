@@ -24,6 +24,11 @@ Public Class FormMain
 
     Private progressDialog As FormProgress = Nothing
 
+    ''' <summary>
+    ''' False while DoBackup runs; browBackupClick keeps the dialog until then.
+    ''' </summary>
+    Private bWorkDone As Boolean = True
+
     Private mozItem As Pabo.MozBar.MozItem
 
     Private _files As ArrayList = New ArrayList
@@ -711,6 +716,7 @@ SkipCode:
 
             ' EndOfWork runs on every exit path, including the early Returns.
             pwStatus.EndOfWork()
+            bWorkDone = True
         End Try
 
     End Sub
@@ -997,6 +1003,7 @@ SkipCode:
             rCode = RetCode.RET_SUCCESS
 
             'Starting the task
+            bWorkDone = False
             ThreadPool.QueueUserWorkItem(AddressOf Me.DoBackup, progressDialog)
 
             'Showing the dialog
@@ -1007,7 +1014,11 @@ SkipCode:
         Finally
             Me.Cursor = Cursors.Default
 
-            ' The dialog is disposed only after ShowDialog returns.
+            ' A cancel closes the dialog while the worker still runs: the dialog is disposed only
+            ' after the worker has seen the abort and ended.
+            While Not bWorkDone
+                Application.DoEvents() : Thread.Sleep(20)
+            End While
             If progressDialog IsNot Nothing Then 'Dispose of the progress bar
                 progressDialog.Dispose() : progressDialog = Nothing
             End If

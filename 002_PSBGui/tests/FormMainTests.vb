@@ -93,19 +93,14 @@ Public Class FormMainTests
             answers.CancelProgressOn = db & "_log.ldf: "
             f.Show()
             ClickItem(f, f.MozItem2)
-            ' The worker finishes the database after the progress window has closed, while the
-            ' window's loop runs.
-            For i As Integer = 1 To 100
-                If DatabaseNames().Contains(db) Then Exit For
-                Application.DoEvents()
-                Threading.Thread.Sleep(100)
-            Next
         End Using
         Dim bAttached As Boolean = DatabaseNames().Contains(db)
         DropAccountDatabase(db)
 
         Dim sLog As String = File.ReadAllText(FormMain.sLogName)
         Assert.True(bAttached)
+        Assert.Contains("User cancel backup", sLog)
+        Assert.DoesNotContain("FileCopy:", sLog)
         Assert.DoesNotContain("File " & db & "_log.ldf successfully copied", sLog)
         Assert.DoesNotContain("Database " & db & " successfully backed up", sLog)
     End Sub

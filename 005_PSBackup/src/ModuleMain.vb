@@ -602,9 +602,8 @@ CONTINUE_HERE:
         If Utilities.RunningInstance() IsNot Nothing Then
             ret = RetCode.RET_ALREADY_RUNNING
             Call LogWrite2(Utilities.LogEventType.Error, "Initialization: Ralvavan backup already running")
-            ' Skips reading settings and the backup, but still runs the success and save steps
-            ' further down.
-            GoTo CONTINUE_HERE1
+            ' Ends before the backup and the success and save steps: the running one owns the settings.
+            Exit Sub
         End If
 
         settings.sSettingsName = Utilities.ldir & settings.sSettingsName

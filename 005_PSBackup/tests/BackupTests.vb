@@ -150,6 +150,32 @@ Public Class BackupTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SecondRunWhileOneRunsClaimsNoSuccessAndWritesNoSettings()
+        ' The first run hangs on a server that takes the connection and never answers.
+        Dim silent As New TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Dim s As BackupSettings = NewSettings()
+        s.sSQLServer = "Data Source=127.0.0.1," & CType(silent.LocalEndpoint, IPEndPoint).Port & ";Initial Catalog=master;User ID=sa;Password=pcsec;Connect Timeout=60"
+        s.SaveSettings()
+        Dim sOut As String
+        Using first As Process = StartBackup("")
+            For i As Integer = 1 To 300
+                If silent.Pending() Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            sOut = RunBackup("")
+            first.Kill()
+        End Using
+        silent.Stop()
+
+        Assert.Contains("Ralvavan backup already running", sOut)
+        Assert.DoesNotContain("Backup succesfully completed", sOut)
+        Assert.False(File.Exists(Path.Combine(sDir, "PSBSrv.exe.config")))
+        s.ReadSettings(True, False)
+        Assert.Equal(dOld, s.dBackupDate)
+    End Sub
+
 #Region "Helpers"
     ''' <summary>
     ''' Settings where the program looks with no stored path (beside the exe), backup root in the test folder.
@@ -165,16 +191,21 @@ Public Class BackupTests
     End Function
 
     Private Function RunBackup(ByVal sArgs As String) As String
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(sProg, "PSBackup.exe") & """ " & sArgs)
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.EnvironmentVariables("HOME") = sDir
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi)
+        Using p As Process = StartBackup(sArgs)
             Dim sOut As String = p.StandardOutput.ReadToEnd()
             Assert.True(p.WaitForExit(120000))
             Return sOut
         End Using
+    End Function
+
+    Private Function StartBackup(ByVal sArgs As String) As Process
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(sProg, "PSBackup.exe") & """ " & sArgs)
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.WorkingDirectory = sDir
+        psi.EnvironmentVariables("HOME") = sDir
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Return Process.Start(psi)
     End Function
 
     ''' <summary>
