@@ -155,5 +155,37 @@ namespace ObmeTor.Tests
             fx.Call("FileSyncRemotable_showUIEvent", false);
             Assert.Equal(new[] { "m2.txt", "m15.txt", "m100.txt" }, shown);
         }
+
+        [Fact]
+        public void OpenAndFindTargetStartExplorerWithTheItem()
+        {
+            string file = fx.Dir + "/watch/agenda.txt";
+            File.WriteAllText(file, "agenda");
+            fx.Call("clearButton_Click");
+            fx.Ui(() => Form1.userSetting.fileWatcher[0].fileList = new List<EnrollFiles> { new EnrollFiles { path = file, oldPath = "", time = DateTime.Now, eventType = 3 } });
+            fx.Call("FileSyncRemotable_showUIEvent", true);
+            fx.Call("refresh_Click");
+            fx.Ui(() => fx.Get<ListView>("listView1").Items[0].Selected = true);
+            string cwd = Environment.CurrentDirectory;
+            // Started from its folder as the README starts it; explorer.exe (the stand-in) lies there.
+            Environment.CurrentDirectory = Path.GetDirectoryName(typeof(Form1).Assembly.Location);
+            try
+            {
+                fx.Call("menuItemOpen_Click");
+                fx.Call("menuItemFindTarget_Click");
+            }
+            finally { Environment.CurrentDirectory = cwd; }
+            fx.Call("FileSyncRemotable_showUIEvent", false);
+
+            var explorers = new List<string>();
+            foreach (var p in System.Diagnostics.Process.GetProcesses())
+            {
+                string[] cmd = File.Exists("/proc/" + p.Id + "/cmdline") ? File.ReadAllText("/proc/" + p.Id + "/cmdline").Split('\0') : new string[0];
+                if (cmd[0].EndsWith("/explorer.exe")) { explorers.Add(cmd[1]); p.Kill(); }
+            }
+            Assert.Contains(file, explorers);
+            Assert.Contains("/select," + file, explorers);
+            Assert.False(fx.Form.IsDisposed);
+        }
     }
 }
