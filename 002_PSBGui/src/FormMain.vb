@@ -25,7 +25,7 @@ Public Class FormMain
     Private progressDialog As FormProgress = Nothing
 
     ''' <summary>
-    ''' False while DoBackup runs; browBackupClick keeps the dialog until then.
+    ''' False while DoBackup runs; the progress dialog is kept open until then.
     ''' </summary>
     Private bWorkDone As Boolean = True
 
@@ -715,8 +715,8 @@ SkipCode:
             End If
 
             ' EndOfWork runs on every exit path, including the early Returns.
-            pwStatus.EndOfWork()
             bWorkDone = True
+            pwStatus.EndOfWork()
         End Try
 
     End Sub
@@ -997,6 +997,7 @@ SkipCode:
             ''Show progress bar
             progressDialog = New FormProgress
             progressDialog.Text = "Ralvavan backup"
+            AddHandler progressDialog.FormClosing, AddressOf progressDialog_FormClosing
 
             ' Reset before the worker starts; DoBackup writes this field on failure and it is
             ' returned below.
@@ -1014,11 +1015,7 @@ SkipCode:
         Finally
             Me.Cursor = Cursors.Default
 
-            ' A cancel closes the dialog while the worker still runs: the dialog is disposed only
-            ' after the worker has seen the abort and ended.
-            While Not bWorkDone
-                Application.DoEvents() : Thread.Sleep(20)
-            End While
+            ' The dialog is disposed only after ShowDialog returns.
             If progressDialog IsNot Nothing Then 'Dispose of the progress bar
                 progressDialog.Dispose() : progressDialog = Nothing
             End If
@@ -1029,6 +1026,17 @@ SkipCode:
         Return rCode
 
     End Function
+
+    ''' <summary>
+    ''' A cancel while DoBackup runs sets the abort (FormProgress.OnClosing) but keeps the dialog, which
+    ''' the worker still reports to (Mono destroys a closed dialog's handle); its EndOfWork closes it.
+    ''' </summary>
+    Private Sub progressDialog_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs)
+        If Not bWorkDone Then
+            e.Cancel = True
+            progressDialog.requiresClose = True
+        End If
+    End Sub
 
 #End Region
 

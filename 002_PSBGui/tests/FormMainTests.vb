@@ -76,10 +76,12 @@ Public Class FormMainTests
     End Sub
 
     <Fact>
-    Public Sub BackupItem_ACancelStopsTheCopyAndTheDatabaseIsAttachedAgainUncounted()
+    Public Sub BackupItem_ACancelStopsTheCopyAndTheDatabasesAreAttachedAgainUncounted()
         Dim tmp As String = NewRun()
         SetAdminPassword("s3cret", "usual")
         Dim db As String = NewAccountDatabase()
+        ' Backed up after the cancel: it is detached, gets no copy and is attached again.
+        Dim dbNext As String = NewAccountDatabase()
         ' A large log file keeps the copy going long enough to cancel it.
         Using fs As New FileStream(LogFileOf(db), FileMode.Open)
             fs.SetLength(256 * 1024 * 1024)
@@ -94,13 +96,15 @@ Public Class FormMainTests
             f.Show()
             ClickItem(f, f.MozItem2)
         End Using
-        Dim bAttached As Boolean = DatabaseNames().Contains(db)
+        Dim bAttached As Boolean = DatabaseNames().Contains(db) AndAlso DatabaseNames().Contains(dbNext)
         DropAccountDatabase(db)
+        DropAccountDatabase(dbNext)
 
         Dim sLog As String = File.ReadAllText(FormMain.sLogName)
         Assert.True(bAttached)
-        Assert.Contains("User cancel backup", sLog)
-        Assert.DoesNotContain("FileCopy:", sLog)
+        Assert.Contains("User cancel backup: " & db & "_log.ldf", sLog)
+        Assert.Contains("User cancel backup: " & dbNext & ".mdf", sLog)
+        Assert.DoesNotContain("[e]", sLog)
         Assert.DoesNotContain("File " & db & "_log.ldf successfully copied", sLog)
         Assert.DoesNotContain("Database " & db & " successfully backed up", sLog)
     End Sub
