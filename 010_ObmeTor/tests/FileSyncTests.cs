@@ -180,7 +180,9 @@ namespace ObmeTor.Tests
             var explorers = new List<string>();
             foreach (var p in System.Diagnostics.Process.GetProcesses())
             {
-                string[] cmd = File.Exists("/proc/" + p.Id + "/cmdline") ? File.ReadAllText("/proc/" + p.Id + "/cmdline").Split('\0') : new string[0];
+                string[] cmd;
+                try { cmd = File.ReadAllText("/proc/" + p.Id + "/cmdline").Split('\0'); }
+                catch (IOException) { continue; } // ended meanwhile
                 if (cmd[0].EndsWith("/explorer.exe")) { explorers.Add(cmd[1]); p.Kill(); }
             }
             Assert.Contains(file, explorers);
