@@ -48,27 +48,7 @@ namespace MagicFolder.Tests
                 }
             }
             else
-            {
-                string pcsecretary = new SqlConnectionStringBuilder(baseCs).InitialCatalog;
-                using (var cn = new SqlConnection(ConnectionString.getSring(type, "master")))
-                {
-                    cn.Open();
-                    bool created = true;
-                    try { new SqlCommand("CREATE DATABASE [" + pcsecretary + "]", cn).ExecuteNonQuery(); }
-                    catch (SqlException) { created = false; }
-                    if (created) SchemaScripts.RunSql(baseCs, SchemaScripts.Read("PCSecretary.sql"));
-                    new SqlCommand("CREATE DATABASE [" + db + "]", cn).ExecuteNonQuery();
-                }
-                SchemaScripts.RunSql(ConnectionString.getSring(type, db), SchemaScripts.Read("Account.sql"));
-                using (var cn = new SqlConnection(baseCs))
-                {
-                    cn.Open();
-                    var cmd = new SqlCommand("INSERT INTO UserTable(UserID, Email, FirstName, LastName) VALUES (@pID, @pEmail, 'Ann', 'Lee')", cn);
-                    cmd.Parameters.AddWithValue("@pID", (long)id);
-                    cmd.Parameters.AddWithValue("@pEmail", email);
-                    cmd.ExecuteNonQuery();
-                }
-            }
+                SchemaScripts.MakeSqlAccount(type, id, email);
             users.Add(new[] { engine, email });
             return email + "  (ID" + id + ": Ann Lee)";
         }

@@ -3,6 +3,7 @@
 using System;
 using System.Data.SqlClient;
 using System.IO;
+using Ralvavan.SQL;
 
 namespace TestData
 {
@@ -22,6 +23,33 @@ namespace TestData
                 cn.Open();
                 foreach (string batch in script.Split(new[] { "\nGO" }, StringSplitOptions.None))
                     if (batch.Trim().Length > 0) new SqlCommand(batch, cn).ExecuteNonQuery();
+            }
+        }
+
+        /// <summary>
+        /// On the SQL Server stand-in of the engine: its PCSecretary database (made when absent), the account
+        /// database pcsec&lt;id&gt; and the user's UserTable row (Ann Lee).
+        /// </summary>
+        public static void MakeSqlAccount(sqlTypes type, int id, string email)
+        {
+            string db = Names.getDatabasePrefix(type) + id, baseCs = ConnectionString.getSring(type);
+            using (var cn = new SqlConnection(ConnectionString.getSring(type, "master")))
+            {
+                cn.Open();
+                bool created = true;
+                try { new SqlCommand("CREATE DATABASE [" + new SqlConnectionStringBuilder(baseCs).InitialCatalog + "]", cn).ExecuteNonQuery(); }
+                catch (SqlException) { created = false; }
+                if (created) RunSql(baseCs, Read("PCSecretary.sql"));
+                new SqlCommand("CREATE DATABASE [" + db + "]", cn).ExecuteNonQuery();
+            }
+            RunSql(ConnectionString.getSring(type, db), Read("Account.sql"));
+            using (var cn = new SqlConnection(baseCs))
+            {
+                cn.Open();
+                var cmd = new SqlCommand("INSERT INTO UserTable(UserID, Email, FirstName, LastName) VALUES (@pID, @pEmail, 'Ann', 'Lee')", cn);
+                cmd.Parameters.AddWithValue("@pID", (long)id);
+                cmd.Parameters.AddWithValue("@pEmail", email);
+                cmd.ExecuteNonQuery();
             }
         }
     }

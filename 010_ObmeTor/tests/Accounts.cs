@@ -43,31 +43,10 @@ namespace ObmeTor.Tests
         /// <summary>A new account; returns it as the program lists it ("email  (IDn: First Last)").</summary>
         public static string Make()
         {
-            sqlTypes type = Names.stringToSqlTypes(Engine);
             string email = "fs" + Guid.NewGuid().ToString("N").Substring(0, 10) + "@test.local";
             int id;
             lock (random) id = random.Next(100000, 99999999);
-            string db = Names.getDatabasePrefix(type) + id, baseCs = ConnectionString.getSring(type);
-            using (var cn = new SqlConnection(ConnectionString.getSring(type, "master")))
-            {
-                cn.Open();
-                try
-                {
-                    new SqlCommand("CREATE DATABASE [" + new SqlConnectionStringBuilder(baseCs).InitialCatalog + "]", cn).ExecuteNonQuery();
-                    SchemaScripts.RunSql(baseCs, SchemaScripts.Read("PCSecretary.sql"));
-                }
-                catch (SqlException) { }
-                new SqlCommand("CREATE DATABASE [" + db + "]", cn).ExecuteNonQuery();
-            }
-            SchemaScripts.RunSql(ConnectionString.getSring(type, db), SchemaScripts.Read("Account.sql"));
-            using (var cn = new SqlConnection(baseCs))
-            {
-                cn.Open();
-                var cmd = new SqlCommand("INSERT INTO UserTable(UserID, Email, FirstName, LastName) VALUES (@pID, @pEmail, 'Ann', 'Lee')", cn);
-                cmd.Parameters.AddWithValue("@pID", (long)id);
-                cmd.Parameters.AddWithValue("@pEmail", email);
-                cmd.ExecuteNonQuery();
-            }
+            SchemaScripts.MakeSqlAccount(Names.stringToSqlTypes(Engine), id, email);
             return email + "  (ID" + id + ": Ann Lee)";
         }
 
