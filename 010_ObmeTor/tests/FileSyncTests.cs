@@ -178,13 +178,15 @@ namespace ObmeTor.Tests
             fx.Call("FileSyncRemotable_showUIEvent", false);
 
             var explorers = new List<string>();
-            foreach (var p in System.Diagnostics.Process.GetProcesses())
-            {
-                string[] cmd;
-                try { cmd = File.ReadAllText("/proc/" + p.Id + "/cmdline").Split('\0'); }
-                catch (IOException) { continue; } // ended meanwhile
-                if (cmd[0].EndsWith("/explorer.exe")) { explorers.Add(cmd[1]); p.Kill(); }
-            }
+            // A started process shows its own command line only once it has left the fork.
+            for (int i = 0; i < 100 && explorers.Count < 2; i++, System.Threading.Thread.Sleep(100))
+                foreach (var p in System.Diagnostics.Process.GetProcesses())
+                {
+                    string[] cmd;
+                    try { cmd = File.ReadAllText("/proc/" + p.Id + "/cmdline").Split('\0'); }
+                    catch (IOException) { continue; } // ended meanwhile
+                    if (cmd[0].EndsWith("/explorer.exe")) { if (!explorers.Contains(cmd[1])) explorers.Add(cmd[1]); p.Kill(); }
+                }
             Assert.Contains(file, explorers);
             Assert.Contains("/select," + file, explorers);
             Assert.False(fx.Form.IsDisposed);
