@@ -179,7 +179,8 @@ namespace ObmeTor.Tests
 
             var explorers = new List<string>();
             // A started process shows its own command line only once it has left the fork.
-            for (int i = 0; i < 100 && explorers.Count < 2; i++, System.Threading.Thread.Sleep(100))
+            Accounts.WaitFor(() =>
+            {
                 foreach (var p in System.Diagnostics.Process.GetProcesses())
                 {
                     string[] cmd;
@@ -187,6 +188,8 @@ namespace ObmeTor.Tests
                     catch (IOException) { continue; } // ended meanwhile
                     if (cmd[0].EndsWith("/explorer.exe")) { if (!explorers.Contains(cmd[1])) explorers.Add(cmd[1]); p.Kill(); }
                 }
+                return explorers.Count == 2;
+            }, 10);
             Assert.Contains(file, explorers);
             Assert.Contains("/select," + file, explorers);
             Assert.False(fx.Form.IsDisposed);
