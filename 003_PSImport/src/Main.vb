@@ -135,7 +135,9 @@ Module Main
                 Select Case FormMain.lstWebSQL(i).sEngine.ToLower
                     Case "vistadb"
                         If Directory.Exists(szRoot) Then
-                            Process.Start("Explorer.exe", szRoot)
+                            ' The folder in this system's separators: Mono reads a backslash in the
+                            ' arguments as an escape (a last one fails the start).
+                            Process.Start("Explorer.exe", szRoot.Replace("\"c, Path.DirectorySeparatorChar))
                         End If
                         Utilities.LogWrite(Utilities.LogEventType.Information, "Not supported: " + FormMain.lstWebSQL(i).sEngine)
                         ' The message box blocks this worker until it is dismissed, and it has no
