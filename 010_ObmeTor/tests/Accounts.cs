@@ -2,14 +2,13 @@
 // unique e-mail and its database pcsec<UserID> from schema/Account.sql; and a watch on message boxes,
 // which answers each one (Yes, else OK) so that no test waits on a modal box.
 using System;
-using TestData;
 using System.Collections.Generic;
 using System.Data.SqlClient;
-using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using Ralvavan.SQL;
+using TestData;
 using MagicFolder2in1 = MagicFolder_2in1.MagicFolder_2in1;
 
 namespace ObmeTor.Tests
