@@ -62,7 +62,7 @@ Public Class DBase
         sAttachScript = "exec sp_attach_db @dbname='" & Database & "', "
         For Each aFile As DBFile In Files
             nCount = nCount + 1
-            sAttachScript = sAttachScript & String.Format("@filename{0}='{1}',", nCount, aFile.FileName)
+            sAttachScript = sAttachScript & String.Format("@filename{0}='{1}',", nCount, aFile.FileName.Replace("'", "''"))
         Next
         ' This is always true once a file exists, and it drops the comma after the last file.
         If sAttachScript.EndsWith(",") Then

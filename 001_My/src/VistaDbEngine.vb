@@ -94,7 +94,6 @@ Public Class VistaDbEngine
                         End If
                     Next
                     sPrimary = sSite
-                    sPrimary = sPrimary.Replace("'", "''")
                     ' Only an existing file is recorded, and the first match ends the scan;
                     ' otherwise GetDbFile returns an empty string.
                     If File.Exists(sPrimary) Then

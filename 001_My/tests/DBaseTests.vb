@@ -26,6 +26,15 @@ Public Class DBaseTests
     End Sub
 
     <Fact>
+    Public Sub Add_DoublesAQuoteInAFilePathSoTheScriptStaysOneLiteral()
+        Dim db As New DBase
+        db.Database = "pcsec7"
+        db.Add(NewFile("C:\Users\O'Brien\pcsec7.mdf", 1024, False))
+
+        Assert.Equal("exec sp_attach_db @dbname='pcsec7', @filename1='C:\Users\O''Brien\pcsec7.mdf'", db.AttachScript)
+    End Sub
+
+    <Fact>
     Public Sub DatabaseSetter_BuildsTheDetachScript()
         Dim db As New DBase
         db.Database = "pcsec12"

@@ -497,7 +497,7 @@ Public Class FormMain
                             Continue While
                         Case "SIGNAL HANDLER"
                             Continue While
-                        Case " KILLED/ROLLBACK"
+                        Case "KILLED/ROLLBACK"
                             Continue While
                     End Select
 
@@ -531,6 +531,7 @@ Public Class FormMain
                     commKill.ExecuteNonQuery()
 
                     Dim nStatus As Integer = 0
+                    nLoop = 0
                     While True
                         Dim comKillStatus As SqlCommand = New SqlCommand(strKill, conn)
                         Try
@@ -644,7 +645,8 @@ Public Class FormMain
                     Catch e As Exception
                         RLogWrite(LogEventType.Error, "Backup: DBFolder: " & e.Message)
                         rCode = RetCode.RET_CANT_CREATE_DIR
-                        Return
+                        ' The copy is skipped and SkipCode attaches the database again.
+                        GoTo SkipCode
                     End Try
                 End If
 

@@ -381,9 +381,8 @@ Public Class FormOptions
 
         If oRes = Windows.Forms.DialogResult.OK Then
             TextBox1.Text = FolderBrowserDialog1.SelectedPath
-            ' Written to FormMain and the settings at once, so the path stays in memory even if
-            ' the dialog is then cancelled.
-            FormMain.sBackupSQL = TextBox1.Text
+            ' Written to the settings at once, so the path stays in memory even if the dialog is
+            ' then cancelled; FormMain takes it on OK, which compares against its old path.
             Main.m_Settings.sSQLBackupRootFolder = TextBox1.Text
         End If
     End Sub

@@ -32,6 +32,33 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub OptionsOK_AfterBrowseTakesTheNewBackupRoot()
+        Dim tmp As String = NewRun()
+        AddEngine("vistadb", "Data Source=" & Path.Combine(tmp, "pcsecretary.vdb3"), True)
+        Main.m_Settings.sVistaServer = FormMain.lstWebSQL(0).sConnection
+        Dim root As String = Directory.CreateDirectory(Path.Combine(tmp, "root")).FullName
+        Dim sStored As String = Utilities.GetSQLBackupPath()
+
+        Try
+            Using f As New FormOptions, answers As New Answerer()
+                f.Show()
+                f.CheckBox2.Checked = True
+                ' The folder typed in, then confirmed in the folder dialog (its OK by the answerer).
+                f.TextBox1.Text = root
+                f.Button1.PerformClick()
+                f.Button4.PerformClick()
+                Assert.Equal(DialogResult.OK, f.DialogResult)
+            End Using
+            Assert.Equal(root, FormMain.sBackupSQL)
+            Assert.Equal(root, Utilities.GetSQLBackupPath())
+        Finally
+            Utilities.SetSQLBackupPath(sStored)
+        End Try
+        Assert.Equal(Path.Combine(root, "vistadb") & Path.DirectorySeparatorChar, Main.m_Settings.sBackupVistaFolder)
+        Assert.True(Directory.Exists(Main.m_Settings.sBackupVistaFolder))
+    End Sub
+
+    <Fact>
     Public Sub OptionsTickingASqlEngine_ACancelledLoginUndoesTheTick()
         NewRun()
         SetAdminPassword("s3cret", "usual")

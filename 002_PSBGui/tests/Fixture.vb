@@ -92,7 +92,7 @@ Module Fixture
     ''' <summary>
     ''' Answers the modal windows a path shows while it lives (a timer on the form thread, which runs
     ''' inside their own loops): message boxes are closed and their texts kept; the admin login gets
-    ''' the password and OK.
+    ''' the password and OK; the folder dialog gets OK.
     ''' </summary>
     Class Answerer
         Implements IDisposable
@@ -115,6 +115,10 @@ Module Fixture
                     Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                     Texts.Add(CStr(fi.GetValue(f)))
                     f.Close()
+                ElseIf f.GetType().Name = "DialogForm" AndAlso Not answered.Contains(f) Then
+                    answered.Add(f)
+                    Dim ok As Button = f.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK")
+                    f.BeginInvoke(New MethodInvoker(AddressOf ok.PerformClick))
                 ElseIf TypeOf f Is FormProgress AndAlso CancelProgressOn <> "" AndAlso CType(f, FormProgress).Label.Text.Contains(CancelProgressOn) Then
                     ' The user's cancel: closing the progress window.
                     CancelProgressOn = ""

@@ -110,26 +110,32 @@ Public Class FormMainTests
     End Sub
 
     <Fact>
-    Public Sub Backup_AFailedCopyIsNotCountedAndTheDatabaseIsAttachedAgain()
+    Public Sub Backup_AFailedCopyOrDatedFolderIsNotCountedAndTheDatabaseIsAttachedAgain()
         Dim tmp As String = NewRun()
         Dim db As String = NewAccountDatabase()
+        Dim dbNoDir As String = NewAccountDatabase()
         Main.m_Settings.sSQLServer = ConnString("master")
         Main.m_Settings.sBackupFolder = Path.Combine(tmp, "sql2000") & Path.DirectorySeparatorChar
         Main.m_Settings.SaveSettings()
         AddEngine("sql2000", Main.m_Settings.sSQLServer, True)
         ' A folder where the copy of the data file should go makes that copy fail.
         Directory.CreateDirectory(Path.Combine(tmp, "sql2000", db & "_" & Now.ToString("yyyy_MM_dd"), db & ".mdf"))
+        ' A file where the other database's dated folder should go makes that folder fail.
+        File.WriteAllText(Path.Combine(tmp, "sql2000", dbNoDir & "_" & Now.ToString("yyyy_MM_dd")), "")
 
         Using f As New FormMain
             f.browBackupClick()
         End Using
-        Dim bAttached As Boolean = DatabaseNames().Contains(db)
+        Dim bAttached As Boolean = DatabaseNames().Contains(db) AndAlso DatabaseNames().Contains(dbNoDir)
         DropAccountDatabase(db)
+        DropAccountDatabase(dbNoDir)
 
         Dim sReport As String = File.ReadAllText(FormMain.sReportName)
         Assert.DoesNotContain("File " & db & ".mdf successfully copied", sReport)
         Assert.DoesNotContain("Database " & db & " successfully backed up", sReport)
         Assert.Contains("Database " & db & " attached", sReport)
+        Assert.Contains("Backup: DBFolder: ", sReport)
+        Assert.Contains("Database " & dbNoDir & " attached", sReport)
         Assert.True(bAttached)
     End Sub
 

@@ -341,7 +341,7 @@ Partial Public Class FormMain
         Me.Label17.Name = "Label17"
         Me.Label17.Size = New System.Drawing.Size(312, 32)
         Me.Label17.TabIndex = 3
-        Me.Label17.Text = "The import is successful.\r\nPlease login to the account to verify"
+        Me.Label17.Text = "The import is successful." & vbCrLf & "Please login to the account to verify"
         '
         'wpBrowse
         '

@@ -159,6 +159,8 @@ Public Class FormMain
         Catch e As Exception
             LogWrite(LogEventType.Error, "EnumDatabases: " & e.Message)
             Return 0
+        Finally
+            DbConn.Close()
         End Try
         Return RalvavanDbaseList.Count
     End Function
@@ -210,7 +212,7 @@ Public Class FormMain
                             Continue Do
                         Case "SIGNAL HANDLER"
                             Continue Do
-                        Case " KILLED/ROLLBACK"
+                        Case "KILLED/ROLLBACK"
                             Continue Do
                     End Select
                     If DbSession.spid <> iSpid Then
@@ -276,8 +278,8 @@ Public Class FormMain
     ''' <summary>
     ''' Kills the sessions on the chosen user's database, detaches it, copies its files into a
     ''' dated subfolder of sBackupFolder and attaches it again. RalvavanUserChoice must index
-    ''' RalvavanUsers. A failed detach or copy is shown to the user and still ends in
-    ''' RET_SUCCESS, so only DB.IsBackuped tells whether every file was copied.
+    ''' RalvavanUsers. A failed detach, dated folder or copy is shown to the user and still ends
+    ''' in RET_SUCCESS, so only DB.IsBackuped tells whether every file was copied.
     ''' </summary>
     Public Function DbBackup(ByVal sConn As String) As RetCode
         Dim DbConn As New SqlConnection
@@ -342,7 +344,8 @@ Public Class FormMain
                     IO.Directory.CreateDirectory(sDayFolder)
                 Catch e As Exception
                     ErrorMessage("DbBackup", e.Message)
-                    Return RetCode.RET_CANT_CREATE_DIR
+                    ' The detached database is attached again at Label1; IsBackuped stays False.
+                    GoTo Label1
                 End Try
             End If
             If Not sDayFolder.EndsWith("\") Then
@@ -875,8 +878,8 @@ Label1:
                             ErrorMessage("wpBrowse_CloseFromNext", "Can't delete database file " & sfile)
                             LogWrite(LogEventType.Error, "wpBrowse_CloseFromNext: " & ex.Message)
                             ' By this point the database is detached and earlier files may
-                            ' already be replaced. This jump leads to a return with the
-                            ' database still detached.
+                            ' already be replaced. This jump leads to a return after the
+                            ' database is attached again on its own files.
                             GoTo Label1
                         End Try
                     End If
@@ -889,7 +892,7 @@ Label1:
                         LogWrite(LogEventType.Error, "wpBrowse_CloseFromNext: " & ex.Message)
                         GoTo Label1
                     End Try
-                    DbHdr = DbHdr + String.Format("@filename{0}='{1}',", iCnt, sfile)
+                    DbHdr = DbHdr + String.Format("@filename{0}='{1}',", iCnt, sfile.Replace("'", "''"))
                 End If
             Next
 Label1:
@@ -899,6 +902,8 @@ Label1:
                 DbHdr = DbHdr.Substring(0, iCnt - 1)
             End If
             If bError Then
+                Dim bBack As New SqlCommand(SelDbase.AttachScript, DbConn)
+                bBack.ExecuteNonQuery()
                 DbConn.Close()
                 ErrorMessage("wpBrowse_CloseFromNext", "Couldn't set attach conditions for database " & SelDbase.Database)
                 Me.TextBox2.Focus()
@@ -932,6 +937,8 @@ Label1:
             ErrorMessage("wpBrowse_CloseFromNext", ex.Message)
             Me.TextBox2.Focus()
             e.Page = Me.wpBrowse
+        Finally
+            DbConn.Close()
         End Try
     End Sub
 

@@ -47,16 +47,23 @@ Partial Public Class FormProgress
     ''' </summary>
     Public Sub SetText(ByVal text As String) Implements IProgressCallback.SetText
         ' Unlike Begin and SetRange, this does not wait on initEvent. It must therefore be
-        ' called only after a Begin overload has returned.
-        Me.Invoke(New SetTextInvoker(AddressOf DoSetText), text)
+        ' called only after a Begin overload has returned. Like EndOfWork, it and the steps
+        ' below are skipped after OnClosing, when the form may have no handle left.
+        If (requiresClose) Then
+            Me.Invoke(New SetTextInvoker(AddressOf DoSetText), text)
+        End If
     End Sub
 
     Public Sub Increment(ByVal val As Integer) Implements IProgressCallback.Increment
-        Me.Invoke(New IncrementInvoker(AddressOf DoIncrement), val)
+        If (requiresClose) Then
+            Me.Invoke(New IncrementInvoker(AddressOf DoIncrement), val)
+        End If
     End Sub
 
     Public Sub StepTo(ByVal val As Integer) Implements IProgressCallback.StepTo
-        Me.Invoke(New StepToInvoker(AddressOf DoStepTo), val)
+        If (requiresClose) Then
+            Me.Invoke(New StepToInvoker(AddressOf DoStepTo), val)
+        End If
     End Sub
 
     ''' <summary>
@@ -168,7 +175,7 @@ Partial Public Class FormProgress
     ''' </summary>
     Protected Overrides Sub OnClosing(ByVal e As ComponentModel.CancelEventArgs)
         ' Cleared before aborting, so the worker's EndOfWork does not try to close the form a
-        ' second time.
+        ' second time, nor its text and steps reach a closed form.
         requiresClose = False
         ' The worker sees the abort only at its next IsAborting check.
         AbortWork()

@@ -6,7 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' PSImport started as the README starts it, from its folder, against the EnumDb stand-in (it lists
 ''' a vistadb engine): with the embedded engine's data folder present the scan opens it in
-''' Explorer.exe (the stand-in beside the program) and holds on its notice.
+''' Explorer.exe (the stand-in beside the program) and holds on its notice; the scan's progress
+''' dialog after the user's cancel.
 ''' </summary>
 Public Class StartTests
 
@@ -49,6 +50,20 @@ Public Class StartTests
             If Not psimport.HasExited Then psimport.Kill()
             If made IsNot Nothing Then Directory.Delete(made, True)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheScanCancelledByTheUserTakesNoFurtherSteps()
+        Using form As New FormProgress
+            form.Show()
+            Dim callback As IProgressCallback = form
+            callback.Begin(0, 3)
+            ' The user's cancel closes the dialog while the scan goes on to its next engine.
+            form.Close()
+            callback.SetText("Check SQL connection: sql2000")
+            callback.StepTo(1)
+            Assert.True(callback.IsAborting)
+        End Using
     End Sub
 
 End Class

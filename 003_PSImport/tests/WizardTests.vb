@@ -97,6 +97,19 @@ Public Class WizardTests
     End Sub
 
     <Fact>
+    Public Sub Page2AttachesTheAccountAgainWhenItsDatedFolderCannotBeMade()
+        Dim backup As String = Directory.CreateDirectory(Path.Combine(tmp, "backup")).FullName
+        ' A file where the dated folder should go.
+        File.WriteAllText(Path.Combine(backup, "pcsec" & idA & Now.ToString("_yyyy_MM_dd")), "")
+        NextPage()
+        AccountRow(idA).Selected = True
+        Find("TextBox4").Text = backup
+        NextPage()
+        Assert.True(Find("wpEnum").Visible)
+        Assert.Equal(idA, Owner(idA))
+    End Sub
+
+    <Fact>
     Public Sub Page2KeepsThePageWithNoAccountSelected()
         NextPage()
         CType(Find("CheckBox1"), CheckBox).Checked = False
@@ -110,15 +123,7 @@ Public Class WizardTests
 
     <Fact>
     Public Sub Page3ImportsAnotherAccountsFilesIntoTheChosenAccount()
-        ' Account B's database files, taken off the server, with a log file named otherwise than A's.
-        NewAccountDatabase(idB)
-        Dim files As String() = DatabaseFiles(idB)
-        Exec("master", "exec sp_detach_db @dbname='pcsec" & idB & "'")
-        Dim import As String = Directory.CreateDirectory(Path.Combine(tmp, "import")).FullName
-        For Each f As String In files
-            File.Move(f, Path.Combine(import, Path.GetFileName(f).Replace("_log", "_1")))
-        Next
-        ToPage3(import)
+        ToPage3(FilesOfB())
         NextPage(DialogResult.Yes)
         Assert.True(Find("wpFinish").Visible, File.ReadAllText(logFile))
         Assert.Equal("Successfully imported database pcsec" & idA & vbCrLf &
@@ -126,6 +131,24 @@ Public Class WizardTests
         Assert.Equal(idB, Owner(idA))
         Assert.Equal({"pcsec" & idA & ".mdf", "pcsec" & idA & "_1.ldf"},
                      DatabaseFiles(idA).Select(Function(f) Path.GetFileName(f).ToLower()).OrderBy(Function(f) f))
+    End Sub
+
+    <Fact>
+    Public Sub Page3AttachesTheAccountAgainWhenAFileCannotBeCopied()
+        Dim import As String = FilesOfB()
+        ' A folder where the copy of the log file should go, beside the account's database files;
+        ' Mono copies into a folder, so the folder holds a file of the copied name.
+        Dim blocker As String = Directory.CreateDirectory(Path.Combine(Path.GetDirectoryName(DatabaseFiles(idA)(0)), "pcsec" & idA & "_1.ldf")).FullName
+        File.WriteAllText(Path.Combine(blocker, "pcsec" & idB & "_1.ldf"), "")
+        Try
+            ToPage3(import)
+            NextPage(DialogResult.Yes)
+            Assert.True(Find("wpBrowse").Visible)
+            Assert.Contains("Can't copy database file", File.ReadAllText(logFile))
+            Assert.NotEmpty(DatabaseFiles(idA))
+        Finally
+            Directory.Delete(blocker, True)
+        End Try
     End Sub
 
     <Fact>
@@ -153,6 +176,21 @@ Public Class WizardTests
         Assert.Contains(message, File.ReadAllText(logFile))
         Assert.Equal(idA, Owner(idA))
     End Sub
+
+    ''' <summary>
+    ''' Account B's database files, taken off the server into the import folder, with a log file
+    ''' named otherwise than A's; returns that folder.
+    ''' </summary>
+    Private Function FilesOfB() As String
+        NewAccountDatabase(idB)
+        Dim files As String() = DatabaseFiles(idB)
+        Exec("master", "exec sp_detach_db @dbname='pcsec" & idB & "'")
+        Dim import As String = Directory.CreateDirectory(Path.Combine(tmp, "import")).FullName
+        For Each f As String In files
+            File.Move(f, Path.Combine(import, Path.GetFileName(f).Replace("_log", "_1")))
+        Next
+        Return import
+    End Function
 
     ''' <summary>Page 1 and 2 (account A, no backup) to page 3 with the import folder filled in.</summary>
     Private Sub ToPage3(ByVal folder As String)

@@ -93,7 +93,7 @@ Module ModuleMain
                             Continue Do
                         Case "SIGNAL HANDLER"
                             Continue Do
-                        Case " KILLED/ROLLBACK"
+                        Case "KILLED/ROLLBACK"
                             Continue Do
                     End Select
 
@@ -123,8 +123,8 @@ Module ModuleMain
                     Dim ctFakeSessions = 0
 
                     ' Issues KILL again every 500 ms until the command throws, which ends the
-                    ' wait. KillTry is not reset per session, so the 100-try cap covers all
-                    ' sessions in this call.
+                    ' wait, or 100 tries; KillTry counts from 0 for each session.
+                    KillTry = 0
                     Do
                         Dim killCmd2 = New SqlClient.SqlCommand(cmdStr, conn)
                         Try
@@ -292,7 +292,8 @@ Module ModuleMain
                         Directory.CreateDirectory(dbdir)
                     Catch ex As Exception
                         Call LogWrite2(Utilities.LogEventType.Error, "Backup: DBFolder: " & ex.Message)
-                        Return RetCode.RET_CANT_CREATE_DIR
+                        ' The copy is skipped and the database attached again below.
+                        GoTo CONTINUE_HERE
                     End Try
                 End If
                 If Not dbdir.EndsWith("\") Then dbdir = dbdir & "\"

@@ -104,6 +104,23 @@ Public Class BackupTests
     End Sub
 
     <Fact>
+    Public Sub DatedFolderThatCannotBeMadeFailsTheRunAndLeavesTheDatabaseAttached()
+        Dim sConn As String = StartSqlServer("pcsec7")
+        Dim s As BackupSettings = NewSettings()
+        s.sSQLServer = sConn
+        s.SaveSettings()
+        ' A file where the database's dated folder should go.
+        Directory.CreateDirectory(Path.Combine(sDir, "backup", "sql2000"))
+        File.WriteAllText(Path.Combine(sDir, "backup", "sql2000", "pcsec7_" & sStamp), "")
+
+        Dim sOut As String = RunBackup("")
+
+        Assert.Contains("Backup: DBFolder:", sOut)
+        Assert.DoesNotContain("Backup succesfully completed", sOut)
+        Assert.Equal({"master", "pcsec7"}, Databases(sConn))
+    End Sub
+
+    <Fact>
     Public Sub ServerThatCannotBeReachedFailsTheRunAndKeepsTheLastBackupDate()
         Dim s As BackupSettings = NewSettings()
         s.sSQLServer = "Data Source=127.0.0.1," & FreePort() & ";Initial Catalog=master;User ID=sa;Password=pcsec;Connect Timeout=3"
