@@ -762,7 +762,7 @@ CONTINUE_HERE1:
         End If
 
 CONTINUE_HERE2:
-        ' Settings are saved on every path that reaches here, including the already-running one.
+        ' Settings are saved on every path that reaches here (the already-running one has ended above).
         settings.SaveSettings()
         Call LogWrite2(Utilities.LogEventType.Information, "Program stopped")
     End Sub
