@@ -222,6 +222,34 @@ namespace MagicFolder.Tests
             Assert.NotEqual(xy, save(new[] { "y x" }));
         }
 
+        [Fact]
+        public void VistaDBTopicIsNotReusedForALongerStoredTopic()
+        {
+            string account = MakeAccount("vistaDB");
+            var mf = SaveFolder("vistaDB", account, new[] { "tax report 2019" }, dir + "/a.txt");
+            SaveFolder("vistaDB", account, new[] { "tax report" }, dir + "/b.txt");
+            Assert.Equal(2, Count(mf, "vistaDB", "SELECT COUNT(*) FROM GlobalID WHERE Type=3"));
+            Assert.Equal(2, Count(mf, "vistaDB", "SELECT COUNT(*) FROM GlobalID WHERE Type=4"));
+        }
+
+        [Fact]
+        public void SqlServerRenameOfAWebAddressSucceeds()
+        {
+            var f = new MagicFolderCreator.MagicFolder(new MagicFolder2in1(sqlTypes.sql2000, MakeAccount("sql2000")).getConnectionString());
+            f.AddUri("http://example.com/new", "new", "http://example.com/old");
+            Assert.True(f.RenameUriToDatabase(false, null, null));
+        }
+
+        [Theory, InlineData("vistaDB"), InlineData("sql2000")]
+        public void SearchThatStopsOnAnErrorReturnsNull(string engine)
+        {
+            // without a worker the progress report throws on the first row
+            var mf = SaveFolder(engine, MakeAccount(engine), new[] { "news" }, dir + "/news|news", dir + "/news/today.txt", "http://example.com/news|News");
+            Assert.Null(mf.SearchFilesInDatabase("news", null, null));
+            Assert.Null(mf.SearchWebInDatabase("news", null, null));
+            Assert.Null(mf.SearchFoldersInDatabase(dir, null, null));
+        }
+
         [Theory]
         [InlineData("/tmp/docs/a.txt", "6", "a.txt")]
         [InlineData("/tmp/docs", "20", "docs")]

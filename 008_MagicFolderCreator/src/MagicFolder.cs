@@ -248,6 +248,7 @@ namespace MagicFolderCreator
 
                     catch
                     {
+                        this.id_ = null;
                         try
                         {
                             tr.Rollback();
@@ -302,8 +303,8 @@ namespace MagicFolderCreator
                         }
                     }
 
-                    // id_ is null here both after a caught failure and when the lookup and the
-                    // insert each returned nothing.
+                    // id_ is null here after a caught failure, after a failed commit and when
+                    // the lookup and the insert each returned nothing.
                     if (this.id_ == null)
                     {
                         if (DBConnection.dbLog != null)
@@ -1449,12 +1450,12 @@ namespace MagicFolderCreator
                                     break;
                                 case WebType:
                                     // Web entries get no update batch here. The null CommandText
-                                    // skips the execute below.
+                                    // reads back as "" and skips the execute below.
                                     cmd.CommandText = null;
                                     break;
                             }
 
-                            if (cmd.CommandText != null)
+                            if (cmd.CommandText != "")
                             {
                                 cmd.Parameters["@pLocalID"].Value = localID;
                                 cmd.Parameters["@pOldPath"].Value = mfUri.OldPath;
@@ -1511,6 +1512,7 @@ namespace MagicFolderCreator
                                 catch (Exception excp)
                                 {
                                     string message = excp.Message;
+                                    throw;
                                 }
 
                                 finally
@@ -1702,6 +1704,7 @@ namespace MagicFolderCreator
                                     }
                                     catch
                                     {
+                                        throw;
                                     }
                                 }
                             }
@@ -1958,6 +1961,7 @@ namespace MagicFolderCreator
                         catch (Exception excp)
                         {
                             string message = excp.Message;
+                            ret = false;
                         }
 
                         finally
@@ -2144,6 +2148,7 @@ namespace MagicFolderCreator
                         catch (Exception excp)
                         {
                             string message = excp.Message;
+                            ret = false;
                         }
 
                         finally
@@ -2299,6 +2304,7 @@ namespace MagicFolderCreator
                         catch (Exception excp)
                         {
                             string message = excp.Message;
+                            ret = false;
                         }
 
                         finally
@@ -2420,6 +2426,7 @@ namespace MagicFolderCreator
                         catch (Exception excp)
                         {
                             string message = excp.Message;
+                            ret = false;
                         }
 
                         finally

@@ -92,9 +92,8 @@ namespace MagicFolderCreator_VistaDB
 			this.path_ = path;
 			// Throws UriFormatException for a relative path or one Uri cannot parse.
 			Uri fileUri = new Uri(path);
-			// FileInfo is built even for web addresses and may throw on characters invalid in a
-			// file path.
-			FileInfo info = new FileInfo(path);
+			// FileInfo is built only for file URIs, since a web address is no valid file path.
+			FileInfo info = fileUri.IsFile ? new FileInfo(path) : null;
 			// Only file URIs get a title, taken from the last path segment; anything else is
 			// titled "[Untitled]".
 			this.title_ = fileUri.IsFile ? info.Name : @"[Untitled]" ;

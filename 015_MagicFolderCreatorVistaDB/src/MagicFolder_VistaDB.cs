@@ -147,6 +147,7 @@ namespace MagicFolderCreator_VistaDB
 						value = myReader["FromGlobalID"].ToString() ;
 						break ;
 					}
+					myReader.Close() ;
 
 					// Any matching folder is reused; the reader loop keeps only the first row. A
 					// new GlobalID row is created only when no existing folder has this topic set.
@@ -642,11 +643,8 @@ namespace MagicFolderCreator_VistaDB
 								DBConnection.dbLog.Write("Failed To Save " + aUri.Path) ;
 							}
 						}
-						finally 
-						{
-							if (sqlCmd != null) { sqlCmd.Dispose() ; }
-						}
 					}
+					if (sqlCmd != null) { sqlCmd.Dispose() ; }
 				}
 				catch(Exception e)
 				{
@@ -1199,6 +1197,7 @@ namespace MagicFolderCreator_VistaDB
 									}
 									catch
 									{
+										throw ;
 									}
 
 									
@@ -1211,11 +1210,8 @@ namespace MagicFolderCreator_VistaDB
 						{
 							throw ex ;
 						}
-						finally 
-						{
-							if (sqlCmd != null) { sqlCmd.Dispose() ; }
-						}
 					}
+					if (sqlCmd != null) { sqlCmd.Dispose() ; }
 				}
 				catch(Exception ex)
 				{
@@ -1447,6 +1443,7 @@ namespace MagicFolderCreator_VistaDB
 							Exception ee ;
 							ee = e2 ;
 							string s2 = ee.Message ;
+							ok = false ;
 						}
 						finally 
 						{
@@ -1598,6 +1595,7 @@ namespace MagicFolderCreator_VistaDB
 							Exception ee ;
 							ee = e2 ;
 							string s2 = ee.Message ;
+							ok = false ;
 						}
 						finally 
 						{
@@ -1728,6 +1726,7 @@ namespace MagicFolderCreator_VistaDB
 							Exception ee ;
 							ee = e2 ;
 							string s2 = ee.Message ;
+							ok = false ;
 						}
 						finally 
 						{
@@ -1826,6 +1825,7 @@ namespace MagicFolderCreator_VistaDB
 							Exception ee ;
 							ee = e2 ;
 							string s2 = ee.Message ;
+							ok = false ;
 						}
 						finally 
 						{

@@ -102,19 +102,21 @@ namespace MagicFolderCreator_VistaDB
 				// parameters.
 				strQuery.AppendFormat("\t    WHERE\t(CAST(KeywordID AS NVARCHAR(25)) + '-' + CAST(seq AS NVARCHAR(25))) IN {0}", this.keywords_.ToString());
 				strQuery.Append("\t            GROUP BY GlobalID");
-				// A GlobalID matches only when all keywords hit, in the same order; a stored topic
-				// with extra keywords beyond these also matches.
-				strQuery.AppendFormat("   )   WHERE Cnt={0}", this.keywords_.Count.ToString());
+				// A GlobalID matches only when all keywords hit, in the same order, and it has no
+				// keyword beyond these.
+				strQuery.AppendFormat("   )   WHERE Cnt={0} AND GlobalID NOT IN (SELECT GlobalID FROM Keystring WHERE Seq > Cnt)", this.keywords_.Count.ToString());
 				command.CommandText = strQuery.ToString();
 				VistaDBParameter p = new VistaDBParameter();
 
 				VistaDBDataReader rdr = command.ExecuteReader();
-				// Only the first matching GlobalID is used; the reader is never closed here.
+				// Only the first matching GlobalID is used; the reader is closed before the next
+				// command runs on this connection.
 				while (rdr.Read())
 				{
 					this.id_ = rdr.GetValue(0).ToString();
 					break;
 				}
+				rdr.Close();
 
 				// No match found, so a new GlobalID row of type Topic.DBType is created.
 				if (this.id_ == "" || this.id_ == null) //We did not found any matching topics
