@@ -223,13 +223,14 @@ namespace MagicFolder.Tests
         }
 
         [Fact]
-        public void VistaDBTopicIsNotReusedForALongerStoredTopic()
+        public void VistaDBFolderIsReusedOnlyForTheExactTopics()
         {
             string account = MakeAccount("vistaDB");
-            var mf = SaveFolder("vistaDB", account, new[] { "tax report 2019" }, dir + "/a.txt");
-            SaveFolder("vistaDB", account, new[] { "tax report" }, dir + "/b.txt");
-            Assert.Equal(2, Count(mf, "vistaDB", "SELECT COUNT(*) FROM GlobalID WHERE Type=3"));
-            Assert.Equal(2, Count(mf, "vistaDB", "SELECT COUNT(*) FROM GlobalID WHERE Type=4"));
+            var mf = SaveFolder("vistaDB", account, new[] { "docs", "tax report 2019" }, dir + "/a.txt");
+            SaveFolder("vistaDB", account, new[] { "docs", "tax report" }, dir + "/b.txt");
+            SaveFolder("vistaDB", account, new[] { "docs" }, dir + "/c.txt");
+            Assert.Equal(3, Count(mf, "vistaDB", "SELECT COUNT(*) FROM GlobalID WHERE Type=3"));
+            Assert.Equal(3, Count(mf, "vistaDB", "SELECT COUNT(*) FROM GlobalID WHERE Type=4"));
         }
 
         [Fact]

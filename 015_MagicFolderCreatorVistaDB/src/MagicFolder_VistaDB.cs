@@ -126,8 +126,8 @@ namespace MagicFolderCreator_VistaDB
 					sb.Append("                        WHERE	") ;
 					// topics_.ToString() is spliced in straight after IN, so it has to render as a
 					// parenthesized list of topic GlobalIDs. The inner query counts, per folder,
-					// how many of these topics it links to. Only links into this list are counted,
-					// so a folder linked to all the topics plus others also matches.
+					// how many of these topics it links to. Only links into this list are counted
+					// there; the outer count of all its topic links drops a folder with others.
 					sb.Append(string.Format("                       ToGlobalID IN {0}", topics_.ToString())) ;
 					sb.Append(string.Format("                       AND GlobalID.Type={0}", "3")) ;
 					sb.Append("                    GROUP BY ") ;
@@ -139,6 +139,8 @@ namespace MagicFolderCreator_VistaDB
 					// to two of them gives Cnt=2 and is not.
 					sb.Append(string.Format("              cnt={0}",topics_.Count)) ;
 					sb.Append("             )") ;
+					sb.Append("        AND GlobalID.Type=3 GROUP BY FromGlobalID HAVING COUNT(FromGlobalID)=@pCnt") ;
+					cmd.Parameters.Add("@pCnt", VistaDBType.Int).Value = topics_.Count ;
 					cmd.CommandText = sb.ToString() ;
 					VistaDBDataReader myReader = cmd.ExecuteReader() ;
 
