@@ -422,7 +422,7 @@ namespace RALVAVAN.WindowsImporter
             catch
             {
             }
-            
+            GC.KeepAlive(m);
         }
 		/// <summary>
 		/// This method responds to the Click event on the Choose Folder button.
@@ -622,6 +622,10 @@ namespace RALVAVAN.WindowsImporter
 
                         tempDlg.Close();
                     }
+                    else
+                    {
+                        return;
+                    }
                 }
                 // Creating Upload rebinds UploadToRalvavan's static stop events to this form's
                 // pair, so it must come before the thread starts.
@@ -658,8 +662,10 @@ namespace RALVAVAN.WindowsImporter
                 extractor2.Extracting += new FileExtractor.FileExtractor.ExtractProcessingEventHandler(extractor2_Extracting);
                 xmlFilename = extractor2.Extract(userSelectedFolder, pathToXML);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                xmlFilename = "";
+                MessageBox.Show("An error has occurred during the folder scan. Error: " + ex.Message);
             }
         }
 

@@ -80,9 +80,9 @@ namespace SystemTrayIcon
 			}
 			catch
 			{
-				// If the registration check throws, the helper is started by bare name. It is then
-				// looked up the way Process.Start resolves names, not in the startup folder.
-				System.Diagnostics.Process.Start("RegisterCasini.exe");
+				// If the registration check throws, the helper is started all the same, from the
+				// startup folder as above.
+				System.Diagnostics.Process.Start(System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "RegisterCasini.exe"));
 				
 			}
 
@@ -831,8 +831,9 @@ namespace SystemTrayIcon
 			}
 
 			//
-			// Update check box
+			// Update check box (Load runs again from Ok and Select a Server: one handler only)
 			//
+			checkBox_popup.CheckStateChanged-=new EventHandler(checkBox_popup_CheckStateChanged);
 			checkBox_popup.CheckStateChanged+=new EventHandler(checkBox_popup_CheckStateChanged);
 			UserSetting.loadSettingFromFile();
 			// Any stored value containing "true" counts as auto-popup. Otherwise the form stays
@@ -982,7 +983,8 @@ namespace SystemTrayIcon
 		private void listView1_SelectedIndexChanged(object sender, System.EventArgs e)
 		{
 			// SelectedIndexChanged also fires when a selection is cleared. Then nothing is
-			// connected, but the browser is still brought forward.
+			// connected and nothing happens; connecting brings the browser forward and closes
+			// the notebook.
 			if (listView1.SelectedItems.Count == 1)
 			{
 				textBox_selectedURL.Text = listView1.SelectedItems[0].Tag.ToString();
@@ -990,28 +992,6 @@ namespace SystemTrayIcon
 				button_connect_Click(sender, e);
 				form_browser.updateServerName(textBox_selectedURL.Text);
 			}		
-
-			form_browser.Show();
-			form_browser.Activate();
-
-			//
-			//  Kill notebook is existing
-			//
-			System.Diagnostics.Process [] noteBooks = System.Diagnostics.Process.GetProcessesByName("RalvavanNote");
-			if (noteBooks.Length > 0) System.Windows.Forms.MessageBox.Show("RALVAVAN is switching to a different server. \nRALVAVAN Notebook will be closed. You can relaunch it again from \nRALVAVAN at the System Tray (Lower right of Task bar).");
-			
-
-			foreach (System.Diagnostics.Process p in noteBooks)
-			{
-				try
-				{
-					p.Kill();
-				}
-				catch
-				{
-					break;
-				}
-			}
 		}
 
 		private void button2_Click(object sender, System.EventArgs e)
@@ -1229,8 +1209,8 @@ namespace SystemTrayIcon
 					if (webList.info != null)
 					for (int i=0;i<webList.info.Length;i++)
 					{
-						// find local server in the list
-						if (webList.info[i].site.ToLower().StartsWith("http:"))
+						// find local server in the list; one the user renamed is still there and keeps its name
+						if (webList.info[i].site.ToLower().StartsWith("http:") && !UserSetting.servers.ContainsKey(webList.info[i].site.ToLower()))
 						{
 							UserSetting.servers.Add(webList.info[i].site.ToLower(), 
 													"Local: On this computer-" + webList.info[i].engine);

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 using Ralvavan.Config;
 using Ralvavan.SQL;
@@ -89,6 +90,46 @@ namespace SystemTrayIcon.Tests
 			Assert.False(Items().ContainsKey("http://myhost:8080/"));
 			UserSetting.loadSettingFromFile();
 			Assert.False(UserSetting.servers.ContainsKey("http://myhost:8080/"));
+		}
+
+		[Fact]
+		public void A_local_server_renamed_by_its_URL_keeps_the_name_and_the_other_local_servers_stay()
+		{
+			NewForm().Show();
+			string[] renamed = Engines()[0];
+			Field<TextBox>("textBox_serverName").Text = "My server";
+			Field<TextBox>("textBox_serverURL").Text = renamed[2];
+			Call("button2_Click");
+
+			Assert.DoesNotContain(messages, m => m.StartsWith("Error"));
+			Dictionary<string, ListViewItem> items = Items();
+			Assert.Equal("My server", items[renamed[2].ToLower()].Text);
+			foreach (string[] e in Engines().Skip(1))
+				Assert.Equal("Local: On this computer-" + e[0], items[e[2].ToLower()].Text);
+		}
+
+		[Fact]
+		public void Clearing_the_selection_leaves_the_notebook_and_choosing_a_server_warns_once()
+		{
+			Registry2.clientLocation = AppDomain.CurrentDomain.BaseDirectory.TrimEnd('/') + "/";
+			NewForm().Show();
+			int[] others = Running("RalvavanNote").Select(p => p.Id).ToArray();
+			Call("toolStripMenuItem1_notebook_Click");
+			int note = 0;
+			Assert.True(WaitFor(() => (note = Running("RalvavanNote").Select(p => p.Id).FirstOrDefault(id => !others.Contains(id))) != 0));
+			try
+			{
+				Call("listView1_SelectedIndexChanged");
+				Assert.Contains(note, Running("RalvavanNote").Select(p => p.Id));
+
+				Items()[Engines()[0][2].ToLower()].Selected = true;
+				Assert.True(WaitFor(() => !Running("RalvavanNote").Any(p => p.Id == note)));
+				Assert.Single(messages, m => m.StartsWith("RALVAVAN is switching"));
+			}
+			finally
+			{
+				foreach (Process p in Running("RalvavanNote")) if (p.Id == note) p.Kill();
+			}
 		}
 
 		[Fact]
