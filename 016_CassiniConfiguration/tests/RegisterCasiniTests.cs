@@ -149,6 +149,21 @@ namespace CassiniConfiguration.Tests
         }
 
         [Fact]
+        public void AFailedFirstPass_PromptsOnce_WhenTheRestartAndRetryRegister()
+        {
+            Directory.CreateDirectory(CassiniRegister.ralvavan_webServices);
+            File.WriteAllText(Path.Combine(CassiniRegister.ralvavan_webServices, "web.config"), "");
+            CassiniRegister.register_webservices();
+
+            using (MessageBoxes boxes = new MessageBoxes())
+            {
+                boxes.Answer = text => text.Contains("#0805310620") && !boxes.Shown.Exists(t => t.Contains("#0805310620")) ? DialogResult.Yes : DialogResult.No;
+                RunMain();
+                Assert.Single(boxes.Shown, t => t.Contains("#0805310620"));
+            }
+        }
+
+        [Fact]
         public void Check_IsFalse_ForAPresentSiteThatIsNotRegistered()
         {
             LayOutSite(CassiniRegister.ralvavan_root_sql2005);
@@ -160,10 +175,11 @@ namespace CassiniConfiguration.Tests
         }
     }
 
-    /// <summary>Answers No to each message box the code shows and keeps its text.</summary>
+    /// <summary>Answers each message box the code shows (No unless told otherwise) and keeps its text.</summary>
     sealed class MessageBoxes : IDisposable
     {
         public readonly List<string> Shown = new List<string>();
+        public Func<string, DialogResult> Answer = text => DialogResult.No;
         readonly Timer timer = new Timer();
 
         public MessageBoxes()
@@ -175,8 +191,9 @@ namespace CassiniConfiguration.Tests
                     if (f.Modal)
                     {
                         FieldInfo text = f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic);
-                        Shown.Add(text != null ? (string)text.GetValue(f) : f.Text);
-                        f.DialogResult = DialogResult.No;
+                        string shown = text != null ? (string)text.GetValue(f) : f.Text;
+                        f.DialogResult = Answer(shown);
+                        Shown.Add(shown);
                         break;
                     }
             };
