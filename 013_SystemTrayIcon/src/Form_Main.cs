@@ -983,15 +983,36 @@ namespace SystemTrayIcon
 		private void listView1_SelectedIndexChanged(object sender, System.EventArgs e)
 		{
 			// SelectedIndexChanged also fires when a selection is cleared. Then nothing is
-			// connected and nothing happens; connecting brings the browser forward and closes
-			// the notebook.
+			// connected, and the browser and the notebook are left as they are.
 			if (listView1.SelectedItems.Count == 1)
 			{
 				textBox_selectedURL.Text = listView1.SelectedItems[0].Tag.ToString();
 
 				button_connect_Click(sender, e);
 				form_browser.updateServerName(textBox_selectedURL.Text);
-			}		
+
+			form_browser.Show();
+			form_browser.Activate();
+
+			//
+			//  Kill notebook is existing
+			//
+			System.Diagnostics.Process [] noteBooks = System.Diagnostics.Process.GetProcessesByName("RalvavanNote");
+			if (noteBooks.Length > 0) System.Windows.Forms.MessageBox.Show("RALVAVAN is switching to a different server. \nRALVAVAN Notebook will be closed. You can relaunch it again from \nRALVAVAN at the System Tray (Lower right of Task bar).");
+		
+
+			foreach (System.Diagnostics.Process p in noteBooks)
+			{
+				try
+				{
+					p.Kill();
+				}
+				catch
+				{
+					break;
+				}
+			}
+			}
 		}
 
 		private void button2_Click(object sender, System.EventArgs e)
