@@ -128,6 +128,9 @@ namespace ObmeTor.Tests
             });
             fx.Call("button5_Click");
 
+            bool movedWhileUiBusy = false; // the update runs off the UI thread, which stays free for Cancel
+            fx.Ui(() => movedWhileUiBusy = Accounts.WaitFor(() => Accounts.Count(fx.Account, moved + "/plan.txt") == 1, 20));
+            Assert.True(movedWhileUiBusy, "the update waited for the UI thread");
             Assert.True(Accounts.WaitFor(() =>
             {
                 string text = null;

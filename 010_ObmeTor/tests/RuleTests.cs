@@ -1,7 +1,8 @@
 // The program start (Main: noshow, then a second start with quit) as its own process, and the rules the
 // jobs rest on: change events kept only when written within 3 minutes, repeated events removed with
 // the old path kept through save and load, delete/rename to all accounts, watchers only for checked
-// folders with types.
+// folders with types, file types as whole entries, settings saved without file types, a sql2005
+// connection string.
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -146,6 +147,40 @@ namespace ObmeTor.Tests
             }
             Assert.Equal(1, Accounts.Count(chosen, made));
             Assert.Equal(0, Accounts.Count(other, made));
+        }
+
+        [Fact]
+        public void FileTypesMatchWholeEntries()
+        {
+            var setting = new UserSetting(); // the default library: ".txt" first, ".tif" after ".tiff"
+            string folder = dir.ToLower();
+            foreach (string type in new[] { ".tiff", ".doc", ".tif" }) setting.addFileWatchType(folder, type);
+            Assert.Equal(".tiff|.doc|.tif", setting.getFileWatchType(folder));
+            setting.removeFileWatchType(folder, ".do");
+            setting.removeFileWatchType(folder, ".TIF");
+            Assert.Equal(".tiff|.doc", setting.getFileWatchType(folder));
+
+            setting.removeFileTypesLibrary(".txt|.tif"); // confirmed Yes by the message box watch
+            Assert.Equal(ObmeTor.DefaultFileTypes.Replace(".txt|", "").Replace("|.tif|", "|"), setting.getFileTypesLibrary);
+        }
+
+        [Fact]
+        public void SettingsSavedWithoutFileTypes()
+        {
+            var setting = new UserSetting { SQLAccount = "ann@test.local" };
+            setting.GetWatchTypes.Clear();
+            setting.saveSettingToFile(dir + "/watcher.config");
+            var loaded = new UserSetting();
+            loaded.loadSettingFromFile(dir + "/watcher.config");
+            Assert.Equal("ann@test.local", loaded.SQLAccount);
+        }
+
+        [Fact]
+        public void Sql2005HasAConnectionString()
+        {
+            Type t = typeof(Form1).Assembly.GetType("ELVETIA.ElveTiaConnectionString");
+            object c = Activator.CreateInstance(t, Ralvavan.SQL.sqlTypes.sql2005);
+            Assert.False(string.IsNullOrEmpty((string)t.GetMethod("getSring").Invoke(c, null)));
         }
 
         [Fact]

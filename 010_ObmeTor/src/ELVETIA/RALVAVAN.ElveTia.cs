@@ -66,8 +66,8 @@ namespace ELVETIA
         }
 
         /// <summary>
-        /// A value outside the listed kinds gets the same string as sql2000: the local server with
-        /// Windows login.
+        /// sql2005 and a value outside the listed kinds get the same string as sql2000: the local
+        /// server with Windows login.
         /// </summary>
         public string getSring()
         {
@@ -82,7 +82,7 @@ namespace ELVETIA
                     conn = "Data Source =pcsecretary.vdb3; Open Mode = NonexclusiveReadWrite";
                     break;
                 case sqlTypes.sql2005:
-                    break;
+                    goto default;
                 default:
                     conn = "Persist Security Info=False;" + "Integrated Security=SSPI;" + "database=PCSecretary;" + "server=(local);Connect Timeout=30; Connection LifeTime=60;";
                     break;

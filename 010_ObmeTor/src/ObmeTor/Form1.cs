@@ -206,7 +206,7 @@ namespace ObmeTor
             Clock_MagicFolderUpload.Elapsed += new System.Timers.ElapsedEventHandler(Clock_MagicFolderUpload_Elapsed);
             Clock_MagicFolderUpload.Interval = 2000;
             System.Diagnostics.Process process = System.Diagnostics.Process.GetCurrentProcess();
-            try { process.PriorityClass = ProcessPriorityClass.RealTime; } catch { } // refused on Linux without root
+            try { process.PriorityClass = ProcessPriorityClass.Normal; } catch { } // may be refused on Linux
 
         }
 
@@ -253,7 +253,7 @@ namespace ObmeTor
 
             // Uploads only when an engine and account are chosen and something is queued. An empty
             // queue just lets the timer lapse.
-            if (userSetting.SQLType != null && userSetting.SQLAccount != "" && userSetting.SQLAccount != null 
+            if (userSetting.SQLType != null && userSetting.SQLType != "" && userSetting.SQLAccount != null 
                 && userSetting.SQLAccount != "" && NodeList.Count > 0)
             {
                 // Account entries may carry a suffix in parentheses; only the part before "(" is
@@ -280,15 +280,16 @@ namespace ObmeTor
                 {
                     try
                     {
-                        // Copies the pending nodes and then clears NodeList, so files reported
-                        // during the upload start the next batch instead of being sent twice.
+                        // Copies the pending nodes and removes them from NodeList once they are
+                        // uploaded, so files reported during the upload start the next batch
+                        // instead of being sent twice, and a failed upload keeps its nodes for it.
                         List<EnrollFiles> lst = new List<EnrollFiles>();
                         if (NodeList != null)
                         {
-                            lst.AddRange(NodeList);
+                            lock (NodeList) lst.AddRange(NodeList);
                         }
-                        NodeList.Clear();
                         ELVETIA.SQLTalk.upLoadMagicFolders(userSetting.SQLType, acct, lst);
+                        lock (NodeList) NodeList.RemoveRange(0, lst.Count);
                     }
                     catch
                     {
@@ -312,7 +313,7 @@ namespace ObmeTor
             // A null node still restarts the timer but adds nothing.
             if (enFiles != null)
             {
-                NodeList.Add(enFiles);
+                lock (NodeList) NodeList.Add(enFiles);
             }
 
             // Debounce: every new node restarts the 2-second countdown, so a burst of file events
@@ -347,6 +348,13 @@ namespace ObmeTor
 
         void FileSyncRemotable_quitEvent()
         {
+            // Arrives on a remoting thread: the form is closed on its own thread, as in
+            // FileSyncRemotable_showUIEvent.
+            if (this.InvokeRequired)
+            {
+                this.Invoke(new ElvaLio.FileSyncRemotable.QuitDelegate(FileSyncRemotable_quitEvent));
+                return;
+            }
             // Must be set before Close. Otherwise FormClosing would treat this as a user close,
             // cancel it and only hide the window.
             remotingQuit = true;
@@ -1522,12 +1530,16 @@ namespace ObmeTor
             this.backgroundWorker1.WorkerReportsProgress = true;
             this.backgroundWorker1.WorkerSupportsCancellation = true;
             this.backgroundWorker1.DoWork += new System.ComponentModel.DoWorkEventHandler(this.backgroundWorker1_DoWork);
+            this.backgroundWorker1.ProgressChanged += new System.ComponentModel.ProgressChangedEventHandler(this.worker1_ProgressChanged);
+            this.backgroundWorker1.RunWorkerCompleted += new System.ComponentModel.RunWorkerCompletedEventHandler(this.worker1_RunWorkerCompleted);
             // 
             // backgroundWorker2
             // 
             this.backgroundWorker2.WorkerReportsProgress = true;
             this.backgroundWorker2.WorkerSupportsCancellation = true;
             this.backgroundWorker2.DoWork += new System.ComponentModel.DoWorkEventHandler(this.backgroundWorker2_DoWork);
+            this.backgroundWorker2.ProgressChanged += new System.ComponentModel.ProgressChangedEventHandler(this.worker2_ProgressChanged);
+            this.backgroundWorker2.RunWorkerCompleted += new System.ComponentModel.RunWorkerCompletedEventHandler(this.worker2_RunWorkerCompleted);
             // 
             // Form1
             // 
@@ -1733,7 +1745,7 @@ namespace ObmeTor
                     foreach (EnrollFiles item in arr1)
                     {
 
-                        if (this.SearchBox.Text != "" && SearchBox.Text != null)
+                        if (item != null && this.SearchBox.Text != "" && SearchBox.Text != null)
                         {
 
                             bool skip = false;
@@ -2066,8 +2078,8 @@ namespace ObmeTor
 
 
         /// <summary>
-        /// Also re-run by the default-settings button, so the column adds and combo fills below
-        /// happen again on each call.
+        /// Also re-run by the default-settings button, so the column and combo fills below
+        /// happen again on each call; both are cleared first.
         /// </summary>
         public void Form1_Load(object sender, System.EventArgs e)
         {
@@ -2081,6 +2093,7 @@ namespace ObmeTor
             listView1.Sorting = System.Windows.Forms.SortOrder.Descending;
             // Column 1 is one pixel wide and holds the minutes value used for sorting. Its order
             // must match the SubItems added in showFileHistory and showFiles.
+            listView1.Columns.Clear();
             listView1.Columns.Add("", 21, System.Windows.Forms.HorizontalAlignment.Right);
             listView1.Columns.Add("", 1, System.Windows.Forms.HorizontalAlignment.Left);
             listView1.Columns.Add("Name", 180, System.Windows.Forms.HorizontalAlignment.Left);
@@ -2093,6 +2106,7 @@ namespace ObmeTor
             listView2.View = View.Details;
             listView2.Sorting = SortOrder.Ascending;
             listView2.FullRowSelect = true;
+            listView2.Columns.Clear();
             listView2.Columns.Add("", 21, HorizontalAlignment.Left);
             listView2.Columns.Add("", 1, HorizontalAlignment.Left);
             listView2.Columns.Add("Folder", 200, HorizontalAlignment.Left);
@@ -2977,9 +2991,9 @@ namespace ObmeTor
                 Array.Sort(arr);
                 foreach (string tp in arr)
                 {
-                    // A type counts as watched if it appears anywhere in the folder's type string,
-                    // so ".doc" also shows as checked when only ".docx" is watched.
-                    if (userSetting.getFileWatchType(str).IndexOf(tp.ToLower()) > -1)
+                    // A type counts as watched if it is a whole entry of the folder's type string,
+                    // so ".doc" does not show as checked when only ".docx" is watched.
+                    if (("|" + userSetting.getFileWatchType(str) + "|").IndexOf("|" + tp.ToLower() + "|") > -1)
                     {
                         checkedListBox_WatchFileTypes.Items.Add(tp, true);
                     }
@@ -3015,7 +3029,7 @@ namespace ObmeTor
                 {
                     foreach (string tp in arr)
                     {
-                        if (userSetting.getFileWatchType(str).IndexOf(tp.ToLower()) > -1)
+                        if (("|" + userSetting.getFileWatchType(str) + "|").IndexOf("|" + tp.ToLower() + "|") > -1)
                         {
                             checkedListBox_WatchFileTypes.Items.Add(tp, true);
                         }
@@ -3089,7 +3103,7 @@ namespace ObmeTor
 
                         // Adding puts the type into the shared library and also into this folder's
                         // watch list. Removing takes it out of both.
-                        if (userSetting.getFileTypesLibrary.IndexOf(extStrNew.ToLower()) < 0)
+                        if (("|" + userSetting.getFileTypesLibrary + "|").IndexOf("|" + extStrNew.ToLower() + "|") < 0)
                         {
                             userSetting.addFileTypesLibrary(extStrNew.ToLower());
                             if (temp1 == null)
@@ -3112,7 +3126,7 @@ namespace ObmeTor
                                 temp = temp + ",\"" + extStrNew + "\"";
                             }
                         }
-                        if (userSetting.getFileWatchType(folder.ToLower()).IndexOf(extStrNew.ToLower()) < 0)
+                        if (("|" + userSetting.getFileWatchType(folder.ToLower()) + "|").IndexOf("|" + extStrNew.ToLower() + "|") < 0)
                         {
                             userSetting.addFileWatchType(folder.ToLower(), extStrNew.ToLower()); //since the filetypes may not be already watched for this folder.
                         }
@@ -3121,9 +3135,9 @@ namespace ObmeTor
                     }
                     else
                     {
-                        if (userSetting.getFileTypesLibrary.IndexOf(extStrNew.ToLower()) > -1)
+                        if (("|" + userSetting.getFileTypesLibrary + "|").IndexOf("|" + extStrNew.ToLower() + "|") > -1)
                         {
-                            userSetting.removeFileTypesLibrary(extStrNew);
+                            userSetting.removeFileTypesLibrary(extStrNew.ToLower());
                             if (temp1 == null)
                             {
                                 temp1 = "\"" + extStrNew + "\""; //tempp is a string used to display in the message box.
@@ -3616,11 +3630,8 @@ namespace ObmeTor
             }
             catch
             {
-                if (!Path.IsPathRooted(richTextBox_oldpath.Text))
-                {
-                    System.Windows.Forms.MessageBox.Show("The 'OLD folder location' you have entered does not appear to be a valid folder path. An example of valid folder path is 'c:\\projects\\task A'.");
-                    return;
-                }
+                System.Windows.Forms.MessageBox.Show("The 'OLD folder location' you have entered does not appear to be a valid folder path. An example of valid folder path is 'c:\\projects\\task A'.");
+                return;
             }
 
 
@@ -3634,11 +3645,8 @@ namespace ObmeTor
             }
             catch
             {
-                if (!Path.IsPathRooted(richTextBox_newpath.Text))
-                {
-                    System.Windows.Forms.MessageBox.Show("The 'NEW folder location' you have entered does not appear to be a valid folder path. An example of valid folder path is 'c:\\projects\\task A'.");
-                    return;
-                }
+                System.Windows.Forms.MessageBox.Show("The 'NEW folder location' you have entered does not appear to be a valid folder path. An example of valid folder path is 'c:\\projects\\task A'.");
+                return;
             }
             if (comboBox_SQLType_UpdateFolder.SelectedItem == null || comboBox_SQLType_UpdateFolder.SelectedItem.ToString() == "")
             {
@@ -3692,7 +3700,7 @@ namespace ObmeTor
                 button_Update.Enabled = false;
                 button_UpdateCancel.Enabled = true;
                 progressBar1.Value = 0;
-                backgroundWorker1.RunWorkerAsync(); 
+                backgroundWorker1.RunWorkerAsync(new string[] { comboBox_SQLType_UpdateFolder.Text, comboBox_Account_UpdateFolder.Text, richTextBox_oldpath.Text, richTextBox_newpath.Text }); 
             }
             catch (Exception)
             {
@@ -3714,21 +3722,12 @@ namespace ObmeTor
         delegate void safeInvoker_backgroundWorker_DoWork(object sender, DoWorkEventArgs e);
         private void backgroundWorker1_DoWork(object sender, DoWorkEventArgs e)
         {
-            // Invoke moves the whole body onto the UI thread so the combo boxes and text boxes can
-            // be read directly; the path replacement call runs there too.
-            if (this.InvokeRequired)
-            {
-                safeInvoker_backgroundWorker_DoWork safeInvoker = new safeInvoker_backgroundWorker_DoWork(backgroundWorker1_DoWork);
-                this.Invoke(safeInvoker, sender, e);
-            }
-            else // control is safe.
-            {
-                worker1 = sender as BackgroundWorker;          
-                ELVETIA.SQLTalk.ReplaceFilesFolder(comboBox_SQLType_UpdateFolder.Text, comboBox_Account_UpdateFolder.Text, richTextBox_oldpath.Text, richTextBox_newpath.Text, worker1, e);           
-                // These handlers are attached after the replacement call returns.
-                worker1.ProgressChanged += new ProgressChangedEventHandler(worker1_ProgressChanged);        
-                worker1.RunWorkerCompleted += new RunWorkerCompletedEventHandler(worker1_RunWorkerCompleted);
-            }
+            // Runs on the worker's thread, so the window stays responsive and Cancel can be
+            // clicked. The engine, account and paths were read on the UI thread by button5_Click
+            // and come in e.Argument.
+            string[] args = (string[])e.Argument;
+            worker1 = sender as BackgroundWorker;          
+            ELVETIA.SQLTalk.ReplaceFilesFolder(args[0], args[1], args[2], args[3], worker1, e);           
         }
 
         private void worker1_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
@@ -3810,8 +3809,6 @@ namespace ObmeTor
                 {
                     System.Windows.Forms.MessageBox.Show("No items found under search term '" + this.SearchBox.Text + "'.");
                 }
-                worker2.ProgressChanged += new ProgressChangedEventHandler(worker2_ProgressChanged);
-                worker2.RunWorkerCompleted += new RunWorkerCompletedEventHandler(worker2_RunWorkerCompleted);
             }
         }
 

@@ -125,13 +125,12 @@ namespace ObmeTor
             XmlElement log = doc.CreateElement("Log");
 
             // Keeps at most MAX_NO_OF_FILE_HISTORY entries, taken from the newest end. With 620
-            // entries and a cap of 500, limit is 120, so indexes 619 down to 120 are written,
-            // newest first.
+            // entries and a cap of 500, limit is 120, so indexes 120 to 619 are written.
             int limit = (fileList_.Count - MAX_NO_OF_FILE_HISTORY) > 0 ? (fileList_.Count - MAX_NO_OF_FILE_HISTORY) : 0;
             EnrollFiles ef = new EnrollFiles();
-            // Walks backwards, so the file holds events newest first. Loading adds them back in
-            // file order, so the order of a reloaded list is reversed from the in-memory order.
-            for (int i = fileList_.Count - 1; i >= limit; i--)
+            // Walks forwards, so the file holds events in the in-memory order, oldest first, and a
+            // reloaded list keeps it.
+            for (int i = limit; i < fileList_.Count; i++)
             {
                 XmlElement ev = doc.CreateElement("Event");
                 ef = (EnrollFiles)fileList_[i];
@@ -216,13 +215,13 @@ namespace ObmeTor
             ef.path = path;
             ef.oldPath = oldpath;
             ef.eventType = eventType;
-            fileList.Add(ef);
+            lock (fileList_) fileList.Add(ef);
         }
         public void AddToHistoryList(List<EnrollFiles> arr)
         {
             if (arr != null)
             {
-                fileList.AddRange(arr);
+                lock (fileList_) fileList.AddRange(arr);
             }
         }
         public void AddToHistoryList(string path, DateTime time, int eventType)
@@ -237,12 +236,12 @@ namespace ObmeTor
         }
         private bool isWatchFileType(string path)
         {
-            // A plain substring test on the joined type string: ".do" matches inside ".doc", and a
-            // path with no extension gives "", which IndexOf always finds. Names starting with "~"
-            // are rejected as temporary files.
+            // Whole entries of the joined type string only, so ".do" does not match ".doc". A path
+            // with no extension (a folder) always matches: the Recent Folders list is built from
+            // those. Names starting with "~" are rejected as temporary files.
             string fileExt = System.IO.Path.GetExtension(path).ToLower();
             string fileName = System.IO.Path.GetFileName(path);
-            if (fileWatchType_.IndexOf(fileExt) > -1 && (!fileName.StartsWith("~")))
+            if ((fileExt == "" || ("|" + fileWatchType_ + "|").IndexOf("|" + fileExt + "|") > -1) && (!fileName.StartsWith("~")))
             {
                 return true;
             }
@@ -278,8 +277,11 @@ namespace ObmeTor
                     // Replaces only the first StartingCount entries with the cleaned result,
                     // keeping anything appended while the cleanup ran. If the list shrank
                     // meanwhile, the count is clamped to its current size.
-                    fileList.RemoveRange(0, StartingCount >= fileList.Count ? this.fileList.Count : StartingCount);
-                    fileList.InsertRange(0, result);
+                    lock (fileList_)
+                    {
+                        fileList.RemoveRange(0, StartingCount >= fileList.Count ? this.fileList.Count : StartingCount);
+                        fileList.InsertRange(0, result);
+                    }
                 }
             }
             catch { }
@@ -293,7 +295,7 @@ namespace ObmeTor
         private void watcher_Changed(object source, FileSystemEventArgs e)
         {
             if (isWatchFileType(e.FullPath))
-                LogWatcherEvents.Add(e);
+                lock (LogWatcherEvents) LogWatcherEvents.Add(e);
             // The events are only queued here. The one second timer drains them later, so a burst
             // of watcher events is handled as one batch.
             if (!Clock.Enabled) Clock.Start();
@@ -301,19 +303,19 @@ namespace ObmeTor
         private void watcher_Created(object source, FileSystemEventArgs e)
         {
             if (isWatchFileType(e.FullPath))
-                LogWatcherEvents.Add(e);
+                lock (LogWatcherEvents) LogWatcherEvents.Add(e);
             if (!Clock.Enabled) Clock.Start();
         }
         private void watcher_Renamed(object source, RenamedEventArgs e)
         {
             if (isWatchFileType(e.FullPath))
-                LogWatcherEvents.Add(e);
+                lock (LogWatcherEvents) LogWatcherEvents.Add(e);
             if (!Clock.Enabled) Clock.Start();
         }
         private void watcher_Deleted(object sender, FileSystemEventArgs e)
         {
             if (isWatchFileType(e.FullPath))
-                LogWatcherEvents.Add(e);
+                lock (LogWatcherEvents) LogWatcherEvents.Add(e);
             if (!Clock.Enabled) Clock.Start();
         }
         private void pushFileSystemEvent()
@@ -367,7 +369,7 @@ namespace ObmeTor
                     }
                     if (isWatchFileType(ef.path))
                     {
-                        FileSystemEventList.Add(ef);
+                        lock (FileSystemEventList) FileSystemEventList.Add(ef);
                     }
                     // Flushes early once more than 400 events have built up, so one long burst
                     // does not hold everything until the end.
@@ -377,7 +379,7 @@ namespace ObmeTor
                     }
                     if (LogWatcherEvents.Count > 0)
                     {
-                        LogWatcherEvents.RemoveAt(0);
+                        lock (LogWatcherEvents) LogWatcherEvents.RemoveAt(0);
                     }
                 }
             }
@@ -385,7 +387,7 @@ namespace ObmeTor
             {
                 if (LogWatcherEvents.Count > 0)
                 {
-                    LogWatcherEvents.RemoveAt(0);
+                    lock (LogWatcherEvents) LogWatcherEvents.RemoveAt(0);
                 }
             }
             finally
@@ -478,7 +480,7 @@ namespace ObmeTor
                 ArrayList tempFileSystemEventList = new ArrayList();
                 if (FileSystemEventList != null)
                 {
-                    tempFileSystemEventList.AddRange(FileSystemEventList);
+                    lock (FileSystemEventList) tempFileSystemEventList.AddRange(FileSystemEventList);
                 }
 
                 EnrollFiles enFilesTemp = new EnrollFiles();
@@ -547,7 +549,7 @@ namespace ObmeTor
                         }
                         // Removed before the event is raised, so a handler that throws does not
                         // leave the same entry to be handled again.
-                        FileSystemEventList.RemoveAt(0);
+                        lock (FileSystemEventList) FileSystemEventList.RemoveAt(0);
                         if (ef != null)
                         {
                             // The constructor always subscribes a handler, so this static event is
@@ -559,7 +561,7 @@ namespace ObmeTor
                     }
                     else
                     {
-                        FileSystemEventList.RemoveAt(0);
+                        lock (FileSystemEventList) FileSystemEventList.RemoveAt(0);
                     }
                 }
             }

@@ -74,12 +74,10 @@ namespace ObmeTor
             {
                 if (s.StartsWith(".") && s.Length > 3 && s.Length < 6)
                 {
-                    // A text Replace on the joined string: removing ".doc" also cuts it out of
-                    // ".docx". Because the test is "> 0", an entry at the very start is never
-                    // removed.
-                    if (fileTypesLibrary_ != "" && fileTypesLibrary_ != null && fileTypesLibrary_.IndexOf(s) > 0)
+                    // Whole entries only, between separators: removing ".doc" leaves ".docx".
+                    if (fileTypesLibrary_ != "" && fileTypesLibrary_ != null && ("|" + fileTypesLibrary_ + "|").IndexOf("|" + s + "|") > -1)
                     {
-                        fileTypesLibrary_ = fileTypesLibrary_.Replace(s, "");
+                        fileTypesLibrary_ = ("|" + fileTypesLibrary_ + "|").Replace("|" + s + "|", "|").Trim('|');
                     }
                     if (fileTypesLibrary_.IndexOf("||") > -1)
                     {
@@ -156,9 +154,8 @@ namespace ObmeTor
                 {
                     types = aType.ToLower();
                 }
-                // A substring test, so adding ".do" when ".doc" is present is treated as already
-                // there.
-                if (types.IndexOf(aType.ToLower()) < 0)
+                // Whole entries only, so ".do" is added next to ".doc".
+                if (("|" + types + "|").IndexOf("|" + aType.ToLower() + "|") < 0)
                     types = types + "|" + aType.ToLower();
                 WatchFileTypes_[path.ToLower()] = types;
             }
@@ -182,17 +179,18 @@ namespace ObmeTor
                 {
                     types = aType;
                 }
-                // Not lower-cased, unlike adding, so a type given in a different case from the
-                // stored one is not removed. After the Replace a leading separator is trimmed, but
-                // a trailing one is kept.
-                if (types.IndexOf(aType) > -1)
+                // Lower-cased as when adding, and whole entries only, so removing ".doc" leaves
+                // ".docx". Separators left at either end are trimmed.
+                if (("|" + types + "|").IndexOf("|" + aType.ToLower() + "|") > -1)
                 {
-                    types = types.Replace(aType, "");
+                    types = ("|" + types + "|").Replace("|" + aType.ToLower() + "|", "|");
                 }
                 if (types.IndexOf("||") > -1)
                     types = types.Replace("||", "|");
                 if (types.StartsWith("|"))
                     types = types.Remove(0, 1);
+                if (types.EndsWith("|"))
+                    types = types.Remove(types.Length - 1, 1);
                 WatchFileTypes_[path.ToLower()] = types;
             }
         }
@@ -360,12 +358,11 @@ namespace ObmeTor
 
                     fileWatcherElement.AppendChild(item);
                 }
-                // Attaches the same Watcher node on every pass, which moves rather than duplicates
-                // it. With no type entries, no SQL root is written and the account settings are
-                // lost.
-                sqlType.AppendChild(fileWatcherElement);
-                doc.AppendChild(sqlType);
             }
+            // Attached after the loop, so the SQL root and the library are written even when there
+            // are no type entries.
+            sqlType.AppendChild(fileWatcherElement);
+            doc.AppendChild(sqlType);
 
             try
             {

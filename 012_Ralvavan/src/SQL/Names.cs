@@ -308,7 +308,7 @@ namespace Ralvavan.SQL
 
 
         /// <summary>
-        /// none and unknown types get the same string as sql2000.
+        /// sql2005, none and unknown types get the same string as sql2000.
         /// </summary>
         public string getSring()
         {
@@ -322,7 +322,7 @@ namespace Ralvavan.SQL
                     ret = "Data Source =pcsecretary.vdb3; Open Mode = NonexclusiveReadWrite";
                     break;
                 case sqlTypes.sql2005:
-                    break;
+                    goto default;
                 default:
                     ret = "Persist Security Info=False;Integrated Security=SSPI;database=PCSecretary;server=(local);Connect Timeout=30; Connection LifeTime=60;";
                     break;
