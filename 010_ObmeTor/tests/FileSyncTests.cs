@@ -1,7 +1,7 @@
 // The File Sync jobs through Form1 as Main joins it (a hidden form with its Load run, on its own UI
 // thread), against the EnumDb and SQL Server stand-ins: a file event reaches the history, the list and
-// the chosen account; database search; folder update. Settings, history and watched folder are in a
-// temp folder.
+// the chosen account; database search; folder update; removal from the extension library. Settings,
+// history and watched folder are in a temp folder.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -142,6 +142,20 @@ namespace ObmeTor.Tests
             Assert.Equal(1, Accounts.Count(fx.Account, moved, "FolderTable"));
             Assert.Equal(0, Accounts.Count(fx.Account, old + "/plan.txt"));
             Assert.Equal(1, Accounts.Count(fx.Account, fx.Dir + "/projects2/other.txt"));
+        }
+
+        [Fact]
+        public void LibraryRemovesWholeEntries()
+        {
+            string library = null;
+            // On the form's thread, as its confirmation box (answered Yes) is shown from there.
+            fx.Ui(() =>
+            {
+                var setting = new UserSetting(); // the default library: ".txt" first, ".tif" after ".tiff"
+                setting.removeFileTypesLibrary(".txt|.tif");
+                library = setting.getFileTypesLibrary;
+            });
+            Assert.Equal(ObmeTor.DefaultFileTypes.Replace(".txt|", "").Replace("|.tif|", "|"), library);
         }
 
         [Fact]

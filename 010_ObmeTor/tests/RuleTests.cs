@@ -152,16 +152,13 @@ namespace ObmeTor.Tests
         [Fact]
         public void FileTypesMatchWholeEntries()
         {
-            var setting = new UserSetting(); // the default library: ".txt" first, ".tif" after ".tiff"
+            var setting = new UserSetting();
             string folder = dir.ToLower();
             foreach (string type in new[] { ".tiff", ".doc", ".tif" }) setting.addFileWatchType(folder, type);
             Assert.Equal(".tiff|.doc|.tif", setting.getFileWatchType(folder));
             setting.removeFileWatchType(folder, ".do");
             setting.removeFileWatchType(folder, ".TIF");
             Assert.Equal(".tiff|.doc", setting.getFileWatchType(folder));
-
-            setting.removeFileTypesLibrary(".txt|.tif"); // confirmed Yes by the message box watch
-            Assert.Equal(ObmeTor.DefaultFileTypes.Replace(".txt|", "").Replace("|.tif|", "|"), setting.getFileTypesLibrary);
         }
 
         [Fact]
