@@ -2993,7 +2993,7 @@ namespace ObmeTor
                 {
                     // A type counts as watched if it is a whole entry of the folder's type string,
                     // so ".doc" does not show as checked when only ".docx" is watched.
-                    if (("|" + userSetting.getFileWatchType(str) + "|").IndexOf("|" + tp.ToLower() + "|") > -1)
+                    if (UserSetting.hasFileType(userSetting.getFileWatchType(str), tp.ToLower()))
                     {
                         checkedListBox_WatchFileTypes.Items.Add(tp, true);
                     }
@@ -3029,7 +3029,7 @@ namespace ObmeTor
                 {
                     foreach (string tp in arr)
                     {
-                        if (("|" + userSetting.getFileWatchType(str) + "|").IndexOf("|" + tp.ToLower() + "|") > -1)
+                        if (UserSetting.hasFileType(userSetting.getFileWatchType(str), tp.ToLower()))
                         {
                             checkedListBox_WatchFileTypes.Items.Add(tp, true);
                         }
@@ -3103,7 +3103,7 @@ namespace ObmeTor
 
                         // Adding puts the type into the shared library and also into this folder's
                         // watch list. Removing takes it out of both.
-                        if (("|" + userSetting.getFileTypesLibrary + "|").IndexOf("|" + extStrNew.ToLower() + "|") < 0)
+                        if (!UserSetting.hasFileType(userSetting.getFileTypesLibrary, extStrNew.ToLower()))
                         {
                             userSetting.addFileTypesLibrary(extStrNew.ToLower());
                             if (temp1 == null)
@@ -3126,7 +3126,7 @@ namespace ObmeTor
                                 temp = temp + ",\"" + extStrNew + "\"";
                             }
                         }
-                        if (("|" + userSetting.getFileWatchType(folder.ToLower()) + "|").IndexOf("|" + extStrNew.ToLower() + "|") < 0)
+                        if (!UserSetting.hasFileType(userSetting.getFileWatchType(folder.ToLower()), extStrNew.ToLower()))
                         {
                             userSetting.addFileWatchType(folder.ToLower(), extStrNew.ToLower()); //since the filetypes may not be already watched for this folder.
                         }
@@ -3135,7 +3135,7 @@ namespace ObmeTor
                     }
                     else
                     {
-                        if (("|" + userSetting.getFileTypesLibrary + "|").IndexOf("|" + extStrNew.ToLower() + "|") > -1)
+                        if (UserSetting.hasFileType(userSetting.getFileTypesLibrary, extStrNew.ToLower()))
                         {
                             userSetting.removeFileTypesLibrary(extStrNew.ToLower());
                             if (temp1 == null)

@@ -241,7 +241,7 @@ namespace ObmeTor
             // those. Names starting with "~" are rejected as temporary files.
             string fileExt = System.IO.Path.GetExtension(path).ToLower();
             string fileName = System.IO.Path.GetFileName(path);
-            if ((fileExt == "" || ("|" + fileWatchType_ + "|").IndexOf("|" + fileExt + "|") > -1) && (!fileName.StartsWith("~")))
+            if ((fileExt == "" || UserSetting.hasFileType(fileWatchType_, fileExt)) && (!fileName.StartsWith("~")))
             {
                 return true;
             }

@@ -57,6 +57,15 @@ namespace ObmeTor
                 }
             }
         }
+        /// <summary>
+        /// True when aType is a whole entry of the "|"-separated list types: ".doc" is not one of
+        /// ".docx|.txt".
+        /// </summary>
+        public static bool hasFileType(string types, string aType)
+        {
+            return ("|" + types + "|").IndexOf("|" + aType + "|") > -1;
+        }
+
         public void removeFileTypesLibrary(string sEntry)
         {
             DialogResult result = MessageBox.Show(
@@ -75,7 +84,7 @@ namespace ObmeTor
                 if (s.StartsWith(".") && s.Length > 3 && s.Length < 6)
                 {
                     // Whole entries only, between separators: removing ".doc" leaves ".docx".
-                    if (fileTypesLibrary_ != "" && fileTypesLibrary_ != null && ("|" + fileTypesLibrary_ + "|").IndexOf("|" + s + "|") > -1)
+                    if (fileTypesLibrary_ != "" && fileTypesLibrary_ != null && hasFileType(fileTypesLibrary_, s))
                     {
                         fileTypesLibrary_ = ("|" + fileTypesLibrary_ + "|").Replace("|" + s + "|", "|").Trim('|');
                     }
@@ -155,7 +164,7 @@ namespace ObmeTor
                     types = aType.ToLower();
                 }
                 // Whole entries only, so ".do" is added next to ".doc".
-                if (("|" + types + "|").IndexOf("|" + aType.ToLower() + "|") < 0)
+                if (!hasFileType(types, aType.ToLower()))
                     types = types + "|" + aType.ToLower();
                 WatchFileTypes_[path.ToLower()] = types;
             }
@@ -181,7 +190,7 @@ namespace ObmeTor
                 }
                 // Lower-cased as when adding, and whole entries only, so removing ".doc" leaves
                 // ".docx". Separators left at either end are trimmed.
-                if (("|" + types + "|").IndexOf("|" + aType.ToLower() + "|") > -1)
+                if (hasFileType(types, aType.ToLower()))
                 {
                     types = ("|" + types + "|").Replace("|" + aType.ToLower() + "|", "|");
                 }
