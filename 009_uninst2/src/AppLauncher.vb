@@ -22,7 +22,7 @@ Public Class AppLauncher
         p.CreateNoWindow = True
         p.Arguments = app2LaunchArgs
 
-        Utilities.LogWrite(Utilities.LogEventType.INFORMATION, "Run: " & app2Launch & " " & app2LaunchArgs)
+        Utilities.LogWrite(Utilities.LogEventType.Information, "Run: " & app2Launch & " " & app2LaunchArgs)
 
         ' Start the process with the info we specified.
         Return System.Diagnostics.Process.Start(p)

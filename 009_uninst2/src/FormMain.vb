@@ -26,7 +26,7 @@ Public Class FormMain
         Dim logPath As String = System.IO.Path.ChangeExtension(System.Windows.Forms.Application.ExecutablePath.ToLower(), ".log")
         Utilities.LogPath(logPath)
 
-        Utilities.LogWrite(Utilities.LogEventType.INFORMATION, "Program " & Application.ProductName & " " & Application.ProductVersion & " started" & vbCrLf)
+        Utilities.LogWrite(Utilities.LogEventType.Information, "Program " & Application.ProductName & " " & Application.ProductVersion & " started" & vbCrLf)
         Me.Cursor = Cursors.WaitCursor
 
         Try
@@ -70,7 +70,7 @@ Public Class FormMain
                 ' child.
                 output = p.StandardOutput.ReadToEnd()
                 p.WaitForExit()
-                Utilities.LogWrite(Utilities.LogEventType.INFORMATION, output)
+                Utilities.LogWrite(Utilities.LogEventType.Information, output)
 
 
                 '' After stopping the service you can run uninstutil
@@ -90,7 +90,7 @@ Public Class FormMain
                 If Not p Is Nothing Then
                     output = p.StandardOutput.ReadToEnd()
                     p.WaitForExit()
-                    Utilities.LogWrite(Utilities.LogEventType.INFORMATION, output)
+                    Utilities.LogWrite(Utilities.LogEventType.Information, output)
                 End If
             End If
 
@@ -106,7 +106,7 @@ Public Class FormMain
 
 
     Protected Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
-        Utilities.LogWrite(Utilities.LogEventType.INFORMATION, "Program stopped")
+        Utilities.LogWrite(Utilities.LogEventType.Information, "Program stopped")
     End Sub
 
 End Class
