@@ -73,27 +73,25 @@ Public Class VistaDbEngine
                     For idx = 1 To arPart.Length - 1
                         sPrimary += IIf(idx = 1, arPart(idx).Trim, "=" + arPart(idx).Trim)
                     Next
-                    ' This local hides the field of the same name, so the stored site is not
-                    ' changed here.
-                    Dim sSite As String
+                    Dim sUnquoted As String
                     Dim s As String = sPrimary
-                    sSite = ""
+                    sUnquoted = ""
                     ' Drops one quote at each end only: 'C:\db.vdb' becomes C:\db.vdb, and inner
                     ' quotes stay.
                     For i As Integer = 0 To sPrimary.Length - 1
                         If i = 0 Then
                             If s.Substring(i, 1) <> "'" Then
-                                sSite = sSite + s.Substring(i, 1)
+                                sUnquoted = sUnquoted + s.Substring(i, 1)
                             End If
                         ElseIf i = sPrimary.Length - 1 Then
                             If s.Substring(i, 1) <> "'" Then
-                                sSite = sSite + s.Substring(i, 1)
+                                sUnquoted = sUnquoted + s.Substring(i, 1)
                             End If
                         Else
-                            sSite = sSite + s.Substring(i, 1)
+                            sUnquoted = sUnquoted + s.Substring(i, 1)
                         End If
                     Next
-                    sPrimary = sSite
+                    sPrimary = sUnquoted
                     ' Only an existing file is recorded, and the first match ends the scan;
                     ' otherwise GetDbFile returns an empty string.
                     If File.Exists(sPrimary) Then
