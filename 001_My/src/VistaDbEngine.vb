@@ -66,7 +66,7 @@ Public Class VistaDbEngine
                 Dim sPrimary As String
                 ' Split the original section so the path keeps its case; parts after the first "="
                 ' are rejoined, e.g. "Data Source=C:\a=b.vdb" gives "C:\a=b.vdb".
-                arPart = CType(section.Split("="), String())
+                arPart = section.Split("=")
                 sPrimary = ""
                 If arPart.Length >= 2 Then
                     Dim idx As Integer
