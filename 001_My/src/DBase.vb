@@ -51,7 +51,6 @@ Public Class DBase
     Public Sub Add(ByRef _file As DBFile)
         Dim oDbFile As New DBFile
         Dim nCount As Integer
-        Dim nTotal As Integer
         oDbFile.Database = Database
         oDbFile.FileName = _file.FileName
         oDbFile.FileSize = _file.FileSize
@@ -66,8 +65,7 @@ Public Class DBase
         Next
         ' This is always true once a file exists, and it drops the comma after the last file.
         If sAttachScript.EndsWith(",") Then
-            nTotal = sAttachScript.Length
-            sAttachScript = sAttachScript.Substring(0, nTotal - 1)
+            sAttachScript = sAttachScript.Substring(0, sAttachScript.Length - 1)
         End If
     End Sub
 

@@ -238,19 +238,15 @@ Public Class VistaDbEngine
                 While theReader.Read()
                     User = New DbUser
                     ' UserID is read without a null check; a null here throws and ends the loop.
-                    Dim l As Int64 = theReader.GetInt64(0)
-                    User.UserId = l
+                    User.UserId = theReader.GetInt64(0)
                     If Not theReader.IsDBNull(1) Then
-                        Dim s As String = theReader.GetString(1)
-                        User.Email = s
+                        User.Email = theReader.GetString(1)
                     End If
                     If Not theReader.IsDBNull(2) Then
-                        Dim s As String = theReader.GetString(2)
-                        User.FirstName = s
+                        User.FirstName = theReader.GetString(2)
                     End If
                     If Not theReader.IsDBNull(3) Then
-                        Dim s As String = theReader.GetString(3)
-                        User.LastName = s
+                        User.LastName = theReader.GetString(3)
                     End If
                     Users.Add(User)
                     iItem += 1
