@@ -229,11 +229,11 @@ Public Class MSSQLEngine
                     New SqlClient.SqlCommand("SELECT COUNT(*) FROM Parameters WHERE [Name] = 'Hash'", cn)
                     Dim sResult As String = cmdCount.ExecuteScalar.ToString
 
-                    Dim nbTable As Long = Convert.ToInt64(sResult)
+                    Dim nbRows As Long = Convert.ToInt64(sResult)
 
                     ' The unique index on Name makes a second insert of the same name fail rather
                     ' than add a duplicate row.
-                    If nbTable = 0 Then
+                    If nbRows = 0 Then
                         ' the password doesn't exist, create it.
                         Using newCmd As _
                             New SqlClient.SqlCommand("INSERT INTO Parameters ([Name], [Value]) VALUES('Hash', @Value)", cn)
@@ -253,9 +253,9 @@ Public Class MSSQLEngine
                     New SqlClient.SqlCommand("SELECT COUNT(*) FROM Parameters WHERE [Name] = 'Hint'", cn)
                     Dim sResult As String = cmdCount.ExecuteScalar.ToString
 
-                    Dim nbTable As Long = Convert.ToInt64(sResult)
+                    Dim nbRows As Long = Convert.ToInt64(sResult)
 
-                    If nbTable = 0 Then
+                    If nbRows = 0 Then
                         ' the password hint doesn't exist, create it.
                         Using newCmd As _
                             New SqlClient.SqlCommand("INSERT INTO Parameters ([Name], [Value]) VALUES('Hint', @Value)", cn)
