@@ -59,7 +59,7 @@ Module ModuleMain
         Dim killList As New ArrayList
         Dim KillTry As Integer = 0
 
-        Dim killcmd = New SqlClient.SqlCommand("exec sp_who", conn)
+        Dim cmdWho = New SqlClient.SqlCommand("exec sp_who", conn)
         Dim spid As Integer = -1
 
         Try
@@ -75,7 +75,7 @@ Module ModuleMain
                 Return RetCode.RET_WRONG_SPID
             End Try
 
-            Dim dr = killcmd.ExecuteReader
+            Dim dr = cmdWho.ExecuteReader
             Do While dr.Read
                 sess = New DBSession
                 ' Column 6 of sp_who is the database name. Rows with a null database are
@@ -106,7 +106,7 @@ Module ModuleMain
                 End If
             Loop
             dr.Close()
-            killcmd.Dispose()
+            cmdWho.Dispose()
         Catch ex As Exception
             Call LogWrite2(Utilities.LogEventType.Error, "KillSessions: sp_who: " & ex.Message)
             Return RetCode.RET_WRONG_SP_WHO
@@ -196,14 +196,14 @@ Module ModuleMain
                 Dim db1 As DBase = Nothing
                 Dim dr1 = cmd1.ExecuteReader
                 Do While dr1.Read
-                    Dim sfilepath, ssize, sfilename As String
+                    Dim sfilepath, ssize, susage As String
                     ' sp_helpfile columns used are 2 physical file path, 4 size text and 7 usage
                     ' ("data only" or "log only").
                     sfilepath = dr1.GetString(2)
                     ssize = dr1.GetString(4)
-                    sfilename = dr1.GetString(7)
+                    susage = dr1.GetString(7)
                     sfilepath = sfilepath.Trim
-                    sfilename = sfilename.Trim
+                    susage = susage.Trim
                     Dim sname = Path.GetFileName(sfilepath)
                     ' A file counts only when its file name, not its path, is longer than the
                     ' prefix and starts with "pcsec" in any case. For example, "PCSEC12.mdf"
@@ -220,7 +220,7 @@ Module ModuleMain
                                 bfound = True
                             End If
                             Dim f1 = New DBFile
-                            f1.Logfile = IIf(sfilename = "data only", False, True)
+                            f1.Logfile = IIf(susage = "data only", False, True)
                             f1.FileName = sfilepath
                             ' Val reads only the leading number of the size text, so "1024 KB"
                             ' gives 1024.
@@ -379,8 +379,8 @@ CONTINUE_HERE:
         Dim recCount As Integer = 0
         slist = "SELECT UserID, Email, FirstName, LastName FROM UserTable order by UserID"
         Try
-            Using cmdDetach As New VistaDB.Provider.VistaDBCommand(slist, conn)
-                Dim dr = cmdDetach.ExecuteReader
+            Using cmdUsers As New VistaDB.Provider.VistaDBCommand(slist, conn)
+                Dim dr = cmdUsers.ExecuteReader
                 Do While dr.Read
                     suserrec = New DbUser
                     suserrec.UserId = dr.GetInt64(0)
