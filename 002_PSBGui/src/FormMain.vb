@@ -227,10 +227,10 @@ Public Class FormMain
                 ' lstSQL must be assigned before this runs; For Each over Nothing throws.
                 For Each obj As IDbEngine In lstSQL
                     If obj.GetUsed Then
-                        Dim _db As String = obj.GetDescription
-                        _db = _db.ToLower
+                        Dim sSQLDesc As String = obj.GetDescription
+                        sSQLDesc = sSQLDesc.ToLower
 
-                        Select Case _db
+                        Select Case sSQLDesc
                             Case "vistadb"
                                 ' sSQLServer is shared and only these three descriptions set it;
                                 ' any other description keeps the value left by an earlier pass.
@@ -374,10 +374,10 @@ Public Class FormMain
 
                     For Each obj As IDbEngine In lstSQL
                         If obj.GetUsed Then
-                            Dim _db As String = obj.GetDescription
-                            _db = _db.ToLower
+                            Dim sSQLDesc As String = obj.GetDescription
+                            sSQLDesc = sSQLDesc.ToLower
 
-                            Select Case _db
+                            Select Case sSQLDesc
                                 Case "vistadb"
                                     FormLogin.sSQLServer = ""
                                 Case "sql2000"
@@ -637,11 +637,11 @@ Public Class FormMain
                 ' concatenated directly, so it must end with a path separator. dtmNow is taken
                 ' once before the loop, so every database in a run lands under the same date even
                 ' if the run crosses midnight.
-                Dim sDbName As String = sdbFolder & db.Database & "_" & dtmNow.Year.ToString("d4") & "_" & dtmNow.Month.ToString("d2") & "_" & dtmNow.Day.ToString("d2")
+                Dim sDbDir As String = sdbFolder & db.Database & "_" & dtmNow.Year.ToString("d4") & "_" & dtmNow.Month.ToString("d2") & "_" & dtmNow.Day.ToString("d2")
 
-                If Not Directory.Exists(sDbName) Then
+                If Not Directory.Exists(sDbDir) Then
                     Try
-                        Directory.CreateDirectory(sDbName)
+                        Directory.CreateDirectory(sDbDir)
                     Catch e As Exception
                         RLogWrite(LogEventType.Error, "Backup: DBFolder: " & e.Message)
                         rCode = RetCode.RET_CANT_CREATE_DIR
@@ -651,16 +651,16 @@ Public Class FormMain
                 End If
 
                 ' A trailing separator lets file names be appended directly.
-                If Not sDbName.EndsWith("\") Then
-                    sDbName = sDbName & "\"
+                If Not sDbDir.EndsWith("\") Then
+                    sDbDir = sDbDir & "\"
                 End If
 
                 For Each fileItem As DBFile In db.Files
 
                     'copy file here
-                    Dim sfile As String = sDbName & Path.GetFileName(fileItem.FileName)
+                    Dim sfile As String = sDbDir & Path.GetFileName(fileItem.FileName)
 
-                    RLogWrite(LogEventType.Information, "  Backup: Backup folder " & sDbName)
+                    RLogWrite(LogEventType.Information, "  Backup: Backup folder " & sDbDir)
 
                     Try
                         bCancel = FileCopy(fileItem.FileName, sfile, iWork) 'dest - backup root
@@ -729,14 +729,14 @@ SkipCode:
     ''' </summary>
     Public Function EnumMSSQLDatabases(ByVal sSQLDesc As String, ByRef m_Settings As BackupSettings) As RetCode
         Dim nPos As Integer = -1
-        Dim tmpList As ArrayList = New ArrayList
-        Dim sInfo As String = "pcsec"
-        Dim nLen As Integer = sInfo.Length
+        Dim lstServerDb As ArrayList = New ArrayList
+        Dim sPrefix As String = "pcsec"
+        Dim nLen As Integer = sPrefix.Length
         ' Any description other than "sql2000" uses the SQL 2005 connection string.
-        Dim selDb As String = CStr(IIf(sSQLDesc = "sql2000", m_Settings.sSQLServer, m_Settings.sSQL2005Server))
+        Dim sConnection As String = CStr(IIf(sSQLDesc = "sql2000", m_Settings.sSQLServer, m_Settings.sSQL2005Server))
 
         Dim connMaster As SqlConnection = New SqlConnection
-        connMaster.ConnectionString = selDb
+        connMaster.ConnectionString = sConnection
         Try
             connMaster.Open()
         Catch e As Exception
@@ -754,20 +754,20 @@ SkipCode:
             While reader.Read()
                 Dim dbInfo As New DBase
                 dbInfo.Database = reader.GetString(0)
-                tmpList.Add(dbInfo)
+                lstServerDb.Add(dbInfo)
             End While
             reader.Close()
             comm.Dispose()
 
-            'получение списка файлов для каждой db из списка tmpList
-            For Each dbInfo As DBase In tmpList
+            'получение списка файлов для каждой db из списка lstServerDb
+            For Each dbInfo As DBase In lstServerDb
 
                 ' A closing bracket in the name is doubled so the name stays inside the brackets:
                 ' a]b becomes [a]]b].
                 Dim commUse As SqlCommand = New SqlCommand("use [" & dbInfo.Database.Replace("]", "]]") & "]", connMaster)
                 commUse.ExecuteNonQuery()
 
-                ' Columns read from sp_helpfile are 2 filename, 4 size and 7 usage, so sLogical
+                ' Columns read from sp_helpfile are 2 filename, 4 size and 7 usage, so sUsage
                 ' holds "data only" or "log only".
                 Dim commFile As SqlCommand = New SqlCommand("exec sp_helpfile", connMaster)
                 Dim bAdd As Boolean = False
@@ -776,21 +776,21 @@ SkipCode:
                 While reader2.Read
                     Dim sFileName As String = reader2.GetString(2)
                     Dim sSize As String = reader2.GetString(4)
-                    Dim sLogical As String = reader2.GetString(7)
+                    Dim sUsage As String = reader2.GetString(7)
 
                     sFileName = sFileName.Trim
-                    sLogical = sLogical.Trim
+                    sUsage = sUsage.Trim
 
-                    Dim s As String = System.IO.Path.GetFileName(sFileName)
+                    Dim sName As String = System.IO.Path.GetFileName(sFileName)
                     ' The file name must be longer than the five-letter prefix: "pcsec.mdf" (9
                     ' characters) is checked, a bare "pcsec" is not. The prefix match ignores
                     ' case.
-                    If s.Length > nLen Then
-                        Dim s1 As String = s.Substring(0, nLen)
+                    If sName.Length > nLen Then
+                        Dim sNamePrefix As String = sName.Substring(0, nLen)
 
-                        s1 = s1.ToLower
+                        sNamePrefix = sNamePrefix.ToLower
 
-                        If s1 = sInfo Then
+                        If sNamePrefix = sPrefix Then
                             If Not bAdd Then
                                 db = New DBase
                                 db.Database = dbInfo.Database
@@ -800,7 +800,7 @@ SkipCode:
                             Dim fileEntry As New DBFile
 
                             ' Any usage other than "data only" is treated as a log file.
-                            fileEntry.Logfile = CBool(IIf(sLogical = "data only", False, True))
+                            fileEntry.Logfile = CBool(IIf(sUsage = "data only", False, True))
                             fileEntry.FileName = sFileName
                             ' The size column is text such as "1024 KB"; Val takes the leading
                             ' number, giving 1024.
@@ -838,12 +838,12 @@ SkipCode:
     ''' </summary>
     Public Function EnumVistaDatabases(ByVal sFile As String, ByRef m_Settings As BackupSettings) As RetCode
         Dim VistaConnect As New VistaDB.Provider.VistaDBConnection
-        Dim sNewStr As String = m_Settings.sVistaServer
+        Dim sConnection As String = m_Settings.sVistaServer
         Dim nPos As Integer = -1
-        Dim sInfo As String = "pcsec"
-        Dim nLen As Integer = sInfo.Length
+        Dim sPrefix As String = "pcsec"
+        Dim nLen As Integer = sPrefix.Length
 
-        VistaConnect.ConnectionString = sNewStr
+        VistaConnect.ConnectionString = sConnection
 
         'Поиск файла vdb3 с именем pcsec.vdb3
         Try
@@ -871,7 +871,7 @@ SkipCode:
         End Try
 
         'Get list of users from VistaDb
-        Dim lVdb As New ArrayList
+        Dim lstUsers As New ArrayList
         Dim nCount As Integer = 0
         Dim sSql As String = "SELECT UserID, Email, FirstName, LastName FROM UserTable order by UserID"
 
@@ -893,7 +893,7 @@ SkipCode:
                         u.LastName = Reader.GetString(3)
                     End If
 
-                    lVdb.Add(u)
+                    lstUsers.Add(u)
                     nCount += 1
 
                 End While
@@ -912,11 +912,11 @@ SkipCode:
         End Try
 
         'Поиск файлов vdb3 с именем pcsecXX.vdb3 (XX - код user's бухгалтерии)
-        For Each u As DbUser In lVdb
+        For Each u As DbUser In lstUsers
             ' The per-user connection string swaps the main file name for pcsec<UserID>.vdb3: with
             ' UserID 12, a main file pcsec.vdb3 becomes pcsec12.vdb3. Replace swaps every
             ' occurrence of that name in the string.
-            VistaConnect.ConnectionString = m_Settings.sVistaServer.Replace(Path.GetFileName(sFile), sInfo & u.UserId.ToString & ".vdb3")
+            VistaConnect.ConnectionString = m_Settings.sVistaServer.Replace(Path.GetFileName(sFile), sPrefix & u.UserId.ToString & ".vdb3")
             Try
                 ' Opening only checks that the user's file is reachable; a failure is logged and
                 ' that user is skipped.
@@ -925,14 +925,14 @@ SkipCode:
                 VistaConnect.Close()
 
                 Dim db As DBase = New DBase
-                db.Database = sInfo & u.UserId.ToString
+                db.Database = sPrefix & u.UserId.ToString
                 db.IsVistaDb = True
                 Dim vdbFile As New DBFile
                 vdbFile.Logfile = False
                 vdbFile.Database = VistaConnect.ConnectionString
-                Dim sNew As String = sFile.Replace(Path.GetFileName(sFile), sInfo & u.UserId.ToString & ".vdb3")
-                vdbFile.FileName = sNew
-                vdbFile.FileSize = FileLen(sNew)
+                Dim sUserFile As String = sFile.Replace(Path.GetFileName(sFile), sPrefix & u.UserId.ToString & ".vdb3")
+                vdbFile.FileName = sUserFile
+                vdbFile.FileSize = FileLen(sUserFile)
                 db.DbSize = vdbFile.FileSize
                 db.Files.Add(vdbFile)
                 ralvavandb.Add(db)
