@@ -187,9 +187,9 @@ Public Class FormOptions
         '</Summary>
         Dim sDays As String = ""
         Dim bResult As Boolean
-        Dim sTargetFolder As String
+        Dim sEngine As String
         Dim sTime As String
-        Dim sStartDay As String = ""
+        Dim sEngineName As String = ""
         Dim shr, sMin, sSec As Integer
         Dim cbIdx As Integer
 
@@ -230,28 +230,28 @@ Public Class FormOptions
         End If
 
         For cbIdx = 0 To CheckedListBox1.CheckedItems.Count - 1
-            sTargetFolder = CheckedListBox1.CheckedItems(cbIdx).ToString
+            sEngine = CheckedListBox1.CheckedItems(cbIdx).ToString
             'find the state
             For Each oState As SQLState In lstSQLState
-                If oState.sSQLEngine = sTargetFolder Then
+                If oState.sSQLEngine = sEngine Then
                     oState.bNewState = True
                 End If
             Next oState
         Next cbIdx
         bResult = False
         For Each oState As SQLState In lstSQLState
-            sTargetFolder = oState.sSQLEngine.ToLower
+            sEngine = oState.sSQLEngine.ToLower
             'create backup folder
             If TextBox1.Text <> FormMain.sBackupSQL Then
                 If oState.bNewState Then
                     bResult = True
-                    ' sStartDay holds the engine name here.
-                    sStartDay = oState.sSQLEngine
-                    If Not Utilities.BuildBackupFolder(TextBox1.Text, sStartDay) Then
+                    ' sEngineName keeps the engine name as listed; sEngine is its lower case.
+                    sEngineName = oState.sSQLEngine
+                    If Not Utilities.BuildBackupFolder(TextBox1.Text, sEngineName) Then
                         FormMain.ErrorMessage("FormOptions.Button4_Click", "Can't create backup folder")
                     End If
 
-                    Select Case sTargetFolder
+                    Select Case sEngine
                         Case "vistadb"
                             ' ldir is read right after BuildBackupFolder for this engine.
                             Main.m_Settings.sBackupVistaFolder = Utilities.ldir
@@ -264,7 +264,7 @@ Public Class FormOptions
             End If
             'end creating backup folder
             If oState.bOldState <> oState.bNewState Then
-                cbIdx = GetSQLIdx(sTargetFolder)
+                cbIdx = GetSQLIdx(sEngine)
                 ' An engine missing from lstWebSQL is skipped; cbIdx now holds that index, not the
                 ' loop counter.
                 If cbIdx = -1 Then Continue For
@@ -272,7 +272,7 @@ Public Class FormOptions
 
                 bResult = True
                 FormMain.lstSQL(cbIdx).SetUsed(oState.bNewState)
-                Select Case sTargetFolder
+                Select Case sEngine
                     Case "vistadb"
 
                         ' Clearing the server string on uncheck is what FillSQLList reads next
@@ -295,7 +295,7 @@ Public Class FormOptions
             ' whenever any engine is off.
             If oState.bNewState = False Then
                 bResult = True
-                Select Case sTargetFolder
+                Select Case sEngine
                     Case "vistadb"
                         Main.m_Settings.sBackupVistaFolder = ""
 
