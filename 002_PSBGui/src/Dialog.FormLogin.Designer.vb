@@ -39,7 +39,7 @@ Partial Class FormLogin
         Me.Cancel = New System.Windows.Forms.Button
         Me.LinkLabel1 = New System.Windows.Forms.LinkLabel
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
-        Me.LinkLabe_help = New System.Windows.Forms.LinkLabel
+        Me.LinkLabel_help = New System.Windows.Forms.LinkLabel
         Me.SuspendLayout()
         '
         'UsernameLabel
@@ -110,15 +110,15 @@ Partial Class FormLogin
         Me.LinkLabel1.Text = "Password Hint"
         Me.ToolTip1.SetToolTip(Me.LinkLabel1, "Password hint")
         '
-        'LinkLabe_help
+        'LinkLabel_help
         '
-        Me.LinkLabe_help.AutoSize = True
-        Me.LinkLabe_help.Location = New System.Drawing.Point(217, 144)
-        Me.LinkLabe_help.Name = "LinkLabe_help"
-        Me.LinkLabe_help.Size = New System.Drawing.Size(64, 13)
-        Me.LinkLabe_help.TabIndex = 7
-        Me.LinkLabe_help.TabStop = True
-        Me.LinkLabe_help.Text = "Need Help?"
+        Me.LinkLabel_help.AutoSize = True
+        Me.LinkLabel_help.Location = New System.Drawing.Point(217, 144)
+        Me.LinkLabel_help.Name = "LinkLabel_help"
+        Me.LinkLabel_help.Size = New System.Drawing.Size(64, 13)
+        Me.LinkLabel_help.TabIndex = 7
+        Me.LinkLabel_help.TabStop = True
+        Me.LinkLabel_help.Text = "Need Help?"
         '
         'FormLogin
         '
@@ -128,7 +128,7 @@ Partial Class FormLogin
         Me.BackColor = System.Drawing.Color.Khaki
         Me.CancelButton = Me.Cancel
         Me.ClientSize = New System.Drawing.Size(320, 201)
-        Me.Controls.Add(Me.LinkLabe_help)
+        Me.Controls.Add(Me.LinkLabel_help)
         Me.Controls.Add(Me.LinkLabel1)
         Me.Controls.Add(Me.Cancel)
         Me.Controls.Add(Me.OK)
@@ -150,6 +150,6 @@ Partial Class FormLogin
     End Sub
     Friend WithEvents LinkLabel1 As System.Windows.Forms.LinkLabel
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
-    Friend WithEvents LinkLabe_help As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel_help As System.Windows.Forms.LinkLabel
 
 End Class

@@ -47,7 +47,7 @@ Public Class FormLogin
         End If
     End Sub
 
-    Private Sub LinkLabe_help_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLabe_help.LinkClicked
+    Private Sub LinkLabel_help_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLabel_help.LinkClicked
         MessageBox.Show("If the password hint is empty, you have not registered the administrative password yet. Use the 'Manage Accounts' tool (in the toolbox) to register the password then come back and try again.")
     End Sub
 End Class
