@@ -30,8 +30,7 @@ Public Class FormOptions
 
         Try
             Cursor = Cursors.WaitCursor
-            Dim db As Integer
-            db = FillSQLList()
+            FillSQLList()
             ' Cleared only after the list is filled. From here on, every user check change runs
             ' the login and folder logic.
             bFirst = False
