@@ -1,5 +1,4 @@
 Imports Gui.Wizard
-Imports DBEngine.DBEngine
 Imports System.IO
 Imports System.Data.SqlClient
 Imports Utilities
