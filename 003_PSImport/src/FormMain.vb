@@ -128,9 +128,9 @@ Public Class FormMain
                     Dim sBase As String = System.IO.Path.GetFileName(sFilename)
                     'file name equal database name
                     If sBase.Length > nPicture Then
-                        Dim sRalvavanId As String = sBase.Substring(0, nPicture)
-                        sRalvavanId = sRalvavanId.ToLower()
-                        If sRalvavanId = sPicture Then
+                        Dim sFilePrefix As String = sBase.Substring(0, nPicture)
+                        sFilePrefix = sFilePrefix.ToLower()
+                        If sFilePrefix = sPicture Then
                             ' A DBase is created only at its first matching file, so every
                             ' DBase that gets listed has at least one file.
                             If Not bRalvavan Then
@@ -234,10 +234,10 @@ Public Class FormMain
             For Each sess As DBSession In DbSessionList
                 Dim sKillCommand As String = "KILL " & sess.spid.ToString
                 Dim DbCommand As New SqlCommand(sKillCommand, conn)
-                Dim ErrorKill As Boolean = False
+                Dim SessionGone As Boolean = False
                 ' The first KILL ends the session, and the loop then repeats the same KILL
                 ' every 500 ms, up to 100 times (about 50 seconds). A repeat that throws is
-                ' taken to mean the session id no longer exists. So ErrorKill = True is the
+                ' taken to mean the session id no longer exists. So SessionGone = True is the
                 ' outcome logged as a kill, and using up all 100 tries is logged as a failure.
                 Try
                     DbCommand.ExecuteNonQuery()
@@ -251,7 +251,7 @@ Public Class FormMain
                                 Exit While
                             End If
                         Catch ex As Exception
-                            ErrorKill = True
+                            SessionGone = True
                             Exit While
                         End Try
                     End While
@@ -262,7 +262,7 @@ Public Class FormMain
                     LogWrite(LogEventType.Error, "KillSessions: " & e.Message)
                     Return RetCode.RET_WRONG_SP_WHO
                 End Try
-                If Not ErrorKill Then
+                If Not SessionGone Then
                     LogWrite(LogEventType.Error, "KillSessions: Can't kill session " & sess.spid.ToString & " for database " & db.Database)
                 Else
                     LogWrite(LogEventType.Warning, "KillSessions: Session " & sess.spid.ToString & " for database " & db.Database & " was killed")
@@ -378,8 +378,8 @@ Public Class FormMain
             LogWrite(LogEventType.Information, "Database " & DB.Database & " successfully backed up")
 Label1:
             If DB.IsDetached Then
-                Dim bCuco As New SqlCommand(DB.AttachScript, DbConn)
-                bCuco.ExecuteNonQuery()
+                Dim DbAttachCmd As New SqlCommand(DB.AttachScript, DbConn)
+                DbAttachCmd.ExecuteNonQuery()
                 LogWrite(LogEventType.Information, "Database " & DB.Database & " attached")
             End If
         Catch e As Exception
@@ -411,15 +411,15 @@ Label1:
         Dim DbConn As New SqlConnection
         Dim DbaseList As ArrayList
         Dim RalvavanDbaseList As ArrayList
-        Dim DbFolder As String = String.Empty
+        Dim sconn As String = String.Empty
         sSQLServer = Me.ComboBox1.Text.Trim
         ' The chosen engine supplies both the connection string and the file-name prefix.
         ' sPicture and nPicture are always reassigned together so the length matches the
-        ' prefix. If no engine matches, DbFolder stays empty and the Open below fails into the
+        ' prefix. If no engine matches, sconn stays empty and the Open below fails into the
         ' Catch.
         For Each Sql As IDbEngine In lstSQL
             If Sql.GetDescription.Trim.ToLower = sSQLServer.ToLower Then
-                DbFolder = Sql.GetConnection
+                sconn = Sql.GetConnection
                 sPicture = Sql.GetDbPicture
                 nPicture = sPicture.Length
                 Exit For
@@ -427,8 +427,8 @@ Label1:
         Next
         Dim DbUserList As ArrayList
         FormLogin.sSQLServer = sSQLServer
-        Using spFormMain As New FormLogin
-            Dim dlgResult As DialogResult = spFormMain.ShowDialog()
+        Using dlgLogin As New FormLogin
+            Dim dlgResult As DialogResult = dlgLogin.ShowDialog()
             If dlgResult <> DialogResult.OK Then
                 e.Page = Me.wpConnect
                 Return
@@ -441,7 +441,7 @@ Label1:
         DbaseList = New ArrayList
         DbUserList = New ArrayList
         RalvavanDbaseList = New ArrayList
-        DbConn.ConnectionString = DbFolder
+        DbConn.ConnectionString = sconn
         RalvavanUsers.Clear()
         'Getting all database list
         Try
@@ -507,7 +507,7 @@ Label1:
                 Db_useCommand.ExecuteNonQuery()
                 Dim DbFileCmd As SqlCommand = New SqlCommand("exec sp_helpfile", DbConn)
                 Dim DbFileReader As SqlDataReader
-                Dim bInfo As Boolean = False
+                Dim bRalvavan As Boolean = False
                 Dim Dbase2 As DBase = Nothing
                 DbFileReader = DbFileCmd.ExecuteReader()
                 While DbFileReader.Read()
@@ -518,13 +518,13 @@ Label1:
                     sLogfile = sLogfile.Trim
                     Dim sBase As String = System.IO.Path.GetFileName(sFilename)
                     If sBase.Length > nPicture Then
-                        Dim sInfo As String = sBase.Substring(0, nPicture)
-                        sInfo = sInfo.ToLower
-                        If sInfo = sPicture Then
-                            If Not bInfo Then
+                        Dim sFilePrefix As String = sBase.Substring(0, nPicture)
+                        sFilePrefix = sFilePrefix.ToLower
+                        If sFilePrefix = sPicture Then
+                            If Not bRalvavan Then
                                 Dbase2 = New DBase
                                 Dbase2.Database = DbaseEntry.Database
-                                bInfo = True
+                                bRalvavan = True
                             End If
                             Dim Db_file = New DBFile
                             Db_file.Logfile = IIf(sLogfile = "data only", False, True)
@@ -535,7 +535,7 @@ Label1:
                     End If
                 End While
                 DbFileReader.Close()
-                If bInfo Then
+                If bRalvavan Then
                     RalvavanDbaseList.Add(Dbase2)
                 End If
             Next
@@ -669,14 +669,14 @@ Label1:
                 e.Page = Me.wpEnum
                 Return
             End If
-            Dim DbUser1 As DbUser = RalvavanUsers(RalvavanUserChoice)
-            Dim DbLogin As DBase = DbUser1.DB
+            Dim SelUser As DbUser = RalvavanUsers(RalvavanUserChoice)
+            Dim SelDbase As DBase = SelUser.DB
             ' DbBackup returns RET_SUCCESS even after a failed detach or copy, so completion
             ' is read from IsBackuped.
-            If DbLogin.IsBackuped Then
+            If SelDbase.IsBackuped Then
                 LogWrite(LogEventType.Information, "Backup succesfully completed")
             Else
-                ErrorMessage("wpEnum_CloseFromNext", "Couldn't backup RALVAVAN user database " & vbCrLf & DbLogin.Database)
+                ErrorMessage("wpEnum_CloseFromNext", "Couldn't backup RALVAVAN user database " & vbCrLf & SelDbase.Database)
                 Me.ListView1.Focus()
                 e.Page = Me.wpEnum
                 Return
@@ -711,7 +711,7 @@ Label1:
             ' An empty import folder falls back to the current directory.
             sFolder = IO.Directory.GetCurrentDirectory()
         End If
-        Dim DbaseList = New ArrayList
+        Dim DbFileList = New ArrayList
         Dim iCnt As Int32
         Dim Ext As String
         Dim sLdfExt As String = ".ldf"
@@ -759,9 +759,9 @@ Label1:
                     Return
                 End If
                 sItem = sFileId.Substring(iSearch).Trim()
-                Dim temp As Integer
+                Dim iFileId As Integer
                 Try
-                    temp = System.Convert.ToInt32(sItem)
+                    iFileId = System.Convert.ToInt32(sItem)
                 Catch xcp As System.Exception
                     ErrorMessage("wpBrowse_CloseFromNext", "Wrong backup RALVAVAN database file name (number)!" & vbCrLf & filename)
                     Me.TextBox2.Focus()
@@ -771,21 +771,21 @@ Label1:
                 ' The first valid file sets iUserId, and every later file must carry the same
                 ' id.
                 If iUserId <> -1 Then
-                    If temp <> iUserId Then
+                    If iFileId <> iUserId Then
                         ErrorMessage("wpBrowse_CloseFromNext", "Wrong backup RALVAVAN database name (several Id)!" & vbCrLf & filename)
                         Me.TextBox2.Focus()
                         e.Page = Me.wpBrowse
                         Return
                     End If
                 Else
-                    iUserId = temp
+                    iUserId = iFileId
                 End If
-                DbaseList.Add(File)
+                DbFileList.Add(File)
             Next
             ' At least two valid files are needed. Only the count is checked, not one of each
             ' extension.
-            If DbaseList.Count < 2 Then
-                ErrorMessage("wpBrowse_CloseFromNext", "Not enough files(" & DbaseList.Count.ToString() & ") for backup RALVAVAN database!")
+            If DbFileList.Count < 2 Then
+                ErrorMessage("wpBrowse_CloseFromNext", "Not enough files(" & DbFileList.Count.ToString() & ") for backup RALVAVAN database!")
                 Me.TextBox2.Focus()
                 e.Page = Me.wpBrowse
                 Return
@@ -856,7 +856,7 @@ Label1:
             End If
             Dim DbHdr As String = "exec sp_attach_db @dbname='" & SelDbase.Database & "', "
             iCnt = 0
-            For Each sFilename As String In DbaseList
+            For Each sFilename As String In DbFileList
                 iCnt = iCnt + 1
                 Dim sfile As String
                 sfile = sDbFolder & System.IO.Path.GetFileName(sFilename)
@@ -901,8 +901,8 @@ Label1:
                 DbHdr = DbHdr.Substring(0, iCnt - 1)
             End If
             If bError Then
-                Dim bBack As New SqlCommand(SelDbase.AttachScript, DbConn)
-                bBack.ExecuteNonQuery()
+                Dim DbReattachCmd As New SqlCommand(SelDbase.AttachScript, DbConn)
+                DbReattachCmd.ExecuteNonQuery()
                 DbConn.Close()
                 ErrorMessage("wpBrowse_CloseFromNext", "Couldn't set attach conditions for database " & SelDbase.Database)
                 Me.TextBox2.Focus()
@@ -913,8 +913,8 @@ Label1:
             Try
                 ' The attach runs DbHdr, built above from the files just copied into the
                 ' database folder.
-                Dim bCuco As New SqlCommand(DbHdr, DbConn)
-                bCuco.ExecuteNonQuery()
+                Dim DbAttachCmd As New SqlCommand(DbHdr, DbConn)
+                DbAttachCmd.ExecuteNonQuery()
             Catch ex As Exception
                 DbConn.Close()
                 ErrorMessage("wpBrowse_CloseFromNext", "Can't attach database " & SelDbase.Database)

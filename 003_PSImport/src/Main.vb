@@ -128,10 +128,10 @@ Module Main
                 If (callback.IsAborting) Then
                     Exit Try
                 End If
-                Dim Q As IDbEngine = Nothing
+                Dim engine As IDbEngine = Nothing
                 Utilities.LogWrite(Utilities.LogEventType.Information, "Checked Ralvavan SQL engine: " + FormMain.lstWebSQL(i).sEngine)
-                ' Engine names match in any letter case. Unlisted engines leave Q as Nothing and
-                ' are only logged.
+                ' Engine names match in any letter case. Unlisted engines leave engine as Nothing
+                ' and are only logged.
                 Select Case FormMain.lstWebSQL(i).sEngine.ToLower
                     Case "vistadb"
                         If Directory.Exists(szRoot) Then
@@ -152,18 +152,18 @@ Module Main
                         ' further work.
                         Continue For
                     Case "sql2000"
-                        Q = New MSSQLEngine
+                        engine = New MSSQLEngine
                     Case "sql2005"
-                        Q = New MSSQLEngine
+                        engine = New MSSQLEngine
                 End Select
-                If (Q IsNot Nothing) Then
-                    Q.SetDescription(FormMain.lstWebSQL(i).sEngine)
-                    Q.SetDbPicture(FormMain.lstWebSQL(i).sPrefix)
-                    Q.SetConnection(FormMain.lstWebSQL(i).sConnection)
-                    AddHandler Q.ErrorEvent, AddressOf FormMain.ErrorMessage
+                If (engine IsNot Nothing) Then
+                    engine.SetDescription(FormMain.lstWebSQL(i).sEngine)
+                    engine.SetDbPicture(FormMain.lstWebSQL(i).sPrefix)
+                    engine.SetConnection(FormMain.lstWebSQL(i).sConnection)
+                    AddHandler engine.ErrorEvent, AddressOf FormMain.ErrorMessage
                     ' lstSQL is written on this thread. Main reads it only after ShowDialog
                     ' returns.
-                    FormMain.lstSQL.Add(Q)
+                    FormMain.lstSQL.Add(engine)
                     Utilities.LogWrite(Utilities.LogEventType.Information, "Found Ralvavan SQL engine: " + FormMain.lstWebSQL(i).sEngine)
                 End If
                 If (callback.IsAborting) Then
