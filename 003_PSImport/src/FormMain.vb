@@ -323,7 +323,7 @@ Public Class FormMain
             Try
                 DbCommand.ExecuteNonQuery()
                 LogWrite(LogEventType.Information, " Database " & DB.Database & " detached")
-                ' IsDetached drives the attach at Label1. It is set only after the detach
+                ' IsDetached drives the attach at AttachBack. It is set only after the detach
                 ' succeeded, so a failed detach never leads to an attach.
                 DB.IsDetached = True
             Catch e As Exception
@@ -331,7 +331,7 @@ Public Class FormMain
                 ErrorMessage("DbBackup", e.Message)
                 ' With IsDetached still False the jump skips the attach, and IsBackuped stays
                 ' False.
-                GoTo Label1
+                GoTo AttachBack
             End Try
 
             ' The name is the database name, then year, month and day, zero-padded by d4 and
@@ -343,8 +343,8 @@ Public Class FormMain
                     IO.Directory.CreateDirectory(sDayFolder)
                 Catch e As Exception
                     ErrorMessage("DbBackup", e.Message)
-                    ' The detached database is attached again at Label1; IsBackuped stays False.
-                    GoTo Label1
+                    ' The detached database is attached again at AttachBack; IsBackuped stays False.
+                    GoTo AttachBack
                 End Try
             End If
             If Not sDayFolder.EndsWith("\") Then
@@ -367,16 +367,16 @@ Public Class FormMain
                     Db_file.IsBackuped = True
                 Catch e As Exception
                     ErrorMessage("DbBackup", e.Message)
-                    ' A copy failure still reaches Label1, where the detached database is
+                    ' A copy failure still reaches AttachBack, where the detached database is
                     ' attached again. Files copied before the failure stay in the folder with
                     ' IsBackuped True.
-                    GoTo Label1
+                    GoTo AttachBack
                 End Try
             Next Db_file
             ' Reached only when every file was copied.
             DB.IsBackuped = True
             LogWrite(LogEventType.Information, "Database " & DB.Database & " successfully backed up")
-Label1:
+AttachBack:
             If DB.IsDetached Then
                 Dim DbAttachCmd As New SqlCommand(DB.AttachScript, DbConn)
                 DbAttachCmd.ExecuteNonQuery()
@@ -879,7 +879,7 @@ Label1:
                             ' By this point the database is detached and earlier files may
                             ' already be replaced. This jump leads to a return after the
                             ' database is attached again on its own files.
-                            GoTo Label1
+                            GoTo EndOfCopy
                         End Try
                     End If
                     Try
@@ -889,12 +889,12 @@ Label1:
                         bError = True
                         ErrorMessage("wpBrowse_CloseFromNext", "Can't copy database file " & sfile)
                         LogWrite(LogEventType.Error, "wpBrowse_CloseFromNext: " & ex.Message)
-                        GoTo Label1
+                        GoTo EndOfCopy
                     End Try
                     DbHdr = DbHdr + String.Format("@filename{0}='{1}',", iCnt, sfile.Replace("'", "''"))
                 End If
             Next
-Label1:
+EndOfCopy:
             ' Drops the trailing comma, so "...@filename1='a',@filename2='b'," ends with 'b'.
             If DbHdr.EndsWith(",") Then
                 iCnt = DbHdr.Length
