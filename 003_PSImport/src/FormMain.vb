@@ -428,8 +428,7 @@ AttachBack:
         Dim DbUserList As ArrayList
         FormLogin.sSQLServer = sSQLServer
         Using dlgLogin As New FormLogin
-            Dim dlgResult As DialogResult = dlgLogin.ShowDialog()
-            If dlgResult <> DialogResult.OK Then
+            If dlgLogin.ShowDialog() <> DialogResult.OK Then
                 e.Page = Me.wpConnect
                 Return
             End If
@@ -555,9 +554,8 @@ AttachBack:
                 For Each Dbase2 As DBase In RalvavanDbaseList
                     Dim sDatabase2 As String = Dbase2.Database.ToLower()
                     If sDatabase = sDatabase2 Then
-                        Dim DbUser2 As DbUser = DbUser1
-                        DbUser2.DB = Dbase2
-                        RalvavanUsers.Add(DbUser2)
+                        DbUser1.DB = Dbase2
+                        RalvavanUsers.Add(DbUser1)
                         Exit For
                     End If
                 Next
@@ -600,8 +598,7 @@ AttachBack:
             Me.FolderBrowserDialog1.SelectedPath = Me.TextBox4.Text.Trim
         End If
 
-        Dim ResultBrowse As DialogResult = Me.FolderBrowserDialog1.ShowDialog()
-        If ResultBrowse = DialogResult.OK Then
+        If Me.FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then
             Me.TextBox4.Text = Me.FolderBrowserDialog1.SelectedPath
         End If
     End Sub
@@ -663,8 +660,7 @@ AttachBack:
                     Exit For
                 End If
             Next
-            Dim ret As RetCode = DbBackup(sconn)
-            If ret <> RetCode.RET_SUCCESS Then
+            If DbBackup(sconn) <> RetCode.RET_SUCCESS Then
                 Me.ListView1.Focus()
                 e.Page = Me.wpEnum
                 Return
@@ -690,9 +686,7 @@ AttachBack:
             Me.FolderBrowserDialog1.SelectedPath = Me.TextBox2.Text.Trim
         End If
 
-        Dim ResultBrowse As DialogResult
-        ResultBrowse = Me.FolderBrowserDialog1.ShowDialog()
-        If ResultBrowse = DialogResult.OK Then
+        If Me.FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then
             Me.TextBox2.Text = Me.FolderBrowserDialog1.SelectedPath
         End If
     End Sub
@@ -824,10 +818,8 @@ AttachBack:
                 e.Page = Me.wpBrowse
                 Return
             End Try
-            Dim ret As RetCode
             ' After this call the connection stays on master.
-            ret = KillSessions(DbConn, SelDbase)
-            If ret <> RetCode.RET_SUCCESS Then
+            If KillSessions(DbConn, SelDbase) <> RetCode.RET_SUCCESS Then
                 ErrorMessage("wpBrowse_CloseFromNext", "Couldn't kill users sessions before backup" & vbCrLf & "MS SQL database " & SelDbase.Database)
                 e.Page = Me.wpBrowse
                 Return
