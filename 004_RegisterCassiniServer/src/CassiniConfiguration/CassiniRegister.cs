@@ -20,7 +20,7 @@ namespace CassiniConfiguration
     public class CassiniRegister : Metabase 
     {
         /// <summary>
-        /// This instance is shared and created once when the type initializes. UltidevServerREady
+        /// This instance is shared and created once when the type initializes. UltidevServerReady
         /// still checks it for null before updating the progress bar.
         /// </summary>
         public static FlashMessage flashmessage = new FlashMessage(); 
@@ -42,24 +42,24 @@ namespace CassiniConfiguration
         /// To avoid running into trouble register the RALVAVAN in the default installation location.  Here we allow
         /// update RALVAVAN server location.
         /// </summary>
-        /// <param name="url"></param>
-        public static void setRalvavanRoot_Registration(string url)
+        /// <param name="root"></param>
+        public static void setRalvavanRoot_Registration(string root)
         {
             // Only a rooted path to an existing directory replaces the sql2000 root. Otherwise the
             // old root stays and a message is shown.
-            if (IOPath.IsPathRooted(url))
+            if (IOPath.IsPathRooted(root))
             {
-                if (Directory.Exists(url))
+                if (Directory.Exists(root))
                 {
-                    ralvavan_root_sql2000 = url;
+                    ralvavan_root_sql2000 = root;
                 }
                 else {
-                    MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + url + "\" does not exist. ");
+                    MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + root + "\" does not exist. ");
                 }
 
             }
             else
-                MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + url + "\" is not a valid path for RALVAVAN server.");
+                MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + root + "\" is not a valid path for RALVAVAN server.");
 
 
 
@@ -210,24 +210,24 @@ true));
         public static void update_RALVAVANWebServices_Config()
         {
 
-            bool sucessfully_Done = true;
+            bool successfully_Done = true;
 
-            XmlDocument xmlDoc_casini = new XmlDocument();
+            XmlDocument xmlDoc_webConfig = new XmlDocument();
 
             // The roots carry no trailing separator, so each path adds its own backslash.
             string web_config_file = ralvavan_webServices + @"\web.config";
 
             if (File.Exists(web_config_file))
             {
-                xmlDoc_casini.Load(web_config_file);
+                xmlDoc_webConfig.Load(web_config_file);
 
-                XmlNodeList configuration_xml = xmlDoc_casini.GetElementsByTagName("configuration");
+                XmlNodeList configuration_xml = xmlDoc_webConfig.GetElementsByTagName("configuration");
 
                 // Precondition: web.config must contain a configuration element. Otherwise the
                 // cast yields null and this call throws.
                 XmlNodeList appsetting_xml = ((XmlElement)configuration_xml[0]).GetElementsByTagName("appSettings");
 
-                XmlElement appSettings_xmlnode = xmlDoc_casini.CreateElement("appSettings");
+                XmlElement appSettings_xmlnode = xmlDoc_webConfig.CreateElement("appSettings");
 
                 // The whole appSettings section is rebuilt on every run. Any key not written below
                 // is lost when the file is saved.
@@ -240,7 +240,7 @@ true));
                 {
                     try
                     {
-                        XmlElement add_attrib1 = xmlDoc_casini.CreateElement("add");
+                        XmlElement add_attrib1 = xmlDoc_webConfig.CreateElement("add");
                         add_attrib1.SetAttribute("key", "HomeDirectory");
                         add_attrib1.SetAttribute("value", ralvavan_webServices + @"\App_data\");
                         // CloneNode(false) on an element still copies its attributes. These add
@@ -264,7 +264,7 @@ true));
                     try
                     {
 
-                        XmlElement add_attrib2 = xmlDoc_casini.CreateElement("add");
+                        XmlElement add_attrib2 = xmlDoc_webConfig.CreateElement("add");
                         add_attrib2.SetAttribute("key", "sql2000");
                         add_attrib2.SetAttribute("value", ralvavan_root_sql2000);
 
@@ -281,7 +281,7 @@ true));
                     try
                     {
 
-                        XmlElement add_attrib3 = xmlDoc_casini.CreateElement("add");
+                        XmlElement add_attrib3 = xmlDoc_webConfig.CreateElement("add");
                         add_attrib3.SetAttribute("key", "sql2005");
                         add_attrib3.SetAttribute("value", ralvavan_root_sql2005);
 
@@ -299,7 +299,7 @@ true));
                     try
                     {
 
-                        XmlElement add_attrib = xmlDoc_casini.CreateElement("add");
+                        XmlElement add_attrib = xmlDoc_webConfig.CreateElement("add");
                         add_attrib.SetAttribute("key", "vistadb");
                         add_attrib.SetAttribute("value", ralvavan_root_vistaDB);
 
@@ -319,25 +319,25 @@ true));
                 {
                     if (File.Exists(ralvavan_root_sql2000 + @"\admin\default.aspx"))
                     {
-                        string a = ultiDevCassini_WebServices.GetApplicationUrl(_guid_sql2000);
+                        string siteUrl = ultiDevCassini_WebServices.GetApplicationUrl(_guid_sql2000);
                         // Null and empty both mean no site URL, and no key is written.
-                        if (a != "" && a != null)
+                        if (siteUrl != "" && siteUrl != null)
                         {
-                            XmlElement add_attrib = xmlDoc_casini.CreateElement("add");
+                            XmlElement add_attrib = xmlDoc_webConfig.CreateElement("add");
                             add_attrib.SetAttribute("key", "sql2000.Site");
-                            add_attrib.SetAttribute("value", a);
+                            add_attrib.SetAttribute("value", siteUrl);
                             appSettings_xmlnode.AppendChild(add_attrib.CloneNode(true));
                         }
 
                     }
                     if (File.Exists(ralvavan_root_sql2005 + @"\admin\default.aspx"))
                     {
-                        string a = ultiDevCassini_WebServices.GetApplicationUrl(_guid_sql2005);
-                        if (a != "" && a != null)
+                        string siteUrl = ultiDevCassini_WebServices.GetApplicationUrl(_guid_sql2005);
+                        if (siteUrl != "" && siteUrl != null)
                         {
-                            XmlElement add_attrib = xmlDoc_casini.CreateElement("add");
+                            XmlElement add_attrib = xmlDoc_webConfig.CreateElement("add");
                             add_attrib.SetAttribute("key", "sql2005.Site");
-                            add_attrib.SetAttribute("value", a);
+                            add_attrib.SetAttribute("value", siteUrl);
                             appSettings_xmlnode.AppendChild(add_attrib.CloneNode(true));
                         }
                     }
@@ -345,12 +345,12 @@ true));
 
                     if (File.Exists(ralvavan_root_vistaDB + @"\admin\default.aspx"))
                     {
-                        string a = ultiDevCassini_WebServices.GetApplicationUrl(_guid_vistaDB);
-                        if (a != "" && a != null)
+                        string siteUrl = ultiDevCassini_WebServices.GetApplicationUrl(_guid_vistaDB);
+                        if (siteUrl != "" && siteUrl != null)
                         {
-                            XmlElement add_attrib = xmlDoc_casini.CreateElement("add");
+                            XmlElement add_attrib = xmlDoc_webConfig.CreateElement("add");
                             add_attrib.SetAttribute("key", "vistadb.Site");
-                            add_attrib.SetAttribute("value", a);
+                            add_attrib.SetAttribute("value", siteUrl);
                             appSettings_xmlnode.AppendChild(add_attrib.CloneNode(true));
                         }
                     }
@@ -361,16 +361,16 @@ true));
                 {
                     // This flag alone triggers the restart prompt below. Folder and file errors
                     // above do not set it.
-                    sucessfully_Done = false;
+                    successfully_Done = false;
                 }
                 configuration_xml[0].AppendChild(appSettings_xmlnode.CloneNode(true));
                 // The root is already in the document. AppendChild detaches it first, so the
                 // document keeps a single root.
-                xmlDoc_casini.AppendChild(configuration_xml[0]);
+                xmlDoc_webConfig.AppendChild(configuration_xml[0]);
 
                 // The file is saved even when a lookup failed, so a later retry starts from this
                 // partial appSettings.
-                xmlDoc_casini.Save(web_config_file);
+                xmlDoc_webConfig.Save(web_config_file);
 
 
       
@@ -379,7 +379,7 @@ true));
 
             
 
-                if (sucessfully_Done == false)
+                if (successfully_Done == false)
                 {
                     DialogResult result = MessageBox.Show("Attention: \nRALVAVAN Server needs to register in Ultidev Cassini Server. But the Cassini Server is not function properly so it needs to restart. \n\nShould we restart the Cassini Server and try again? Reboot your computer if you see this message again. Error#RegisterCasiniServer#0805310622", "Reboot Ulitdev Server", MessageBoxButtons.YesNo);
                     if (result == DialogResult.Yes)
@@ -430,7 +430,7 @@ true));
                             // The restart batch is always taken from the ASP.NET 2.0 folder,
                             // whatever DotNet_Framework_version was set to.
                             Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                            if (!UltidevServerREady())
+                            if (!UltidevServerReady())
                             {
                                
                                 // If the service never comes back, this site is given up and the
@@ -456,7 +456,7 @@ true));
                     // Any failure restarts the service. If it comes back, the next pass retries
                     // the check.
                     Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                    if (!UltidevServerREady())
+                    if (!UltidevServerReady())
                     {
                         break;
                     }
@@ -482,7 +482,7 @@ true));
                             flashmessage.Show("Restart Ultidev Web Services...",3000,90.0f);
 
                             Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                            if (!UltidevServerREady())
+                            if (!UltidevServerReady())
                             {
                                 break;
                                 
@@ -504,7 +504,7 @@ true));
                 catch //register RALVAVAN  sql server 2000  in cassini  server,
                 {
                     Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                    if (!UltidevServerREady())
+                    if (!UltidevServerReady())
                     {
                         break;
                         
@@ -531,7 +531,7 @@ true));
                             flashmessage.Show("Restart Ultidev Web Services...",3000,90.0f);
 
                             Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                            if (!UltidevServerREady())
+                            if (!UltidevServerReady())
                             {
                                 break;
                                 
@@ -552,7 +552,7 @@ true));
                 catch //register RALVAVAN  sql server 2005  in cassini  server,
                 {
                     Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                    if (!UltidevServerREady())
+                    if (!UltidevServerReady())
                     {
                         break;
                         
@@ -580,7 +580,7 @@ true));
                             flashmessage.Show("Restart Ultidev Web Services...",3000,90.0f);
 
                             Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                            if (!UltidevServerREady())
+                            if (!UltidevServerReady())
                             {
                                 break;
                                 
@@ -601,7 +601,7 @@ true));
                 catch //register RALVAVAN  VistaDB  in cassini  server,
                 {
                     Process.Start(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\UltiDev\Cassini Web Server for ASP.NET 2.0\RestartCassiniService.bat");
-                    if (!UltidevServerREady())
+                    if (!UltidevServerReady())
                     {
                         break;
                         
@@ -691,7 +691,7 @@ true));
         /// <summary>
         /// Check if server is ready. If not after 30 seconds, return false
         /// </summary>
-        private static bool UltidevServerREady()
+        private static bool UltidevServerReady()
         {
             // Process.Start returns without waiting for the restart batch. This pause gives the
             // service a head start, and the loop below then polls once a second. Worst case is
@@ -803,9 +803,9 @@ true));
 
             if (ultiDevCassini_WebServices != null)
             {
-                string a = ultiDevCassini_WebServices.GetApplicationUrl(_guid_sql2000);// get url of the ralvavan server..
+                string siteUrl = ultiDevCassini_WebServices.GetApplicationUrl(_guid_sql2000);// get url of the ralvavan server..
                 // Empty is treated like null here. register_all tests only for null.
-                if (a == "" || a == null)
+                if (siteUrl == "" || siteUrl == null)
                 {//if have no url then info server has not been registered.
                     return (false);
                 }
