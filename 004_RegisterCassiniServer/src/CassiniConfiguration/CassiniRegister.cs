@@ -781,7 +781,7 @@ true));
             {
                 // The name is cached in _appName on each call. It is empty when no application has
                 // been found or registered.
-                _appName = (string)_app.GetFriendlyName();
+                _appName = _app.GetFriendlyName();
                 return _appName;
             }
         }
