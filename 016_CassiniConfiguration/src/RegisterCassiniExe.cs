@@ -16,7 +16,7 @@ namespace CassiniConfiguration
 
             Microsoft.Win32.RegistryKey pcsecretary_registry;
 
-            bool registry_opened = true;
+            bool registration_ok = true;
 
             try
             {
@@ -77,12 +77,12 @@ namespace CassiniConfiguration
             }
             catch
             {
-                registry_opened = false;
+                registration_ok = false;
             }
 
             // Retries until registration checks out or the user declines. A failure in the try
             // block alone forces at least one prompt, even if the check would pass.
-            while (!registry_opened || !CassiniRegister.checkCassiniRegistration()) {
+            while (!registration_ok || !CassiniRegister.checkCassiniRegistration()) {
 
                 System.Windows.Forms.DialogResult result = System.Windows.Forms.MessageBox.Show("Attention: \n" +
                     "RALVAVAN Server needs to register in Ultidev Cassini Server. But the Cassini Server is not function" +
@@ -105,7 +105,7 @@ namespace CassiniConfiguration
                 System.Threading.Thread.Sleep(15000);
 
                 CassiniRegister.register_all();
-                registry_opened = true;
+                registration_ok = true;
             }
             
         }
