@@ -11,8 +11,7 @@ namespace CassiniConfiguration
 		[STAThread]
 		static void Main(string[] args)
 		{
-            bool cassini_existed = false;
-			cassini_existed = CassiniRegister.Cassini_exist();
+            bool cassini_existed = CassiniRegister.Cassini_exist();
 
             Microsoft.Win32.RegistryKey pcsecretary_registry;
 
