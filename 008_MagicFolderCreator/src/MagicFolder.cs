@@ -332,57 +332,57 @@ namespace MagicFolderCreator
             // These batches return the existing LocalID when the path is already stored, and
             // otherwise insert a row and return its new identity. Either way a single scalar comes
             // back.
-            StringBuilder SQLIntsertFileURI = new StringBuilder();
+            StringBuilder SQLInsertFileURI = new StringBuilder();
 
-            SQLIntsertFileURI.Append("\tIF EXISTS(SELECT 1 FROM FileTable WHERE Path=@pPath)");
-            SQLIntsertFileURI.Append("\tBEGIN\t");
-            SQLIntsertFileURI.Append("\t\tSelect Top 1 LocalID FROM FileTable\tWHERE Path=@pPath");
-            SQLIntsertFileURI.Append("\tEND");
-            SQLIntsertFileURI.Append("\tELSE");
-            SQLIntsertFileURI.Append("\tBEGIN");
-            SQLIntsertFileURI.Append("\t\tINSERT INTO FileTable(Path, Description, LastAccess) VALUES (@pPath, @pdescription, GETDATE()) select SCOPE_IDENTITY()");
-            SQLIntsertFileURI.Append("\tEND");
+            SQLInsertFileURI.Append("\tIF EXISTS(SELECT 1 FROM FileTable WHERE Path=@pPath)");
+            SQLInsertFileURI.Append("\tBEGIN\t");
+            SQLInsertFileURI.Append("\t\tSelect Top 1 LocalID FROM FileTable\tWHERE Path=@pPath");
+            SQLInsertFileURI.Append("\tEND");
+            SQLInsertFileURI.Append("\tELSE");
+            SQLInsertFileURI.Append("\tBEGIN");
+            SQLInsertFileURI.Append("\t\tINSERT INTO FileTable(Path, Description, LastAccess) VALUES (@pPath, @pdescription, GETDATE()) select SCOPE_IDENTITY()");
+            SQLInsertFileURI.Append("\tEND");
 
-            StringBuilder SQLIntsertFolderURI = new StringBuilder();
+            StringBuilder SQLInsertFolderURI = new StringBuilder();
 
-            SQLIntsertFolderURI.Append("\tIF EXISTS(SELECT 1 FROM FolderTable WHERE Path=@pPath)");
-            SQLIntsertFolderURI.Append("\tBEGIN\t");
-            SQLIntsertFolderURI.Append("\t\tSelect Top 1 LocalID FROM FolderTable WHERE Path=@pPath");
-            SQLIntsertFolderURI.Append("\tEND");
-            SQLIntsertFolderURI.Append("\tELSE");
-            SQLIntsertFolderURI.Append("\tBEGIN");
-            SQLIntsertFolderURI.Append("\t\tINSERT INTO FolderTable(Path, Description, LastAccess) VALUES (@pPath, @pdescription, GETDATE()) select SCOPE_IDENTITY()");
-            SQLIntsertFolderURI.Append("\tEND");
+            SQLInsertFolderURI.Append("\tIF EXISTS(SELECT 1 FROM FolderTable WHERE Path=@pPath)");
+            SQLInsertFolderURI.Append("\tBEGIN\t");
+            SQLInsertFolderURI.Append("\t\tSelect Top 1 LocalID FROM FolderTable WHERE Path=@pPath");
+            SQLInsertFolderURI.Append("\tEND");
+            SQLInsertFolderURI.Append("\tELSE");
+            SQLInsertFolderURI.Append("\tBEGIN");
+            SQLInsertFolderURI.Append("\t\tINSERT INTO FolderTable(Path, Description, LastAccess) VALUES (@pPath, @pdescription, GETDATE()) select SCOPE_IDENTITY()");
+            SQLInsertFolderURI.Append("\tEND");
 
-            StringBuilder SQLIntsertWebURI = new StringBuilder();
+            StringBuilder SQLInsertWebURI = new StringBuilder();
 
-            SQLIntsertWebURI.Append("\tIF EXISTS(SELECT 1 FROM WebPage WHERE URL=@pPath)");
-            SQLIntsertWebURI.Append("\tBEGIN\t");
-            SQLIntsertWebURI.Append("\t\tSelect Top 1 LocalID FROM WebPage\tWHERE URL=@pPath");
-            SQLIntsertWebURI.Append("\tEND");
-            SQLIntsertWebURI.Append("\tELSE");
-            SQLIntsertWebURI.Append("\tBEGIN");
-            SQLIntsertWebURI.Append("\t\tINSERT INTO WebPage(URL, TITLE, LastAccess) VALUES (@pPath, @pdescription, GETDATE()) select SCOPE_IDENTITY()");
-            SQLIntsertWebURI.Append("\tEND");
+            SQLInsertWebURI.Append("\tIF EXISTS(SELECT 1 FROM WebPage WHERE URL=@pPath)");
+            SQLInsertWebURI.Append("\tBEGIN\t");
+            SQLInsertWebURI.Append("\t\tSelect Top 1 LocalID FROM WebPage\tWHERE URL=@pPath");
+            SQLInsertWebURI.Append("\tEND");
+            SQLInsertWebURI.Append("\tELSE");
+            SQLInsertWebURI.Append("\tBEGIN");
+            SQLInsertWebURI.Append("\t\tINSERT INTO WebPage(URL, TITLE, LastAccess) VALUES (@pPath, @pdescription, GETDATE()) select SCOPE_IDENTITY()");
+            SQLInsertWebURI.Append("\tEND");
 
             // GlobalID rows are matched by LocalID and Type together, because each type's LocalIDs
             // come from a different table and can repeat across types.
-            StringBuilder SQLIntsertGlobalID = new StringBuilder();
+            StringBuilder SQLInsertGlobalID = new StringBuilder();
 
-            SQLIntsertGlobalID.Append("\tIF EXISTS(SELECT 1 FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType)");
-            SQLIntsertGlobalID.Append("\tBEGIN\t");
-            SQLIntsertGlobalID.Append("\t\tSelect Top 1 GlobalID FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType");
-            SQLIntsertGlobalID.Append("\tEND");
-            SQLIntsertGlobalID.Append("\tELSE");
-            SQLIntsertGlobalID.Append("\tBEGIN");
-            SQLIntsertGlobalID.Append("\t\tINSERT INTO GlobalID(LocalID, Type, LastAccess) VALUES (@pLocalID, @pType, GETDATE()) select SCOPE_IDENTITY()");
-            SQLIntsertGlobalID.Append("\tEND");
+            SQLInsertGlobalID.Append("\tIF EXISTS(SELECT 1 FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType)");
+            SQLInsertGlobalID.Append("\tBEGIN\t");
+            SQLInsertGlobalID.Append("\t\tSelect Top 1 GlobalID FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType");
+            SQLInsertGlobalID.Append("\tEND");
+            SQLInsertGlobalID.Append("\tELSE");
+            SQLInsertGlobalID.Append("\tBEGIN");
+            SQLInsertGlobalID.Append("\t\tINSERT INTO GlobalID(LocalID, Type, LastAccess) VALUES (@pLocalID, @pType, GETDATE()) select SCOPE_IDENTITY()");
+            SQLInsertGlobalID.Append("\tEND");
 
-            StringBuilder SQLIntsertNetwork = new StringBuilder();
-            SQLIntsertNetwork.Append("\tIF NOT EXISTS(SELECT 1 FROM Network WHERE FromGlobalID=@pFromGlobalID AND  ToGlobalID=@pToglobalID)");
-            SQLIntsertNetwork.Append("\tBEGIN");
-            SQLIntsertNetwork.Append("\t\tINSERT INTO Network(FromGlobalID, ToGlobalID) VALUES (@pFromGlobalID, @pToglobalID)");
-            SQLIntsertNetwork.Append("\tEND");
+            StringBuilder SQLInsertNetwork = new StringBuilder();
+            SQLInsertNetwork.Append("\tIF NOT EXISTS(SELECT 1 FROM Network WHERE FromGlobalID=@pFromGlobalID AND  ToGlobalID=@pToglobalID)");
+            SQLInsertNetwork.Append("\tBEGIN");
+            SQLInsertNetwork.Append("\t\tINSERT INTO Network(FromGlobalID, ToGlobalID) VALUES (@pFromGlobalID, @pToglobalID)");
+            SQLInsertNetwork.Append("\tEND");
 
             StringBuilder SQLUpdateGlobalID = new StringBuilder();
 
@@ -455,13 +455,13 @@ namespace MagicFolderCreator
                                 switch (mfUri.Type)
                                 {
                                     case FileType:
-                                        cmd.CommandText = SQLIntsertFileURI.ToString();
+                                        cmd.CommandText = SQLInsertFileURI.ToString();
                                         break;
                                     case FolderType:
-                                        cmd.CommandText = SQLIntsertFolderURI.ToString();
+                                        cmd.CommandText = SQLInsertFolderURI.ToString();
                                         break;
                                     case WebType:
-                                        cmd.CommandText = SQLIntsertWebURI.ToString();
+                                        cmd.CommandText = SQLInsertWebURI.ToString();
                                         break;
                                 }
 
@@ -487,7 +487,7 @@ namespace MagicFolderCreator
                                     localID = 0;
                                 }
 
-                                cmd.CommandText = SQLIntsertGlobalID.ToString();
+                                cmd.CommandText = SQLInsertGlobalID.ToString();
 
                                 cmd.Parameters["@pLocalID"].Value = localID;
                                 cmd.Parameters["@pType"].Value = Convert.ToInt32(mfUri.Type);
@@ -506,7 +506,7 @@ namespace MagicFolderCreator
                                     globalID = 0;
                                 }
 
-                                cmd.CommandText = SQLIntsertNetwork.ToString();
+                                cmd.CommandText = SQLInsertNetwork.ToString();
                                 // The Network edge runs from this folder's GlobalID to the item's
                                 // GlobalID. ID must already be set by Save, because
                                 // Convert.ToInt32 throws on a non-numeric string.
@@ -1264,17 +1264,17 @@ namespace MagicFolderCreator
             SQLUpdateFolderURI.Append("\t\t\t\tEND");
             SQLUpdateFolderURI.Append("\t\tEND");
 
-            StringBuilder SQLSelectAllTopics = new StringBuilder();
+            StringBuilder SQLSelectFilesInFolder = new StringBuilder();
             // LIKE with a trailing % gives a prefix match on the old folder path. When nothing
             // matches, a single LocalID 0 row comes back, and that id finds no path later.
-            SQLSelectAllTopics.Append("\tIF EXISTS(SELECT TOP 1 LocalID FROM FileTable WHERE Path LIKE @pOldPath)");
-            SQLSelectAllTopics.Append("\t\tBEGIN");
-            SQLSelectAllTopics.Append("\t\t\tSELECT ALL LocalID FROM FileTable WHERE Path LIKE @pOldPath");
-            SQLSelectAllTopics.Append("\t\tEND");
-            SQLSelectAllTopics.Append("\tELSE");
-            SQLSelectAllTopics.Append("\t\tBEGIN");
-            SQLSelectAllTopics.Append("\t\t\tSELECT 0 LocalID");
-            SQLSelectAllTopics.Append("\t\tEND");
+            SQLSelectFilesInFolder.Append("\tIF EXISTS(SELECT TOP 1 LocalID FROM FileTable WHERE Path LIKE @pOldPath)");
+            SQLSelectFilesInFolder.Append("\t\tBEGIN");
+            SQLSelectFilesInFolder.Append("\t\t\tSELECT ALL LocalID FROM FileTable WHERE Path LIKE @pOldPath");
+            SQLSelectFilesInFolder.Append("\t\tEND");
+            SQLSelectFilesInFolder.Append("\tELSE");
+            SQLSelectFilesInFolder.Append("\t\tBEGIN");
+            SQLSelectFilesInFolder.Append("\t\t\tSELECT 0 LocalID");
+            SQLSelectFilesInFolder.Append("\t\tEND");
 
             if (MagicFolder.connectionString == "" || MagicFolder.connectionString == null)
             {
@@ -1487,7 +1487,7 @@ namespace MagicFolderCreator
 
                                 ArrayList localIDList = new ArrayList();
 
-                                string SQLUpdate = SQLSelectAllTopics.ToString();
+                                string SQLUpdate = SQLSelectFilesInFolder.ToString();
                                 // Reusing @pOldPath for the LIKE pattern changes its value.
                                 // Everything after this point in the iteration sees "old\%" and
                                 // not the plain old path.
