@@ -1898,15 +1898,15 @@ namespace MagicFolderCreator
                         string sql = "SELECT TOP 500 Path, Description, LastAccess FROM FileTable WHERE ";
 
                         int termIndex = 0;
-                        foreach (string tempStr in str)
+                        foreach (string term in str)
                         {
-                            if ((tempStr != null) && (tempStr != ""))
+                            if ((term != null) && (term != ""))
                             {
                                 string termParam = "@pTerm" + termIndex;
                                 // Each term is wrapped in % and ANDed. "tax 2019" matches paths
                                 // containing both "tax" and "2019" in any order. Terms are bound
                                 // as parameters, not inlined.
-                                cmd.Parameters.AddWithValue(termParam, "%" + tempStr + "%");
+                                cmd.Parameters.AddWithValue(termParam, "%" + term + "%");
                                 if (termIndex == 0)
                                 {
                                     sql += "Path" + " LIKE " + termParam;
@@ -2064,12 +2064,12 @@ namespace MagicFolderCreator
                         string sql = "SELECT TOP 500 URL, Title, LastAccess FROM WebPage WHERE ";
 
                         int termIndex = 0;
-                        foreach (string tempStr in str)
+                        foreach (string term in str)
                         {
-                            if ((tempStr != null) && (tempStr != ""))
+                            if ((term != null) && (term != ""))
                             {
                                 string termParam = "@pTerm" + termIndex;
-                                cmd.Parameters.AddWithValue(termParam, "%" + tempStr + "%");
+                                cmd.Parameters.AddWithValue(termParam, "%" + term + "%");
                                 if (termIndex == 0)
                                 {
                                     sql += "(URL" + " LIKE " + termParam;
@@ -2088,9 +2088,9 @@ namespace MagicFolderCreator
                         // The index restarts at 0 so each title clause names the same parameter as
                         // the URL clause for that term.
                         termIndex = 0;
-                        foreach (string tempStr in str)
+                        foreach (string term in str)
                         {
-                            if ((tempStr != null) && (tempStr != ""))
+                            if ((term != null) && (term != ""))
                             {
                                 string termParam = "@pTerm" + termIndex;
                                 if (termIndex == 0)
@@ -2247,12 +2247,12 @@ namespace MagicFolderCreator
                     {
                         string sql = "SELECT TOP 500 Path, Description, LastAccess FROM FolderTable WHERE ";
                         int termIndex = 0;
-                        foreach (string tempStr in str)
+                        foreach (string term in str)
                         {
-                            if ((tempStr != null) && (tempStr != ""))
+                            if ((term != null) && (term != ""))
                             {
                                 string termParam = "@pTerm" + termIndex;
-                                cmd.Parameters.AddWithValue(termParam, "%" + tempStr + "%");
+                                cmd.Parameters.AddWithValue(termParam, "%" + term + "%");
                                 if (termIndex == 0)
                                 {
                                     sql += "Path" + " LIKE " + termParam;
@@ -2565,8 +2565,8 @@ namespace MagicFolderCreator
                     {
                         while (dr.Read())
                         {
-                            string users = dr["Email"].ToString() + "  (ID" + dr["UserID"].ToString() + ": " + dr["FirstName"].ToString() + " " + dr["LastName"].ToString() + ")";
-                            accountList.Add(users);
+                            string account = dr["Email"].ToString() + "  (ID" + dr["UserID"].ToString() + ": " + dr["FirstName"].ToString() + " " + dr["LastName"].ToString() + ")";
+                            accountList.Add(account);
                         }
                     }
 
