@@ -131,8 +131,7 @@ namespace MagicFolderCreator
                     // outer catch.
                     foreach (string s in this.topics_.Keys)
                     {
-                        Topic temp_topic = this.topics_[s];
-                        temp_topic.Save(cmd);
+                        this.topics_[s].Save(cmd);
                     }
 
                     // The IN list is built from numbered parameters instead of inlined IDs. The
@@ -1504,8 +1503,7 @@ namespace MagicFolderCreator
                                 {
                                     while (dr.Read())
                                     {
-                                        string tempLocalID = dr["LocalID"].ToString();
-                                        localIDList.Add(Convert.ToInt32(tempLocalID));
+                                        localIDList.Add(Convert.ToInt32(dr["LocalID"].ToString()));
                                     }
                                 }
 
