@@ -165,13 +165,13 @@ namespace MagicFolderCreator
                     // The inner query keeps only entries linked to every chosen topic. A topic set
                     // of three gives "IN (@pTopic0, @pTopic1, @pTopic2)" and
                     // "count(FromGlobalID)=3", so a GlobalID linked to just two of them drops out.
-                    sb.AppendFormat("\t\tWHERE\tToGlobalID IN {0} AND GlobalID.Type={1}", topicList.ToString(), "3");
+                    sb.AppendFormat("\t\tWHERE\tToGlobalID IN {0} AND GlobalID.Type={1}", topicList.ToString(), Topic.DBType);
                     // The topic count comes from the dictionary, and the dictionary keys are
                     // unique topic values. Duplicate addTopic calls therefore cannot inflate the
                     // expected count, but they make Add throw before Save is reached.
                     sb.AppendFormat("\t\tGROUP BY FromGlobalID having count(FromGlobalID)={0}", this.topics_.Count);
                     sb.Append("\t)");
-                    sb.AppendFormat("\tAND GlobalID.TYPE={0}", "3");
+                    sb.AppendFormat("\tAND GlobalID.TYPE={0}", Topic.DBType);
                     // The outer grouping repeats the same count against all type 3 links of each
                     // candidate. An entry linked to the chosen topics plus one more type 3 target
                     // counts 4 instead of 3 and is not reused, so only an exact topic set matches.
