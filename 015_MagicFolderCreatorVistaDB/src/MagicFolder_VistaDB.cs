@@ -104,7 +104,7 @@ namespace MagicFolderCreator_VistaDB
 					// the catch below clears id_ and rethrows.
 					foreach (string key in topics_.Keys) 
 					{
-						Topic topic = (Topic)topics_[key];
+						Topic topic = topics_[key];
 						// Each topic is saved before the lookup below, because the lookup and the
 						// Network inserts read the topic IDs that this call leaves in place.
 						topic.Save(cmd) ;
@@ -1033,7 +1033,7 @@ namespace MagicFolderCreator_VistaDB
 									{
 
 										sqlCmd.CommandText = "SELECT Path FROM FileTable WHERE LocalID=" + 
-											(string)fileid ;
+											fileid ;
 										string path = "" ;
 										o = sqlCmd.ExecuteScalar() ;
 										if (o != null) 
