@@ -995,15 +995,12 @@ namespace MagicFolderCreator_VistaDB
 									{
 										while (myReader.Read()) 
 										{
-											string sLocalID2 = myReader["LocalID"].ToString() ;
-											iFileIDs.Add(sLocalID2) ;
+											iFileIDs.Add(myReader["LocalID"].ToString()) ;
 										}
 									}
 									catch (Exception e2)
 									{
-										Exception ee ;
-										ee = e2 ;
-										string s = ee.Message ;
+										string s = e2.Message ;
 										throw e2 ; 
 									}
 								}
@@ -1301,9 +1298,7 @@ namespace MagicFolderCreator_VistaDB
 					}
 					catch (Exception e2)
 					{
-						Exception ee ;
-						ee = e2 ;
-						string s = ee.Message ;
+						string s = e2.Message ;
 						ok = false ;
 					}
 					finally 
@@ -1442,9 +1437,7 @@ namespace MagicFolderCreator_VistaDB
 						}
 						catch (Exception e2)
 						{
-							Exception ee ;
-							ee = e2 ;
-							string s2 = ee.Message ;
+							string s2 = e2.Message ;
 							ok = false ;
 						}
 						finally 
@@ -1594,9 +1587,7 @@ namespace MagicFolderCreator_VistaDB
 						}
 						catch (Exception e2)
 						{
-							Exception ee ;
-							ee = e2 ;
-							string s2 = ee.Message ;
+							string s2 = e2.Message ;
 							ok = false ;
 						}
 						finally 
@@ -1725,9 +1716,7 @@ namespace MagicFolderCreator_VistaDB
 						}
 						catch (Exception e2)
 						{
-							Exception ee ;
-							ee = e2 ;
-							string s2 = ee.Message ;
+							string s2 = e2.Message ;
 							ok = false ;
 						}
 						finally 
@@ -1824,9 +1813,7 @@ namespace MagicFolderCreator_VistaDB
 						}
 						catch (Exception e2)
 						{
-							Exception ee ;
-							ee = e2 ;
-							string s2 = ee.Message ;
+							string s2 = e2.Message ;
 							ok = false ;
 						}
 						finally 
@@ -1909,11 +1896,10 @@ namespace MagicFolderCreator_VistaDB
 					"'. Please try a different database engine type.") ;
 			}
 
-			VistaDBConnection sqlCnt = null;
 			ArrayList alist = new ArrayList() ;
 
 			bool ok = true ;
-			using (VistaDBConnection connection = sqlCnt = new VistaDBConnection(aString))
+			using (VistaDBConnection connection = new VistaDBConnection(aString))
 			{
 				if (connection == null) 
 				{
@@ -1964,9 +1950,7 @@ namespace MagicFolderCreator_VistaDB
 						}
 						catch (Exception lee)
 						{
-							Exception ee ;
-							ee = lee ;
-							string s = ee.Message ;
+							string s = lee.Message ;
 							ok = false ;
 						}
 					}
