@@ -979,23 +979,23 @@ namespace MagicFolderCreator_VistaDB
 								}
 
 								//get the files in this folder
-								ArrayList iFileIDs = new ArrayList() ;
+								ArrayList fileIDs = new ArrayList() ;
 
 
-								string x = sbGetFilesInFolder.ToString() ;
+								string query = sbGetFilesInFolder.ToString() ;
 								// The LIKE uses the old path without the added separator, so
 								// sibling folders sharing the prefix are fetched too. The checks
 								// below skip those files.
 								sqlCmd.Parameters["@pOldPath"].Value = aUri.OldPath + "%" ;
 
-								sqlCmd.CommandText = x ;
+								sqlCmd.CommandText = query ;
 								using(VistaDBDataReader myReader = sqlCmd.ExecuteReader())
 								{
 									try 
 									{
 										while (myReader.Read()) 
 										{
-											iFileIDs.Add(myReader["LocalID"].ToString()) ;
+											fileIDs.Add(myReader["LocalID"].ToString()) ;
 										}
 									}
 									catch (Exception e2)
@@ -1008,7 +1008,7 @@ namespace MagicFolderCreator_VistaDB
 								// Inner progress restarts at 0 for each renamed folder. A break
 								// here only leaves this inner loop; the outer loop sees the
 								// cancellation on its next entry.
-								foreach (string fileid in iFileIDs)
+								foreach (string fileid in fileIDs)
 								{
 									index2 ++ ;
 									//Report progress
@@ -1022,7 +1022,7 @@ namespace MagicFolderCreator_VistaDB
 										}
 										else 
 										{
-											worker.ReportProgress(index2 * 100 / iFileIDs.Count) ;
+											worker.ReportProgress(index2 * 100 / fileIDs.Count) ;
 										}
 									}
 
@@ -1122,11 +1122,11 @@ namespace MagicFolderCreator_VistaDB
 												}
 												else path = "";
 
-												x = "UPDATE FileTable " ;
-												x = x + "SET Path=@pPath" ;
-												x = x + " WHERE LocalID=" ;
-												x = x + fileid ;
-												sqlCmd.CommandText = x ;
+												query = "UPDATE FileTable " ;
+												query = query + "SET Path=@pPath" ;
+												query = query + " WHERE LocalID=" ;
+												query = query + fileid ;
+												sqlCmd.CommandText = query ;
 
 												sqlCmd.ExecuteNonQuery() ;
 											}
@@ -1184,11 +1184,11 @@ namespace MagicFolderCreator_VistaDB
 										{
 											// No row holds the target path, so the file row is
 											// moved in place and keeps its LocalID and links.
-											x = "UPDATE FileTable " ;
-											x = x + "SET Path=@pPath" ;
-											x = x + " WHERE LocalID=" ;
-											x = x + fileid ;
-											sqlCmd.CommandText = x ;
+											query = "UPDATE FileTable " ;
+											query = query + "SET Path=@pPath" ;
+											query = query + " WHERE LocalID=" ;
+											query = query + fileid ;
+											sqlCmd.CommandText = query ;
 
 											sqlCmd.ExecuteNonQuery() ;
 										}
@@ -1879,10 +1879,10 @@ namespace MagicFolderCreator_VistaDB
 		/// <returns></returns>
 		public static ArrayList getAccountList()
 		{
-			string aString ;
+			string connectionString ;
 			try 
 			{
-				aString = Ralvavan.SQL.ConnectionString.getSring(Ralvavan.SQL.sqlTypes.vistaDB) ;
+				connectionString = Ralvavan.SQL.ConnectionString.getSring(Ralvavan.SQL.sqlTypes.vistaDB) ;
 			}
 			catch 
 			{
@@ -1890,7 +1890,7 @@ namespace MagicFolderCreator_VistaDB
 			}
 			// An empty connection string only shows the message. The method still goes on to open
 			// it.
-			if (aString == null || aString == "") 
+			if (connectionString == null || connectionString == "") 
 			{
 				MessageBox.Show("Failed to connect to database engine type: '" + "VistaDB" +
 					"'. Please try a different database engine type.") ;
@@ -1899,7 +1899,7 @@ namespace MagicFolderCreator_VistaDB
 			ArrayList alist = new ArrayList() ;
 
 			bool ok = true ;
-			using (VistaDBConnection connection = new VistaDBConnection(aString))
+			using (VistaDBConnection connection = new VistaDBConnection(connectionString))
 			{
 				if (connection == null) 
 				{
