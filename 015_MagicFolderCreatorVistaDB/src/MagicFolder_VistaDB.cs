@@ -129,7 +129,7 @@ namespace MagicFolderCreator_VistaDB
 					// how many of these topics it links to. Only links into this list are counted
 					// there; the outer count of all its topic links drops a folder with others.
 					sb.Append(string.Format("                       ToGlobalID IN {0}", topics_.ToString())) ;
-					sb.Append(string.Format("                       AND GlobalID.Type={0}", "3")) ;
+					sb.Append(string.Format("                       AND GlobalID.Type={0}", Topic.DBType)) ;
 					sb.Append("                    GROUP BY ") ;
 					sb.Append("                        FromGlobalID") ;
 					sb.Append("                )") ;
