@@ -674,7 +674,7 @@ namespace MagicFolderCreator_VistaDB
 		/// <returns>True if uri is changed successfully, false otherwise</returns>
 		public bool RenameUriToDatabase(bool exactMatch, System.ComponentModel.BackgroundWorker worker, System.ComponentModel.DoWorkEventArgs e)
 		{
-			bool ok1 = false ;
+			bool ok = false ;
 			if (uris_ == null) { return false ; }
 
 			StringBuilder sbGetFileLocalID = new StringBuilder() ;
@@ -1203,7 +1203,7 @@ namespace MagicFolderCreator_VistaDB
 								}
 							}
 
-							ok1 = true ;
+							ok = true ;
 						}
 						catch(Exception ex)
 						{
@@ -1214,7 +1214,7 @@ namespace MagicFolderCreator_VistaDB
 				}
 				catch(Exception ex)
 				{
-					ok1 = false ;
+					ok = false ;
 					MessageBox.Show(ex.Message + "Failed to load files to Magic Folder.");
 					throw ex ;
 				}
@@ -1223,7 +1223,7 @@ namespace MagicFolderCreator_VistaDB
 					if (connection != null && connection.State != ConnectionState.Closed) { connection.Close(); }
 				}
 			}
-			if (ok1) { return true ; }
+			if (ok) { return true ; }
 			else { return false ; }
 		}
 		public ArrayList SearchFilesWithinAFolder(string folder)
