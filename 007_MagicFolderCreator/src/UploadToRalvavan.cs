@@ -53,7 +53,7 @@ namespace MagicFolderCreator
 
         void UploadToRalvavan_magicFolderUploading_ErrorEvent(ERROR error){}
 
-        void UploadToRalvavan_magicFolderUploadingEvent(int Total_count, int Current_count, string folder_) { }
+        void UploadToRalvavan_magicFolderUploadingEvent(int folderCounts_, int fileCounts_, string folderPath) { }
         
         public static ManualResetEvent StopUploading;
         public static ManualResetEvent UploadingHasStopped;
@@ -125,11 +125,11 @@ namespace MagicFolderCreator
                                 // In folders-only mode every path element becomes a link,
                                 // including the first one used as folderPath. The name attribute
                                 // falls back to the path itself.
-                                XmlNodeList taglist = folder2.GetElementsByTagName("path");
-                                foreach (XmlElement v in taglist)
+                                XmlNodeList pathList = folder2.GetElementsByTagName("path");
+                                foreach (XmlElement pathElement in pathList)
                                 {
-                                    string path = v.InnerText;
-                                    string name = string.IsNullOrEmpty(v.GetAttribute("name")) ? path : v.GetAttribute("name");
+                                    string path = pathElement.InnerText;
+                                    string name = string.IsNullOrEmpty(pathElement.GetAttribute("name")) ? path : pathElement.GetAttribute("name");
                                     
                                     mgfolder.AddUri(path, name);
 
