@@ -91,27 +91,27 @@ namespace MagicFolder_2in1
         /// Copies a back-end record into this assembly's MagicFileType so callers need not
         /// reference either back end's type.
         /// </summary>
-        public static MagicFileType convertMagicFileType(object p_)
+        public static MagicFileType convertMagicFileType(object record_)
         {
             MagicFileType fType = new MagicFileType();
             
             // The back end is picked from the runtime type's full name, case-insensitively: any
             // name containing "vistadb" is treated as the VistaDB record. Anything else is cast to
-            // the server record, so an unrelated type throws InvalidCastException and a null p_
+            // the server record, so an unrelated type throws InvalidCastException and a null record_
             // throws NullReferenceException.
-            if (p_.GetType().FullName.ToLower().IndexOf("vistadb") > -1)
+            if (record_.GetType().FullName.ToLower().IndexOf("vistadb") > -1)
             {
-                fType.Description = ((MagicFolderCreator_VistaDB.MagicFileType)p_).Description;
-                fType.Path = ((MagicFolderCreator_VistaDB.MagicFileType)p_).Path;
-                fType.Time = ((MagicFolderCreator_VistaDB.MagicFileType)p_).Time;
-                fType.Type = ((MagicFolderCreator_VistaDB.MagicFileType)p_).Type;
+                fType.Description = ((MagicFolderCreator_VistaDB.MagicFileType)record_).Description;
+                fType.Path = ((MagicFolderCreator_VistaDB.MagicFileType)record_).Path;
+                fType.Time = ((MagicFolderCreator_VistaDB.MagicFileType)record_).Time;
+                fType.Type = ((MagicFolderCreator_VistaDB.MagicFileType)record_).Type;
             }
             else
             {
-                fType.Description = ((MagicFolderCreator.MagicFileType)p_).Description;
-                fType.Path = ((MagicFolderCreator.MagicFileType)p_).Path;
-                fType.Time = ((MagicFolderCreator.MagicFileType)p_).Time;
-                fType.Type = ((MagicFolderCreator.MagicFileType)p_).Type;
+                fType.Description = ((MagicFolderCreator.MagicFileType)record_).Description;
+                fType.Path = ((MagicFolderCreator.MagicFileType)record_).Path;
+                fType.Time = ((MagicFolderCreator.MagicFileType)record_).Time;
+                fType.Type = ((MagicFolderCreator.MagicFileType)record_).Type;
             }
 
             return fType;
@@ -127,13 +127,13 @@ namespace MagicFolder_2in1
 			{
 				return "";
 			}
-			int LastPos = accountName_.IndexOf("(");
+			int BracketPos = accountName_.IndexOf("(");
 
             // The test is > 0 rather than >= 0, so a name starting with "(" is kept whole instead
             // of being cut to "".
-            if (LastPos > 0)
+            if (BracketPos > 0)
             {
-                return accountName_.Substring(0, LastPos).Trim();
+                return accountName_.Substring(0, BracketPos).Trim();
             }
             else
             {
