@@ -313,8 +313,7 @@ namespace Ralvavan.Config
         {
             get
             {
-                string RetVal= GetValue(@"Software\Ralvavan\PCSecretary", "ServerLocation");
-                return RetVal;
+                return GetValue(@"Software\Ralvavan\PCSecretary", "ServerLocation");
             }
             set
             {

@@ -77,8 +77,7 @@ namespace Ralvavan.SQL
             get
             {
                 List<sqlTypes> retList= new List<sqlTypes>();
-                int nLength = mato.info.Length;
-                if (nLength < 1)
+                if (mato.info.Length < 1)
                     return retList;
 
                 foreach (RalvavanTypes.webList wl in mato.info)
@@ -103,8 +102,7 @@ namespace Ralvavan.SQL
             {
                 foreach (RalvavanTypes.webList wl in mato.info)
                 {
-                    string sTypes = Names.sqlTypesToString(type_).ToLower();
-                    if (wl.engine.ToLower() == sTypes)
+                    if (wl.engine.ToLower() == Names.sqlTypesToString(type_).ToLower())
                     {
                         return wl.prefix;
                     }
@@ -136,8 +134,7 @@ namespace Ralvavan.SQL
         /// </summary>
         public ConnectionString()
         {
-            int nLength = mato.info.Length;
-            if (nLength < 1)
+            if (mato.info.Length < 1)
                 return;
 
             foreach (RalvavanTypes.webList wl in mato.info)
@@ -238,16 +235,14 @@ namespace Ralvavan.SQL
         /// <returns></returns>
         public static string getSring(sqlTypes type_)
         {
-            int nLength = mato.info.Length;
-            if (nLength < 1)
+            if (mato.info.Length < 1)
                 return "";
 
             foreach (RalvavanTypes.webList wl in mato.info)
             {
                 if (wl.engine.ToLower() == Names.sqlTypesToString(type_).ToLower())
                 {
-                    string ret = wl.connection;
-                    return ret;
+                    return wl.connection;
                 }
             }
             return "";
