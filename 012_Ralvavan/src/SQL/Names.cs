@@ -71,16 +71,16 @@ namespace Ralvavan.SQL
         /// </summary>
         public static List<sqlTypes> InstalledList
         {
-            // Each engine appears once, in the order it is first met in mato.info. Unrecognised
-            // engine names map to none, so none can be in the list. The list is empty when
-            // mato.info has no entries.
+            // Each engine appears once, in the order it is first met in installedEngines.info.
+            // Unrecognised engine names map to none, so none can be in the list. The list is empty
+            // when installedEngines.info has no entries.
             get
             {
                 List<sqlTypes> retList= new List<sqlTypes>();
-                if (mato.info.Length < 1)
+                if (installedEngines.info.Length < 1)
                     return retList;
 
-                foreach (RalvavanTypes.webList wl in mato.info)
+                foreach (RalvavanTypes.webList wl in installedEngines.info)
                 {
                     sqlTypes eng=stringToSqlTypes(wl.engine);
                     if(!retList.Contains(eng))
@@ -90,7 +90,7 @@ namespace Ralvavan.SQL
             }
         }
 
-        static RalvavanTypes mato = new RalvavanTypes();
+        static RalvavanTypes installedEngines = new RalvavanTypes();
 
         /// <summary>
         /// Returns the prefix of the first entry whose engine matches the type, ignoring case, or
@@ -98,9 +98,9 @@ namespace Ralvavan.SQL
         /// </summary>
         public static string getDatabasePrefix(sqlTypes type_)
         {
-            if (mato.info.Length > 0)
+            if (installedEngines.info.Length > 0)
             {
-                foreach (RalvavanTypes.webList wl in mato.info)
+                foreach (RalvavanTypes.webList wl in installedEngines.info)
                 {
                     if (wl.engine.ToLower() == Names.sqlTypesToString(type_).ToLower())
                     {
@@ -126,7 +126,7 @@ namespace Ralvavan.SQL
         static string sql2000_Cstring = "";
         static string sql2005_Cstring = "";
         static string vistaDB_Cstring = "";
-        public static RalvavanTypes mato = new RalvavanTypes();
+        public static RalvavanTypes installedEngines = new RalvavanTypes();
 
         /// <summary>
         /// Copies each recognised engine's connection into the static fields. A later entry for the
@@ -134,10 +134,10 @@ namespace Ralvavan.SQL
         /// </summary>
         public ConnectionString()
         {
-            if (mato.info.Length < 1)
+            if (installedEngines.info.Length < 1)
                 return;
 
-            foreach (RalvavanTypes.webList wl in mato.info)
+            foreach (RalvavanTypes.webList wl in installedEngines.info)
             {
                 switch (wl.engine.ToLower())
                 {
@@ -235,10 +235,10 @@ namespace Ralvavan.SQL
         /// <returns></returns>
         public static string getSring(sqlTypes type_)
         {
-            if (mato.info.Length < 1)
+            if (installedEngines.info.Length < 1)
                 return "";
 
-            foreach (RalvavanTypes.webList wl in mato.info)
+            foreach (RalvavanTypes.webList wl in installedEngines.info)
             {
                 if (wl.engine.ToLower() == Names.sqlTypesToString(type_).ToLower())
                 {
