@@ -367,7 +367,7 @@ namespace MagicFolder_2in1
 
 			if (strDatabaseName != "" && sqltype != sqlTypes.none)
             {
-				return ConnectionString.getSring(sqltype, strDatabaseName);
+				return ConnectionString.getString(sqltype, strDatabaseName);
 			}
 			else
             {
@@ -423,7 +423,7 @@ namespace MagicFolder_2in1
 		public static string getDatabaseName_SQL(sqlTypes sqltype_, string accountName_)
 		{
             bool ValidAccount = false;
-            string strConnection = ConnectionString.getSring(sqltype_);
+            string strConnection = ConnectionString.getString(sqltype_);
             if (strConnection == "")
             {
                 return "";
@@ -504,7 +504,7 @@ namespace MagicFolder_2in1
         public static string getDatabaseName_VistaDB(sqlTypes sqltype_, string accountName_)
         {
             bool ValidAccount = false;
-            string strConnection = ConnectionString.getSring(sqltype_);
+            string strConnection = ConnectionString.getString(sqltype_);
             if (strConnection == "")
             {
                 return "";

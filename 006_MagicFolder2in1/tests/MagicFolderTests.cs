@@ -32,12 +32,12 @@ namespace MagicFolder.Tests
             string email = "mf" + Guid.NewGuid().ToString("N").Substring(0, 10) + "@test.local";
             int id;
             lock (random) id = random.Next(100000, 99999999);
-            string db = Names.getDatabasePrefix(type) + id, baseCs = ConnectionString.getSring(type);
+            string db = Names.getDatabasePrefix(type) + id, baseCs = ConnectionString.getString(type);
             if (type == sqlTypes.vistaDB)
             {
                 string file = new VistaDBConnection(baseCs).DataSource;
                 if (!File.Exists(file)) SqlCore.TSqlBatch.RunScript(file, SchemaScripts.Read("PCSecretary.sql"));
-                SqlCore.TSqlBatch.RunScript(new VistaDBConnection(ConnectionString.getSring(type, db)).DataSource, SchemaScripts.Read("Account.sql"));
+                SqlCore.TSqlBatch.RunScript(new VistaDBConnection(ConnectionString.getString(type, db)).DataSource, SchemaScripts.Read("Account.sql"));
                 using (var cn = new VistaDBConnection(baseCs))
                 {
                     cn.Open();
@@ -66,7 +66,7 @@ namespace MagicFolder.Tests
         {
             foreach (var u in users)
             {
-                string cs = ConnectionString.getSring(Names.stringToSqlTypes(u[0]));
+                string cs = ConnectionString.getString(Names.stringToSqlTypes(u[0]));
                 if (u[0] == "vistaDB")
                     using (var cn = new VistaDBConnection(cs))
                     {

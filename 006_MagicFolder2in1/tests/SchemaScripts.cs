@@ -32,8 +32,8 @@ namespace TestData
         /// </summary>
         public static void MakeSqlAccount(sqlTypes type, int id, string email)
         {
-            string db = Names.getDatabasePrefix(type) + id, baseCs = ConnectionString.getSring(type);
-            using (var cn = new SqlConnection(ConnectionString.getSring(type, "master")))
+            string db = Names.getDatabasePrefix(type) + id, baseCs = ConnectionString.getString(type);
+            using (var cn = new SqlConnection(ConnectionString.getString(type, "master")))
             {
                 cn.Open();
                 bool created = true;
@@ -42,7 +42,7 @@ namespace TestData
                 if (created) RunSql(baseCs, Read("PCSecretary.sql"));
                 new SqlCommand("CREATE DATABASE [" + db + "]", cn).ExecuteNonQuery();
             }
-            RunSql(ConnectionString.getSring(type, db), Read("Account.sql"));
+            RunSql(ConnectionString.getString(type, db), Read("Account.sql"));
             using (var cn = new SqlConnection(baseCs))
             {
                 cn.Open();

@@ -2510,7 +2510,7 @@ namespace MagicFolderCreator
             string connectionString = null;
             try
             {
-                connectionString = ConnectionString.getSring(stype);
+                connectionString = ConnectionString.getString(stype);
             }
             catch
             {

@@ -51,7 +51,7 @@ namespace ObmeTor.Tests
 
         public static void Drop(string account)
         {
-            using (var cn = new SqlConnection(ConnectionString.getSring(Names.stringToSqlTypes(Engine))))
+            using (var cn = new SqlConnection(ConnectionString.getString(Names.stringToSqlTypes(Engine))))
             {
                 cn.Open();
                 var cmd = new SqlCommand("DELETE FROM UserTable WHERE Email=@pEmail", cn);

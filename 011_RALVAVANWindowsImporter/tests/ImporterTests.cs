@@ -99,10 +99,10 @@ namespace RALVAVAN.WindowsImporter.Tests
         {
             email = "imp" + Guid.NewGuid().ToString("N").Substring(0, 10) + "@test.local";
             long id = new Random().Next(100000, 99999999);
-            string baseCs = ConnectionString.getSring(sqlTypes.vistaDB);
+            string baseCs = ConnectionString.getString(sqlTypes.vistaDB);
             string main = new VistaDBConnection(baseCs).DataSource;
             if (!File.Exists(main)) SqlCore.TSqlBatch.RunScript(main, SchemaScripts.Read("PCSecretary.sql"));
-            accountFile = new VistaDBConnection(ConnectionString.getSring(sqlTypes.vistaDB, Names.getDatabasePrefix(sqlTypes.vistaDB) + id)).DataSource;
+            accountFile = new VistaDBConnection(ConnectionString.getString(sqlTypes.vistaDB, Names.getDatabasePrefix(sqlTypes.vistaDB) + id)).DataSource;
             SqlCore.TSqlBatch.RunScript(accountFile, SchemaScripts.Read("Account.sql"));
             Sql("INSERT INTO UserTable(UserID, Email, FirstName, LastName) VALUES (@pID, @pEmail, 'Ann', 'Lee')", id);
             account = email + "  (ID" + id + ": Ann Lee)";
@@ -110,7 +110,7 @@ namespace RALVAVAN.WindowsImporter.Tests
 
         void Sql(string sql, long id)
         {
-            using (var cn = new VistaDBConnection(ConnectionString.getSring(sqlTypes.vistaDB)))
+            using (var cn = new VistaDBConnection(ConnectionString.getString(sqlTypes.vistaDB)))
             {
                 cn.Open();
                 var cmd = new VistaDBCommand(sql, cn);

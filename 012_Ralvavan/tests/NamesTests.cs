@@ -64,10 +64,10 @@ namespace Ralvavan.Tests
         [InlineData(sqlTypes.sql2000, "Persist Security Info=False;User ID=sa;database=pcsec12;server=127.0.0.1,14330;Connect Timeout=30")]
         [InlineData(sqlTypes.sql2005, "Data Source=127.0.0.1,14330;User ID=sa;Initial catalog=pcsec12")]
         [InlineData(sqlTypes.vistaDB, "Data Source={0};Open Mode=NonexclusiveReadWrite")]
-        public void getSring_puts_the_account_database_into_the_engine_connection(sqlTypes type, string expected)
+        public void getString_puts_the_account_database_into_the_engine_connection(sqlTypes type, string expected)
         {
             expected = string.Format(expected, Path.Combine(Path.GetDirectoryName(engines.VistaFile), "pcsec12.vdb3"));
-            Assert.Equal(expected, ConnectionString.getSring(type, "pcsec12"));
+            Assert.Equal(expected, ConnectionString.getString(type, "pcsec12"));
         }
     }
 }

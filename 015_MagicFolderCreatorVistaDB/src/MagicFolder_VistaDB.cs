@@ -1882,7 +1882,7 @@ namespace MagicFolderCreator_VistaDB
 			string connectionString ;
 			try 
 			{
-				connectionString = Ralvavan.SQL.ConnectionString.getSring(Ralvavan.SQL.sqlTypes.vistaDB) ;
+				connectionString = Ralvavan.SQL.ConnectionString.getString(Ralvavan.SQL.sqlTypes.vistaDB) ;
 			}
 			catch 
 			{

@@ -161,9 +161,9 @@ namespace Ralvavan.SQL
         /// vistaDB the text from "pcsecretary" up to the next dot is swapped, so "pcsecretary.vdb3"
         /// becomes "Notes.vdb3". Returns "" for none or when no string is configured.
         /// </summary>
-        public static string getSring(sqlTypes stype,string databaseName)
+        public static string getString(sqlTypes stype,string databaseName)
         {
-            string ret = getSring(stype);
+            string ret = getString(stype);
             if (ret == null || ret == "")
                 return "";
 
@@ -233,7 +233,7 @@ namespace Ralvavan.SQL
         /// returns the connection string depends on the selected engine type
         /// </summary>
         /// <returns></returns>
-        public static string getSring(sqlTypes type_)
+        public static string getString(sqlTypes type_)
         {
             if (installedEngines.info.Length < 1)
                 return "";
@@ -305,7 +305,7 @@ namespace Ralvavan.SQL
         /// <summary>
         /// sql2005, none and unknown types get the same string as sql2000.
         /// </summary>
-        public string getSring()
+        public string getString()
         {
             string ret=null;
             switch (this.type_)
