@@ -157,7 +157,7 @@ namespace ObmeTor
 			//
 			// Config
             //
-			listViewCofig();
+			listViewConfig();
             // One-shot 5-second timer that redraws the history when it fires. It starts disabled
             // and runs only when something enables it.
             Clock.AutoReset = false;
@@ -1661,7 +1661,7 @@ namespace ObmeTor
           
         }
 		
-		private void listViewCofig()
+		private void listViewConfig()
 		{
 		}
 
@@ -1700,8 +1700,8 @@ namespace ObmeTor
             // Search text is split on spaces and every term must appear in the path,
             // case-insensitively. For example, "tax 2019" matches "c:\docs\Tax\2019.xls" but not
             // "c:\docs\tax.xls".
-            string P = this.SearchBox.Text.ToLower();
-            string[] arr = P.Split(' ');
+            string searchText = this.SearchBox.Text.ToLower();
+            string[] searchWords = searchText.Split(' ');
             // The selected folder is compared by the hash of its lower-cased path, the same key
             // the history items keep in folderHash.
             if (listView2.SelectedItems.Count > 0)
@@ -1732,17 +1732,17 @@ namespace ObmeTor
                 return;
             }
 
-            ArrayList arr1 = new ArrayList();
+            ArrayList history = new ArrayList();
             listView1.Items.Clear();
             listView2.Items.Clear();
 
-            arr1.AddRange(userSetting.fileWatcher[0].getHistoryList());
+            history.AddRange(userSetting.fileWatcher[0].getHistoryList());
 
             try
             {
-                if (arr1 != null)
+                if (history != null)
                 {
-                    foreach (EnrollFiles item in arr1)
+                    foreach (EnrollFiles item in history)
                     {
 
                         if (item != null && this.SearchBox.Text != "" && SearchBox.Text != null)
@@ -1750,7 +1750,7 @@ namespace ObmeTor
 
                             bool skip = false;
 
-                            foreach (string key in arr)
+                            foreach (string key in searchWords)
                             {
                                 if ((item.path.ToLower().IndexOf(key)) < 0)
                                 {
@@ -1871,15 +1871,15 @@ namespace ObmeTor
         public void showFiles(ArrayList arr)
         {
             string selectedPath = null;
-            string P = null;
+            string searchText = null;
             if (this.SearchBox.Text != null)
             {
-                P = this.SearchBox.Text.ToLower();
+                searchText = this.SearchBox.Text.ToLower();
             }
 
 
-            // SearchBox.Text is never null on a TextBox, so P is always set here.
-            string[] arr1 = P.Split(' ');
+            // SearchBox.Text is never null on a TextBox, so searchText is always set here.
+            string[] searchWords = searchText.Split(' ');
 
             // An empty result clears both lists.
             if (arr.Count == 0)
@@ -2138,21 +2138,21 @@ namespace ObmeTor
             }
             else if (Names.InstalledList.Count > 1)
             {
-                string ename5;
+                string ename;
                 foreach (Ralvavan.SQL.sqlTypes sName in Names.InstalledList)
                 {
-                    ename5 = Names.sqlTypesToString(sName);
-                    if (!combox_sqlEngineType.Items.Contains(ename5))
+                    ename = Names.sqlTypesToString(sName);
+                    if (!combox_sqlEngineType.Items.Contains(ename))
                     {
-                        combox_sqlEngineType.Items.Add(ename5);
+                        combox_sqlEngineType.Items.Add(ename);
                     }
-                    if (!comboBox_SqlSelection.Items.Contains(ename5))
+                    if (!comboBox_SqlSelection.Items.Contains(ename))
                     {
-                        comboBox_SqlSelection.Items.Add(ename5);
+                        comboBox_SqlSelection.Items.Add(ename);
                     }
-                    if (!comboBox_SQLType_UpdateFolder.Items.Contains(ename5))
+                    if (!comboBox_SQLType_UpdateFolder.Items.Contains(ename))
                     {
-                        comboBox_SQLType_UpdateFolder.Items.Add(ename5);
+                        comboBox_SQLType_UpdateFolder.Items.Add(ename);
                     }
                 }
             }
@@ -3088,8 +3088,8 @@ namespace ObmeTor
 
             string fileExts = textBox_FileExtensionAdd.Text;
             string[] arr = fileExts.Split(',');
-            string temp = null;
-            string temp1 = null;
+            string unchangedExts = null;
+            string changedExts = null;
             foreach (string extStr in arr)
             {
                 string extStrNew = extStr.Trim();
@@ -3106,24 +3106,24 @@ namespace ObmeTor
                         if (!UserSetting.hasFileType(userSetting.getFileTypesLibrary, extStrNew.ToLower()))
                         {
                             userSetting.addFileTypesLibrary(extStrNew.ToLower());
-                            if (temp1 == null)
+                            if (changedExts == null)
                             {
-                                temp1 = "\"" + extStrNew + "\""; //tempp is a string used to display in the message box.
+                                changedExts = "\"" + extStrNew + "\""; //changedExts is a string used to display in the message box.
                             }
                             else
                             {
-                                temp1 = temp1 + ",\"" + extStrNew + "\""; //tempp is a string used to display in the message box.
+                                changedExts = changedExts + ",\"" + extStrNew + "\""; //changedExts is a string used to display in the message box.
                             }
                         }
                         else
                         {
-                            if (temp == null)
+                            if (unchangedExts == null)
                             {
-                                temp = extStrNew;
+                                unchangedExts = extStrNew;
                             }
                             else
                             {
-                                temp = temp + ",\"" + extStrNew + "\"";
+                                unchangedExts = unchangedExts + ",\"" + extStrNew + "\"";
                             }
                         }
                         if (!UserSetting.hasFileType(userSetting.getFileWatchType(folder.ToLower()), extStrNew.ToLower()))
@@ -3138,24 +3138,24 @@ namespace ObmeTor
                         if (UserSetting.hasFileType(userSetting.getFileTypesLibrary, extStrNew.ToLower()))
                         {
                             userSetting.removeFileTypesLibrary(extStrNew.ToLower());
-                            if (temp1 == null)
+                            if (changedExts == null)
                             {
-                                temp1 = "\"" + extStrNew + "\""; //tempp is a string used to display in the message box.
+                                changedExts = "\"" + extStrNew + "\""; //changedExts is a string used to display in the message box.
                             }
                             else
                             {
-                                temp1 = temp1 + ",\"" + extStrNew + "\""; //tempp is a string used to display in the message box.
+                                changedExts = changedExts + ",\"" + extStrNew + "\""; //changedExts is a string used to display in the message box.
                             }
                         }
                         else
                         {
-                            if (temp == null)
+                            if (unchangedExts == null)
                             {
-                                temp = extStrNew;
+                                unchangedExts = extStrNew;
                             }
                             else
                             {
-                                temp = temp + ",\"" + extStrNew + "\"";
+                                unchangedExts = unchangedExts + ",\"" + extStrNew + "\"";
                             }
                         }
                         if (userSetting.getFileWatchType(folder.ToLower()).IndexOf(extStrNew.ToLower()) > -1)
@@ -3171,33 +3171,33 @@ namespace ObmeTor
             }
             // Builds one summary message. Concatenating onto null gives an empty string, so the
             // text starts with whichever part exists.
-            string tempp = null;
-            if (temp != null)
+            string summary = null;
+            if (unchangedExts != null)
             {
                 if (!this.checkBox_RemoveFileExtensions.Checked)
                 {
-                    tempp = tempp + temp + " already in the list.";
+                    summary = summary + unchangedExts + " already in the list.";
                 }
                 else
                 {
-                    tempp = tempp + temp + " not in the list.";
+                    summary = summary + unchangedExts + " not in the list.";
                 }
             }
-            if (temp1 != null)
+            if (changedExts != null)
             {
                 if (!this.checkBox_RemoveFileExtensions.Checked)
                 {
-                    tempp = tempp + " Successfully added " + temp1 + ".";
+                    summary = summary + " Successfully added " + changedExts + ".";
                 }
                 else
                 {
-                    tempp = tempp + " Successfully removed " + temp1 + ".";
+                    summary = summary + " Successfully removed " + changedExts + ".";
                 }
             }
-            if (tempp != null)
+            if (summary != null)
             {
 
-                System.Windows.Forms.MessageBox.Show(tempp);
+                System.Windows.Forms.MessageBox.Show(summary);
 
             }
             upDateCheckedListBox_WatchFolders();

@@ -336,12 +336,12 @@ namespace ObmeTor
             XmlDeclaration xmlDeclaration = doc.CreateXmlDeclaration("1.0", "utf-8", null);
             doc.InsertBefore(xmlDeclaration, doc.DocumentElement);
 
-            XmlElement sqlType = doc.CreateElement("SQL");
-            sqlType.SetAttribute("SQLType", this.SQLType);
-            sqlType.SetAttribute("SQLType_Search", this.SQLType_search);
-            sqlType.SetAttribute("SQLAccount", this.SQLAccount);
-            sqlType.SetAttribute("SQLAccount_search", this.SQLAccount_search);
-            sqlType.SetAttribute("Host", System.Environment.MachineName);
+            XmlElement sqlElement = doc.CreateElement("SQL");
+            sqlElement.SetAttribute("SQLType", this.SQLType);
+            sqlElement.SetAttribute("SQLType_Search", this.SQLType_search);
+            sqlElement.SetAttribute("SQLAccount", this.SQLAccount);
+            sqlElement.SetAttribute("SQLAccount_search", this.SQLAccount_search);
+            sqlElement.SetAttribute("Host", System.Environment.MachineName);
 
             XmlElement fileWatcherElement = doc.CreateElement("Watcher");
             fileWatcherElement.SetAttribute("FileLibrary", getFileTypesLibrary);
@@ -370,8 +370,8 @@ namespace ObmeTor
             }
             // Attached after the loop, so the SQL root and the library are written even when there
             // are no type entries.
-            sqlType.AppendChild(fileWatcherElement);
-            doc.AppendChild(sqlType);
+            sqlElement.AppendChild(fileWatcherElement);
+            doc.AppendChild(sqlElement);
 
             try
             {
@@ -411,24 +411,24 @@ namespace ObmeTor
             // Not wrapped in a try, unlike the history load, so a malformed file throws to the
             // caller before any field has changed.
             doc.Load(configPath);
-            XmlNode sqlType = doc.SelectSingleNode("SQL");
-            if (sqlType != null)
+            XmlNode sqlNode = doc.SelectSingleNode("SQL");
+            if (sqlNode != null)
             {
-                if (sqlType.Attributes["SQLAccount"] != null)
+                if (sqlNode.Attributes["SQLAccount"] != null)
                 {
-                    this.SQLAccount = sqlType.Attributes["SQLAccount"].Value;
+                    this.SQLAccount = sqlNode.Attributes["SQLAccount"].Value;
                 }
-                if (sqlType.Attributes["SQLAccount_search"] != null)
+                if (sqlNode.Attributes["SQLAccount_search"] != null)
                 {
-                    this.SQLAccount_search = sqlType.Attributes["SQLAccount_search"].Value;
+                    this.SQLAccount_search = sqlNode.Attributes["SQLAccount_search"].Value;
                 }
-                if (sqlType.Attributes["SQLType"] != null)
+                if (sqlNode.Attributes["SQLType"] != null)
                 {
-                    this.SQLType = sqlType.Attributes["SQLType"].Value;
+                    this.SQLType = sqlNode.Attributes["SQLType"].Value;
                 }
-                if (sqlType.Attributes["SQLType_Search"] != null)
+                if (sqlNode.Attributes["SQLType_Search"] != null)
                 {
-                    this.SQLType_search = sqlType.Attributes["SQLType_Search"].Value;
+                    this.SQLType_search = sqlNode.Attributes["SQLType_Search"].Value;
                 }
             }
             if (doc.SelectSingleNode("SQL/Watcher") != null)
