@@ -173,7 +173,6 @@ namespace ObmeTor
             // marshalling in FileSyncRemotable_showUIEvent.
             ElvaLio.FileSyncRemotable.showUIEvent += new ElvaLio.FileSyncRemotable.ShowUIDelegate(FileSyncRemotable_showUIEvent);
             ElvaLio.FileSyncRemotable.quitEvent += new ElvaLio.FileSyncRemotable.QuitDelegate(FileSyncRemotable_quitEvent);
-            RemotingClass rc = new RemotingClass();
             try
             {
                 // The TCP channel listens on the shared remoting port. rejectRemoteRequests limits
@@ -367,8 +366,7 @@ namespace ObmeTor
             // This is a must. See https://docs.microsoft.com/en-us/dotnet/framework/winforms/controls/how-to-make-thread-safe-calls-to-windows-forms-controls
             if (this.InvokeRequired)
             {
-                UISafeCallback uiSafe = new UISafeCallback(FileSyncRemotable_showUIEvent);
-                this.Invoke(uiSafe, new object[] { yes });
+                this.Invoke(new UISafeCallback(FileSyncRemotable_showUIEvent), new object[] { yes });
             }
             else // safe.
             {
@@ -465,7 +463,7 @@ namespace ObmeTor
                 {
                     // Get a handle to the small icon 
                     Win32.SHGetFileInfo(path, 0, ref info, (uint)Marshal.SizeOf(info),
-                        (uint)(Win32.SHGFI_ICON | Win32.SHGFI_SMALLICON));
+                        Win32.SHGFI_ICON | Win32.SHGFI_SMALLICON);
                     // Get a copy of the icon
                     Icon icon = Icon.FromHandle(info.hIcon);
                     // Draw the icon in the ImageList 
@@ -1790,11 +1788,10 @@ namespace ObmeTor
                                 // sort key set below. The visible text is whole days, e.g. 2 days
                                 // 5 hours becomes "2 D". Duration() makes future timestamps count
                                 // as positive age too.
-                                DateTime dTime = Convert.ToDateTime(item.time);
+                                DateTime dTime = item.time;
                                 TimeSpan timeElapsed = DateTime.Now - dTime;
                                 int days = (int)timeElapsed.Duration().TotalDays;
-                                string timeConverted = null;
-                                timeConverted = days.ToString() + " D";
+                                string timeConverted = days.ToString() + " D";
                                 lvi.SubItems.Add(timeElapsed.Duration().TotalMinutes.ToString());
                                 lvi.SubItems.Add(shortPath(item.path));
                                 lvi.SubItems.Add(timeConverted);
@@ -1808,12 +1805,11 @@ namespace ObmeTor
                             else
                             {
 
-                                DateTime dTime = Convert.ToDateTime(item.time);
+                                DateTime dTime = item.time;
                                 TimeSpan timeElapsed = DateTime.Now - dTime;
                                 int days = (int)timeElapsed.Duration().TotalDays;
 
-                                string timeConverted = null;
-                                timeConverted = days.ToString() + " D";
+                                string timeConverted = days.ToString() + " D";
 
                                 lvi.SubItems.Add(timeElapsed.Duration().TotalMinutes.ToString());
 
@@ -1955,8 +1951,7 @@ namespace ObmeTor
                         DateTime dTime = Convert.ToDateTime(fi.Time);
                         TimeSpan timeElapsed = DateTime.Now - dTime;
                         int days = (int)timeElapsed.Duration().TotalDays;
-                        string timeConverted = null;
-                        timeConverted = days.ToString() + " D";
+                        string timeConverted = days.ToString() + " D";
 
                         if ((System.IO.Path.GetExtension(fi.Path) == "") && (fi.Type != "web"))
                         {
@@ -2214,8 +2209,7 @@ namespace ObmeTor
             }
             showFileHistory();
 
-            Hashtable table = new Hashtable();
-            table = userSetting.GetWatchDirectories;
+            Hashtable table = userSetting.GetWatchDirectories;
 
             IDictionaryEnumerator ienm = table.GetEnumerator();
 
@@ -3249,7 +3243,7 @@ namespace ObmeTor
         private void checkedListBox_WatchFolders_ItemCheck(object sender, ItemCheckEventArgs e)
         {
             // ItemCheck fires before the change, so the new state is the opposite of CurrentValue.
-            bool status = (e.CurrentValue == CheckState.Checked ? true : false);           
+            bool status = e.CurrentValue == CheckState.Checked;           
             userSetting.checkWatchDirectory(checkedListBox_WatchFolders.Items[e.Index].ToString(), !status);
         }
 
@@ -3444,7 +3438,7 @@ namespace ObmeTor
                 // reactivated.
                 for (int i = 0; i < userSetting.fileWatcher.Length; i++)
                 {
-                    userSetting.fileWatcher[i].sqlAccount = acct; ;
+                    userSetting.fileWatcher[i].sqlAccount = acct;
                     userSetting.fileWatcher[i].sqlType = db;
                 }
             }
@@ -3756,8 +3750,7 @@ namespace ObmeTor
         {
             if (this.InvokeRequired)
             {
-                safeInvoker_backgroundWorker_DoWork safeInvoker = new safeInvoker_backgroundWorker_DoWork(backgroundWorker2_DoWork);
-                this.Invoke(safeInvoker, sender, e);
+                this.Invoke(new safeInvoker_backgroundWorker_DoWork(backgroundWorker2_DoWork), sender, e);
             }
             else // control is safe.
             {

@@ -133,7 +133,7 @@ namespace ObmeTor
             for (int i = limit; i < fileList_.Count; i++)
             {
                 XmlElement ev = doc.CreateElement("Event");
-                ef = (EnrollFiles)fileList_[i];
+                ef = fileList_[i];
                 ev.SetAttribute("OldPath", ef.oldPath);
                 ev.SetAttribute("Time", ef.time.ToString());
                 ev.SetAttribute("Path", ef.path);
@@ -483,12 +483,9 @@ namespace ObmeTor
                     lock (FileSystemEventList) tempFileSystemEventList.AddRange(FileSystemEventList);
                 }
 
-                EnrollFiles enFilesTemp = new EnrollFiles();
                 while (FileSystemEventList.Count > 0)
                 {
-                    EnrollFiles ef = new EnrollFiles();
-
-                    ef = (EnrollFiles)FileSystemEventList[0];
+                    EnrollFiles ef = (EnrollFiles)FileSystemEventList[0];
                     if (isWatchFileType(ef.path))//only process the watchtype file here
                     {
 

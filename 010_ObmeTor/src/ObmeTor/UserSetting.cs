@@ -209,11 +209,9 @@ namespace ObmeTor
                 return "";
             path = path.Trim();
 
-            string result = "";
             if (this.WatchFileTypes_.ContainsKey(path.ToLower()))
             {
-                result = (string)WatchFileTypes_[path.ToLower()];
-                return result;
+                return (string)WatchFileTypes_[path.ToLower()];
             }
             return "";
         }
