@@ -73,7 +73,7 @@ namespace ObmeTor.Tests
 
         static bool Listening()
         {
-            try { using (new TcpClient("127.0.0.1", 10126)) return true; }
+            try { using (new TcpClient("127.0.0.1", ElvaLio.RemotingClass.FileSyncRemotingPort)) return true; }
             catch (SocketException) { return false; }
         }
 

@@ -2585,9 +2585,9 @@ namespace ObmeTor
 
 		private void listView1_ItemCheck(object sender, System.Windows.Forms.ItemCheckEventArgs e)
 		{
-			// CurrentValue is the state before the change. 0 (Unchecked) means it is about to
+			// CurrentValue is the state before the change. Unchecked means it is about to
 			// become checked, so the row is selected.
-			if ( (int)e.CurrentValue == 0 )
+			if ( e.CurrentValue == CheckState.Unchecked )
 			{
 				listView1.Items[e.Index].Selected = true;
 			}
@@ -3261,9 +3261,9 @@ namespace ObmeTor
 
             string folder = checkedListBox_WatchFolders.SelectedItems[0].ToString();
             string fileType = checkedListBox_WatchFileTypes.Items[e.Index].ToString();
-            // CurrentValue 0 (Unchecked) means the type is becoming checked, so it is added to the
+            // CurrentValue Unchecked means the type is becoming checked, so it is added to the
             // folder's watch list.
-            if ((int)e.CurrentValue == 0)
+            if (e.CurrentValue == CheckState.Unchecked)
             {
                 userSetting.addFileWatchType(folder, fileType);
             }
