@@ -3495,7 +3495,7 @@ namespace ObmeTor
 
 
         /// <summary>
-        /// POST IT REMINDER 4. this is the selectAll/DEselect All button.
+        /// This is the selectAll/DEselect All button.
         /// </summary>
         private void button_checkall_Click(object sender, EventArgs e)
         {
