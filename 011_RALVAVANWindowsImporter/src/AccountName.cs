@@ -124,7 +124,7 @@ namespace RALVAVAN.WindowsImporter
 
         private void button1_Click(object sender, System.EventArgs e)
         {
-            int positionOfOpenPranthesis;
+            int positionOfOpenParenthesis;
 
             // Stays visible on every validation failure so the user can correct the choice.
             this.Visible = true;
@@ -166,15 +166,15 @@ namespace RALVAVAN.WindowsImporter
             // Drops a trailing "(...)" suffix from the shown entry. For example, "sales (Main)"
             // becomes "sales", while "sales" with no parenthesis is kept whole. An entry starting
             // with "(" gives an empty name.
-            positionOfOpenPranthesis = comboBox_account.SelectedItem.ToString().IndexOf("(");
+            positionOfOpenParenthesis = comboBox_account.SelectedItem.ToString().IndexOf("(");
             
-            if(positionOfOpenPranthesis < 0)
+            if(positionOfOpenParenthesis < 0)
             {
-                positionOfOpenPranthesis = comboBox_account.SelectedItem.ToString().Length;    
+                positionOfOpenParenthesis = comboBox_account.SelectedItem.ToString().Length;    
             }
 
 
-            UserEnter_accountName = comboBox_account.SelectedItem.ToString().Substring(0, positionOfOpenPranthesis).TrimEnd();
+            UserEnter_accountName = comboBox_account.SelectedItem.ToString().Substring(0, positionOfOpenParenthesis).TrimEnd();
             this.Visible = false;
             cancel = false;
             // Under Mono a modal dialog ended only by hiding it leaves the other windows without input.

@@ -760,7 +760,7 @@ namespace RALVAVAN.WindowsImporter
 
         private delegate void UISafeCallback2c(object sender, FileExtractorEventArgs args);
 
-        private delegate void UISafeCallback3(int foldercounts, int filecoutns, string folderPath);
+        private delegate void UISafeCallback3(int foldercounts, int filecounts, string folderPath);
 
         private delegate void UISafeCallback4(MagicFolderCreator.UploadToRalvavan.ERROR error);
 
