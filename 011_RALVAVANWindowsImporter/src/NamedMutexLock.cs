@@ -6,7 +6,7 @@ namespace RALVAVAN.WindowsImporter
     /// <summary>
     /// Under Mono a named Mutex is seen by its own process only, so Main's mutex lets every copy run.
     /// There the same name is also taken as a lock on a file in the temp folder, held until the process
-    /// ends; on Windows the mutex alone decides, as before.
+    /// ends; on Windows the mutex alone decides.
     /// </summary>
     static class NamedMutexLock
     {
