@@ -54,7 +54,7 @@ namespace SystemTrayIcon
 
 		ObroNix.Form_browser form_browser;
 
-		public string crruentServerName;
+		public string currentServerName;
 		public string currentServerURL;
 
 		ArrayList serverList_ = new ArrayList();
@@ -781,7 +781,7 @@ namespace SystemTrayIcon
 			// This order matters: the server list is refreshed and saved before the current server
 			// is loaded from the same settings file.
 			createIconMenuStructure();
-			updateSeverList();
+			updateServerList();
 			loadSettings();
 
 			//
@@ -1182,7 +1182,7 @@ namespace SystemTrayIcon
 		/// Rebuilds the local part of the list on every load. Entries whose nickname holds the
 		/// "Local: On this computer-" prefix are dropped, then re-added from the web service list.
 		/// </summary>
-		private void updateSeverList()
+		private void updateServerList()
 		{
 			// start 0510292242
 			UserSetting.loadSettingFromFile();
@@ -1269,7 +1269,7 @@ namespace SystemTrayIcon
 				{
 					label_currentServer.Text = UserSetting.CurrentServerName;
 					label_currentServer.Tag = UserSetting.CurrentServerURL;
-					crruentServerName = UserSetting.CurrentServerName;
+					currentServerName = UserSetting.CurrentServerName;
 					currentServerURL = UserSetting.CurrentServerURL;
 
 				}
