@@ -1137,7 +1137,7 @@ namespace SystemTrayIcon
 
 			if (listView1.SelectedItems.Count == 1 && UserSetting.servers.ContainsKey(listView1.SelectedItems[0].Tag.ToString().ToLower()))
 			{
-				string newLabel = e.Label.ToString();
+				string newLabel = e.Label;
 				// Emptied names are rejected, so a nickname is never blank.
 				if  (newLabel == "") { e.CancelEdit=true; return; }
 
