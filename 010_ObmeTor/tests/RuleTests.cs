@@ -177,7 +177,7 @@ namespace ObmeTor.Tests
         {
             Type t = typeof(Form1).Assembly.GetType("ELVETIA.ElveTiaConnectionString");
             object c = Activator.CreateInstance(t, Ralvavan.SQL.sqlTypes.sql2005);
-            Assert.False(string.IsNullOrEmpty((string)t.GetMethod("getSring").Invoke(c, null)));
+            Assert.False(string.IsNullOrEmpty((string)t.GetMethod("getString").Invoke(c, null)));
         }
 
         [Fact]

@@ -69,7 +69,7 @@ namespace ELVETIA
         /// sql2005 and a value outside the listed kinds get the same string as sql2000: the local
         /// server with Windows login.
         /// </summary>
-        public string getSring()
+        public string getString()
         {
             string conn = null;
             switch (type_)
