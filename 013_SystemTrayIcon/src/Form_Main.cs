@@ -991,27 +991,27 @@ namespace SystemTrayIcon
 				button_connect_Click(sender, e);
 				form_browser.updateServerName(textBox_selectedURL.Text);
 
-			form_browser.Show();
-			form_browser.Activate();
+				form_browser.Show();
+				form_browser.Activate();
 
-			//
-			//  Kill notebook is existing
-			//
-			System.Diagnostics.Process [] noteBooks = System.Diagnostics.Process.GetProcessesByName("RalvavanNote");
-			if (noteBooks.Length > 0) System.Windows.Forms.MessageBox.Show("RALVAVAN is switching to a different server. \nRALVAVAN Notebook will be closed. You can relaunch it again from \nRALVAVAN at the System Tray (Lower right of Task bar).");
-		
+				//
+				//  Kill notebook is existing
+				//
+				System.Diagnostics.Process [] noteBooks = System.Diagnostics.Process.GetProcessesByName("RalvavanNote");
+				if (noteBooks.Length > 0) System.Windows.Forms.MessageBox.Show("RALVAVAN is switching to a different server. \nRALVAVAN Notebook will be closed. You can relaunch it again from \nRALVAVAN at the System Tray (Lower right of Task bar).");
 
-			foreach (System.Diagnostics.Process p in noteBooks)
-			{
-				try
+
+				foreach (System.Diagnostics.Process p in noteBooks)
 				{
-					p.Kill();
+					try
+					{
+						p.Kill();
+					}
+					catch
+					{
+						break;
+					}
 				}
-				catch
-				{
-					break;
-				}
-			}
 			}
 		}
 
