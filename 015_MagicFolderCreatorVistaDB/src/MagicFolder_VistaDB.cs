@@ -139,7 +139,7 @@ namespace MagicFolderCreator_VistaDB
 					// to two of them gives Cnt=2 and is not.
 					sb.Append(string.Format("              cnt={0}",topics_.Count)) ;
 					sb.Append("             )") ;
-					sb.Append("        AND GlobalID.Type=3 GROUP BY FromGlobalID HAVING COUNT(FromGlobalID)=@pCnt") ;
+					sb.Append(string.Format("        AND GlobalID.Type={0} GROUP BY FromGlobalID HAVING COUNT(FromGlobalID)=@pCnt", Topic.DBType)) ;
 					cmd.Parameters.Add("@pCnt", VistaDBType.Int).Value = topics_.Count ;
 					cmd.CommandText = sb.ToString() ;
 					VistaDBDataReader myReader = cmd.ExecuteReader() ;
