@@ -889,8 +889,7 @@ AttachBack:
 EndOfCopy:
             ' Drops the trailing comma, so "...@filename1='a',@filename2='b'," ends with 'b'.
             If DbHdr.EndsWith(",") Then
-                iCnt = DbHdr.Length
-                DbHdr = DbHdr.Substring(0, iCnt - 1)
+                DbHdr = DbHdr.Substring(0, DbHdr.Length - 1)
             End If
             If bError Then
                 Dim DbReattachCmd As New SqlCommand(SelDbase.AttachScript, DbConn)
